@@ -84,7 +84,7 @@ Public Class CreateBendBase
   ''' <value></value>
   ''' <returns></returns>
   ''' <remarks></remarks>
-  Public WriteOnly Property BendType(ProfileName As String) As Norvolio_Enums.mwBendType
+  Default Public WriteOnly Property BendType(ProfileName As String) As Norvolio_Enums.mwBendType
     Set(value As Norvolio_Enums.mwBendType)
       m_BendType = value
       m_sProfileName = ProfileName
@@ -171,7 +171,7 @@ Public Class CreateBendBase
     ' BendType must be set before this runs. For any other bend type lstPoints stays Nothing and
     ' is still passed to PolyBeamByCorners.
     Select Case m_BendType
-      Case Norvolio_Enums.mwBendType.FullBend
+      Case Norvolio_Enums.mwBendType.mwBendClosure, Norvolio_Enums.mwBendType.mwBendAngle
         ' The match is case-sensitive and "Top" is tested first, so a name containing both "Top"
         ' and "Btm" takes the Top branch. Top and Btm both use the five-value specs and only the
         ' length of Length_2_N. Btm mirrors Top by negating LR and LTH.
@@ -183,7 +183,7 @@ Public Class CreateBendBase
           lstPoints = NorvolioSTDComponents.GetCBPointsFromEnd(m_ptOrigin, m_vLength_1_P, m_vLength_2_N.GetLength(), False)
         End If
 
-      Case Norvolio_Enums.mwBendType.HalfBendTop, Norvolio_Enums.mwBendType.HalfBendBtm
+      Case Norvolio_Enums.mwBendType.mwBendCorner
         ' Half bends use only the five-value specs. They ignore the origin and both vectors.
         lstPoints = NorvolioSTDComponents.GetCornerBendPointsFromPoint(m_dLL, m_dLR, m_dLTL, m_dLTH)
     End Select

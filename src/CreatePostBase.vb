@@ -118,7 +118,7 @@ Public Class CreatePostBase
     ''' post diameter is taken from the profile's DSTV H1 value, and both dXPos and the bracket
     ''' offsets depend on it.
     ''' </summary>
-    Public WriteOnly Property PostType(ByVal ProfileName As String) As Norvolio_Enums.mwPostType
+    Default Public WriteOnly Property PostType(ByVal ProfileName As String) As Norvolio_Enums.mwPostType
         Set(ByVal value As Norvolio_Enums.mwPostType)
             m_PostType = value
             m_sProfileName = ProfileName

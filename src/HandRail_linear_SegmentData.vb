@@ -851,7 +851,7 @@ Public Class HandRail_linear_SegmentData
                                               Order By ptx.PostIndex Select ptx).ToList
 
             Return (From ptx In SetOfPoints
-                    Select ptx.PostPoint).ToList
+                    Select ptx.PostPoint(0)).ToList
         End Get
     End Property
 

@@ -708,7 +708,7 @@ Public Class Norvolio_OneRun
             Next
 
             KP_bp.Connect(HashSetObjects.ToArray(), KPBoltFixing)
-            Dim threadElementsTemp As IEnumerable(Of Database.ObjectId) = Enumerable.Empty(Of Database.ObjectId)()
+            Dim threadElementsTemp As IEnumerable(Of ObjectId) = Enumerable.Empty(Of ObjectId)()
             'Function to get the connected beam on one side 
             KP_bp.GetConnectedElements(threadElementsTemp, 1)
 
