@@ -288,7 +288,7 @@ Public Class HandRail_linear_SegmentData
                 A = 1
             End If
 
-            dblPostSpacing = HRLength / A - 1
+            dblPostSpacing = HRLength / A
             For I = 0 To A  'iterated through no. of posts
 
                 If I <= m_lstPost.Count - 1 Then

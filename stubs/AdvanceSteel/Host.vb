@@ -45,14 +45,15 @@ Namespace Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess
         End Function
     End Module
 
-    ''' <summary>The rule tables: one file a table in the Data folder beside the program.</summary>
+    ''' <summary>The rule tables: one file a table in the Data folder beside the program; table
+    ''' names match whatever their case, as in the host's database.</summary>
     Public Class AstorRules
         Public Shared ReadOnly Property Instance As New AstorRules
         Private Shared Function TablePath(Name As String) As String
-            Return Path.Combine(AppContext.BaseDirectory, "Data", Name & ".txt")
+            Return Directory.GetFiles(Path.Combine(AppContext.BaseDirectory, "Data"), "*.txt").FirstOrDefault(Function(f) String.Equals(Path.GetFileNameWithoutExtension(f), Name, StringComparison.OrdinalIgnoreCase))
         End Function
         Public Function TableExist(Name As String) As Boolean
-            Return File.Exists(TablePath(Name))
+            Return TablePath(Name) IsNot Nothing
         End Function
         Public Function ReadTable(Name As String) As DataTable
             Return TextTables.Read(TablePath(Name), Name)

@@ -1,0 +1,44 @@
+''' <summary>The host's part in the tests: a drawing with beams, a joint, and a rule placed on it.</summary>
+Friend Module Host
+    Friend Const UB As String = "AS-NZS Universal Beam#@§@#310UB40.4"
+
+    Friend Function P(x As Double, y As Double, z As Double) As Point3d
+        Return New Point3d(x, y, z)
+    End Function
+
+    ''' <summary>A new drawing holding straight beams between each pair of points.</summary>
+    Friend Function Beams(ParamArray Ends As Point3d()) As List(Of FilerObject)
+        DocumentManager.NewDrawing()
+        Dim list As New List(Of FilerObject)
+        For i As Integer = 0 To Ends.Length - 1 Step 2
+            Dim b As New StraightBeam(UB, Ends(i), Ends(i + 1), Vector3d.kZAxis)
+            b.WriteToDb()
+            list.Add(b)
+        Next
+        Return list
+    End Function
+
+    ''' <summary>Gives the rule a new joint and runs its Query with the picks given.</summary>
+    Friend Function Place(Of T As {IRule, New})(Selection As IEnumerable(Of FilerObject), ParamArray Points As Point3d()) As T
+        Dim j As New Joint
+        j.WriteToDb()
+        Dim rule As New T With {.JointId = j.GetObjectId()}
+        rule.Query(New ScriptedUI(Selection, Points))
+        Return rule
+    End Function
+
+    ''' <summary>Saves the rule, lets Edit change the saved values, and loads them on a fresh
+    ''' instance on the same joint.</summary>
+    Friend Function Reload(Of T As {IRule, New})(Rule As T, Optional Edit As Action(Of Filer) = Nothing) As T
+        Dim f As New Filer
+        Rule.Save(f)
+        If Edit IsNot Nothing Then Edit(f)
+        Dim fresh As New T With {.JointId = Rule.JointId}
+        fresh.Load(f)
+        Return fresh
+    End Function
+
+    Friend Function JointOf(Rule As IRule) As Joint
+        Return DirectCast(DatabaseManager.Open(Rule.JointId), Joint)
+    End Function
+End Module

@@ -1,0 +1,48 @@
+Imports System.IO
+Imports Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess
+
+Public Class PagesAndDefaultsTests
+    <Fact>
+    Public Sub EveryPageKeyIsASavedValueAndEverySelectorTableExists()
+        For Each rule As IRule In New IRule() {Place(Of Norvolio_OneRun)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0)),
+                                                Place(Of Norvolio_Paneled)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0))}
+            Dim saved As New Filer
+            rule.Save(saved)
+            Dim pages As New RuleUIBuilder
+            rule.GetRulePages(pages)
+            Assert.Contains(pages.Controls, Function(c) c.Key = "Seg_1_HRPostType")
+            Assert.All(pages.Controls, Sub(c) Assert.True(saved.Items.ContainsKey(c.Key), c.Key))
+            Assert.All(pages.Controls.Where(Function(c) c.TableName IsNot Nothing), Sub(c) Assert.True(AstorRules.Instance.TableExist(c.TableName), c.TableName))
+            Assert.All(pages.Controls, Sub(c) Assert.NotEqual("", c.Label))
+        Next
+    End Sub
+
+    ''' <summary>Runs Action with the rule table out of reach.</summary>
+    Private Shared Sub WithoutTable(Name As String, Action As Action)
+        Dim file As String = Path.Combine(AppContext.BaseDirectory, "Data", Name & ".txt")
+        IO.File.Move(file, file & ".off")
+        Try
+            Action()
+        Finally
+            IO.File.Move(file & ".off", file)
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub DefaultsComeFromTheDefaultRowElseTheBuiltInValues()
+        Dim oneRun = Place(Of Norvolio_OneRun)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0))
+        Assert.Equal(1800, oneRun.m_dMaxSpacing)
+        Assert.Equal(150, oneRun.m_dOffsetStart)
+        Assert.Equal(16, oneRun.m_dBoltDiam)
+        WithoutTable("RULE_Norvolio_Handrail", Sub()
+                                                   Dim builtIn = Place(Of Norvolio_OneRun)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0))
+                                                   Assert.Equal(2000, builtIn.m_dMaxSpacing)
+                                                   Assert.Equal(300, builtIn.m_dOffsetStart)
+                                                   Assert.Equal(20, builtIn.m_dBoltDiam)
+                                                   Assert.Equal("AS 1111", builtIn.m_sBoltTypeKP)
+                                               End Sub)
+
+        Assert.Equal(250, Place(Of Norvolio_Paneled)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0)).m_dCornerTol)
+        WithoutTable("RULE_Norvolio_Handrail_P", Sub() Assert.Equal(300, Place(Of Norvolio_Paneled)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0)).m_dCornerTol))
+    End Sub
+End Class
