@@ -407,6 +407,91 @@ Public Module Common
 
 #End Region
 
+#Region "Handrail parts"
+
+  ''' <summary>
+  ''' Creates a post (CreatePostAtStraightBeam) at each post of the segment on its support beam,
+  ''' records them and returns the parts. Heights gets the segment's rail heights from its post
+  ''' type, also when the segment has no post.
+  ''' </summary>
+  Public Function CreateSegmentPosts(ByVal Seg As HandRail_linear_SegmentData, ByVal HandRailType As DataRow, ByRef arrCOI As List(Of CreatedObjectInformation), ByRef PostNo As Integer, ByRef Heights As List(Of Double)) As List(Of SpecialPart)
+    Dim Posts As New List(Of SpecialPart)
+    For i As Integer = 0 To Math.Max(Seg.PostCount, 1) - 1
+      Dim Post As New CreatePostAtStraightBeam(Seg.GetSupportBeam.GetObjectId(), Seg.ManualGauge)
+      Post.Material = HandRailType("Material")
+      Post.BallDiameter = HandRailType("BallDiameter")
+      Post.RailDiameters(RailDiameter(HandRailType("HRProfile")), RailDiameter(HandRailType("MRProfile")))
+      Heights = Post.PostData(Seg.PostDataRecord, HandRailType("PostProfile"), GetDatabaseData("AngleBase"), KickPlateBracket(Seg), GetDatabaseData("KickPlateOffset").Rows(0))
+      If i < Seg.PostCount Then
+        If Seg.PostsPerpendicular = 1 Then Post.SetPostPerpToBeam(Seg.VectorPerp)
+        Dim SP As SpecialPart = Nothing
+        Dim Created As Boolean = False
+        Dim PostCOI As CreatedObjectInformation = Post.Create(Seg(i).PostPoint(0), Seg.VectorSegLength, Seg.PlaneAtStart, PostNo, SP, Created)
+        If Created Then
+          arrCOI.Add(PostCOI)
+          Posts.Add(SP)
+        End If
+      End If
+    Next
+    Return Posts
+  End Function
+
+  Private Function RailDiameter(ByVal ProfileName As String) As Double
+    Return ProfilesManager.GetProfileType(New ProfileName(ProfileName)).GetDSTVValues.H1
+  End Function
+
+  ''' <summary>
+  ''' The segment's kick plate bracket row; Key 0 is no bracket and no kick plate.
+  ''' </summary>
+  Public Function KickPlateBracket(ByVal Seg As HandRail_linear_SegmentData) As DataRow
+    Return GetDatabaseData("KickPlateBracket").AsEnumerable.First(Function(r) r.Field(Of Integer)("Key") = Seg.HRKPType)
+  End Function
+
+  ''' <summary>
+  ''' Creates and records the segment's kick plate from KPStartPoint to KPEndPoint (a panel's
+  ''' from PanelStart to PanelEnd), HRKPProfile high and thick: PostToKPBack from the post axis
+  ''' on the side KPFlip picks, centred at the kick plate offset's height plus KPVertOffset.
+  ''' FixPoints gets where it meets each of PostPoints.
+  ''' </summary>
+  Public Function CreateKickPlate(ByVal Seg As HandRail_linear_SegmentData, ByVal PanelStart As Point3d, ByVal PanelEnd As Point3d, ByVal PostPoints As List(Of Point3d), ByVal Material As String, ByRef arrCOI As List(Of CreatedObjectInformation), ByRef KPNo As Integer, ByRef FixPoints As List(Of Point3d)) As Plate
+    Dim Offset As Double = If(Seg.KPFlip = 1, 1, -1) * CDbl(Seg.PostDataRecord("PostToKPBack"))
+    ' VectorPerp points down, so the height goes against it.
+    Dim VertOff As Double = -(CDbl(GetDatabaseData("KickPlateOffset").Rows(0)("OffsetToCentre")) + Seg.KPVertOffset)
+    Dim KPStart As Point3d = Seg.KPStartPoint(Offset, VertOff, PanelStart)
+    Dim KPEnd As Point3d = Seg.KPEndPoint(Offset, VertOff, PanelEnd)
+    Dim KPSize As ProfileDSTVValues = ProfilesManager.GetProfileType(New ProfileName(Seg.HRKPProfile)).GetDSTVValues
+    Dim Corners As Point3d() = {GeometryFunctions.GetPointInDirection(KPStart, Seg.VectorPerp, -KPSize.H1 / 2), GeometryFunctions.GetPointInDirection(KPEnd, Seg.VectorPerp, -KPSize.H1 / 2),
+                                GeometryFunctions.GetPointInDirection(KPEnd, Seg.VectorPerp, KPSize.H1 / 2), GeometryFunctions.GetPointInDirection(KPStart, Seg.VectorPerp, KPSize.H1 / 2)}
+    Dim KickPlate As New Plate(New Plane(KPStart, Seg.VectorSegSide), Corners, KPSize.B1)
+    KickPlate.Material = Material
+    FinaliseObjects.FinalizeObjectAsCreatedObjectInformaiton(KickPlate, arrCOI, c_KickPlate_Role, KPNo)
+    FixPoints = PostPoints.Select(Function(pt) GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(pt, Seg.VectorSegSide, Offset), Seg.VectorPerp, VertOff)).ToList
+    Return KickPlate
+  End Function
+
+  ''' <summary>
+  ''' Creates and records one rail through the points Rail holds: a single bent PolyBeam for rail
+  ''' connection types 0 and 1, straight rails with welded corner fittings for type 2, where
+  ''' interior corner k is shortened by the bend lengths of CornerSegs(k).
+  ''' </summary>
+  Public Sub CreateRail(ByVal Rail As PolyBeamByCorners, ByVal Role As String, ByVal RailConType As Integer, ByVal CornerSegs As List(Of HandRail_linear_SegmentData), ByVal HandRailType As DataRow, ByVal WeldType As Integer, ByVal WeldSize As Double,
+                        ByRef arrCOI As List(Of CreatedObjectInformation), ByRef RailNo As Integer, ByRef WeldNo As Integer, ByRef FittingNo As Integer)
+    If RailConType = 2 Then
+      For Corner As Integer = 0 To Rail.PointCount - 3
+        Rail.CornerShorteningAtIndex(CornerSegs(Corner).BendLengthPrevious, CornerSegs(Corner).BendLengthNext)
+      Next
+      Rail.CornerShortening = True
+      Rail.InitialiseGeometry()
+      Rail.Create(arrCOI, New List(Of FilerObject), HandRailType("AngleBendNames"), HandRailType("RailBendNames"), HandRailType("HCBBendNames"), WeldType, WeldSize, WeldNo, Role, RailNo, FittingNo)
+    Else
+      Dim RailBeam As PolyBeam = Nothing
+      Rail.InitialiseGeometry()
+      Rail.Create(arrCOI, RailBeam, Role, RailNo)
+    End If
+  End Sub
+
+#End Region
+
 #Region "Tools"
 
   Public Function GetSpecialPartWeight(sp As SpecialPart) As Double

@@ -42,3 +42,21 @@ Friend Module Host
         Return DirectCast(DatabaseManager.Open(Rule.JointId), Joint)
     End Function
 End Module
+
+Friend Module Made
+    ''' <summary>The objects of kind T the rule handed to its joint, with the role given.</summary>
+    Friend Function Made(Of T As FilerObject)(Rule As IRule, Optional Role As String = Nothing) As List(Of T)
+        Return JointOf(Rule).CreatedObjects.Select(Function(c) c.CreatedObject).OfType(Of T)().Where(Function(o) Role Is Nothing OrElse o.Role = Role).ToList()
+    End Function
+
+    ''' <summary>What the drawing's block of that name holds.</summary>
+    Friend Function BlockContents(Name As String) As List(Of Autodesk.AutoCAD.DatabaseServices.DBObject)
+        Dim table = DirectCast(DocumentManager.GetCurrentDocument().Drawing.AcadDatabase.BlockTableId.GetObject(Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.BlockTable)
+        Dim block = DirectCast(table(Name).GetObject(Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead), Autodesk.AutoCAD.DatabaseServices.BlockTableRecord)
+        Return block.Select(Function(id) id.GetObject(Autodesk.AutoCAD.DatabaseServices.OpenMode.ForRead)).ToList()
+    End Function
+
+    Friend Sub AssertPoints(Expected As Point3d(), Actual As IEnumerable(Of Point3d))
+        Assert.Equal(String.Join(" ", Expected.Select(Function(pt) pt.ToString())), String.Join(" ", Actual.Select(Function(pt) pt.ToString())))
+    End Sub
+End Module

@@ -180,6 +180,7 @@ Namespace Autodesk.AdvanceSteel.ConstructionTypes
     Public Interface IJoint
         ReadOnly Property InputObjects As IEnumerable(Of FilerObject)
         Sub SetInputObjects(Objects As IEnumerable(Of FilerObject), Flags As Integer())
+        Sub SetCreatedObjects(Objects As IEnumerable(Of CreatedObjectInformation))
     End Interface
 
     Public Interface IRuleUIBuilder
@@ -209,6 +210,7 @@ Namespace Autodesk.AdvanceSteel.ConstructionTypes
         Sub Query(UI As IUI)
         Sub Save(Filer As IFiler)
         Sub Load(Filer As IFiler)
+        Sub CreateObjects()
         Sub GetRulePages(Builder As IRuleUIBuilder)
         Function GetTableName() As String
     End Interface
@@ -225,6 +227,12 @@ Namespace Autodesk.AdvanceSteel.ConstructionTypes
         End Property
         Public Sub SetInputObjects(Objects As IEnumerable(Of FilerObject), Flags As Integer()) Implements IJoint.SetInputObjects
             m_Inputs = Objects.ToList()
+        End Sub
+        ''' <summary>What the rule made last; a new list replaces the old.</summary>
+        Public ReadOnly Property CreatedObjects As New List(Of CreatedObjectInformation)
+        Public Sub SetCreatedObjects(Objects As IEnumerable(Of CreatedObjectInformation)) Implements IJoint.SetCreatedObjects
+            CreatedObjects.Clear()
+            CreatedObjects.AddRange(Objects)
         End Sub
     End Class
 
