@@ -1,0 +1,59 @@
+''' <summary>Norvolio_Paneled.CreateObjects on the run of QueryTests.RunWithTurn.</summary>
+Public Class PaneledCreateObjectsTests
+    Private Shared Function Built(Optional Edit As Action(Of Filer) = Nothing) As Norvolio_Paneled
+        Dim rule = Place(Of Norvolio_Paneled)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0))
+        If Edit IsNot Nothing Then rule = Reload(rule, Edit)
+        rule.CreateObjects()
+        Return rule
+    End Function
+
+    <Fact>
+    Public Sub PanelsStopCornerTolShortOfTheCornerAndACornerPanelPassesIt()
+        Dim rule = Built()
+        Dim a = rule.m_objLineSegs(0), b = rule.m_objLineSegs(1)
+        ' CornerTol 250 from the corner (6045,-45): the corner posts.
+        AssertPoints({P(5795, -45, 152)}, a.PostCnrPoints(Norvolio_Enums.mwCnrPostLocation.mw_PanelEnd))
+        AssertPoints({P(6045, 205, 152)}, b.PostCnrPoints(Norvolio_Enums.mwCnrPostLocation.mw_PanelStart))
+        AssertPoints({P(0, -45, 152), P(2897.5, -45, 152), P(5795, -45, 152), P(6045, 205, 152), P(6045, 2102.5, 152), P(6045, 4000, 152)},
+                     Made(Of SpecialPart)(rule, c_Post_Role).Select(Function(sp) sp.CenterPoint))
+
+        ' A hand rail per panel between neighbouring posts, no longer than MaxPanelLength, and
+        ' the corner panel's, bent round the corner between the two corner posts.
+        Dim handRails = Made(Of PolyBeam)(rule, c_HRRail_Role)
+        Assert.Equal(5, handRails.Count)
+        AssertPoints({P(0, -45, 1152), P(2897.5, -45, 1152)}, handRails(0).Polyline.Vertices)
+        Assert.All(handRails.Take(4), Sub(r) Assert.InRange(r.Polyline.GetLength(), 1, 3000))
+        AssertPoints({P(5795, -45, 1152), P(5905, -45, 1152), P(6045, 95, 1152), P(6045, 205, 1152)}, handRails(4).Polyline.Vertices)
+        Assert.Equal(5, Made(Of PolyBeam)(rule, c_MRRail_Role).Count)
+    End Sub
+
+    <Fact>
+    Public Sub ConnectionTypesSetThePanelRailEnds()
+        ' Rail connection 1: at a closed end (type 1) the hand rail runs 300 past the post, bends
+        ' down to the mid rail's height and back, and the mid rail runs its insert length (80)
+        ' into the post; at an open end (type 0) both stop at the post.
+        Dim rule = Built(Sub(f)
+                             f.Items("RailConType") = 1
+                             f.Items("Seg_0_StartConType") = 0
+                         End Sub)
+        Dim first = Made(Of PolyBeam)(rule, c_HRRail_Role)(0).Polyline.Vertices
+        Assert.True(first.First = P(0, -45, 1152))
+        Assert.True(first.Last = P(2937.5, -45, 652))
+        Assert.Contains(first, Function(v) v = P(3197.5, -45, 1012))
+        Dim firstMid = Made(Of PolyBeam)(rule, c_MRRail_Role)(0).Polyline.Vertices
+        AssertPoints({P(0, -45, 652), P(2977.5, -45, 652)}, firstMid)
+    End Sub
+
+    <Fact>
+    Public Sub EditedCornerTolAndPanelLengthTakeEffectAfterLoad()
+        Dim rule = Built(Sub(f)
+                             f.Items("CornerTol") = 500.0
+                             f.Items("Seg_1_MaxPanelLength") = 1000.0
+                         End Sub)
+        AssertPoints({P(5545, -45, 152)}, rule.m_objLineSegs(0).PostCnrPoints(Norvolio_Enums.mwCnrPostLocation.mw_PanelEnd))
+        ' 3545 from the corner post to the end in panels of at most 1000: four panels.
+        Dim b = rule.m_objLineSegs(1)
+        AssertPoints({P(6045, 455, 152), P(6045, 1341.25, 152), P(6045, 2227.5, 152), P(6045, 3113.75, 152), P(6045, 4000, 152)}, QueryTests.PostPoints(b))
+        Assert.True(Made(Of PolyBeam)(rule, c_HRRail_Role).Last.Polyline.Vertices.Last = P(6045, 455, 1152))
+    End Sub
+End Class
