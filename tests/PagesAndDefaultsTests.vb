@@ -42,7 +42,7 @@ Public Class PagesAndDefaultsTests
                                                    Assert.Equal("AS 1111", builtIn.m_sBoltTypeKP)
                                                End Sub)
 
-        Assert.Equal(250, Place(Of Norvolio_Paneled)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0)).m_dCornerTol)
+        Assert.Equal(400, Place(Of Norvolio_Paneled)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0)).m_dCornerTol)
         WithoutTable("RULE_Norvolio_Handrail_P", Sub() Assert.Equal(300, Place(Of Norvolio_Paneled)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0)).m_dCornerTol))
     End Sub
 End Class

@@ -11,19 +11,19 @@ Public Class PaneledCreateObjectsTests
     Public Sub PanelsStopCornerTolShortOfTheCornerAndACornerPanelPassesIt()
         Dim rule = Built()
         Dim a = rule.m_objLineSegs(0), b = rule.m_objLineSegs(1)
-        ' CornerTol 250 from the corner (6045,-45): the corner posts.
-        AssertPoints({P(5795, -45, 152)}, a.PostCnrPoints(Norvolio_Enums.mwCnrPostLocation.mw_PanelEnd))
-        AssertPoints({P(6045, 205, 152)}, b.PostCnrPoints(Norvolio_Enums.mwCnrPostLocation.mw_PanelStart))
-        AssertPoints({P(0, -45, 152), P(2897.5, -45, 152), P(5795, -45, 152), P(6045, 205, 152), P(6045, 2102.5, 152), P(6045, 4000, 152)},
+        ' CornerTol 400 from the corner (6045,-45): the corner posts.
+        AssertPoints({P(5645, -45, 152)}, a.PostCnrPoints(Norvolio_Enums.mwCnrPostLocation.mw_PanelEnd))
+        AssertPoints({P(6045, 355, 152)}, b.PostCnrPoints(Norvolio_Enums.mwCnrPostLocation.mw_PanelStart))
+        AssertPoints({P(0, -45, 152), P(2822.5, -45, 152), P(5645, -45, 152), P(6045, 355, 152), P(6045, 2177.5, 152), P(6045, 4000, 152)},
                      Made(Of SpecialPart)(rule, c_Post_Role).Select(Function(sp) sp.CenterPoint))
 
         ' A hand rail per panel between neighbouring posts, no longer than MaxPanelLength, and
         ' the corner panel's, bent round the corner between the two corner posts.
         Dim handRails = Made(Of PolyBeam)(rule, c_HRRail_Role)
         Assert.Equal(5, handRails.Count)
-        AssertPoints({P(0, -45, 1152), P(2897.5, -45, 1152)}, handRails(0).Polyline.Vertices)
+        AssertPoints({P(0, -45, 1152), P(2822.5, -45, 1152)}, handRails(0).Polyline.Vertices)
         Assert.All(handRails.Take(4), Sub(r) Assert.InRange(r.Polyline.GetLength(), 1, 3000))
-        AssertPoints({P(5795, -45, 1152), P(5905, -45, 1152), P(6045, 95, 1152), P(6045, 205, 1152)}, handRails(4).Polyline.Vertices)
+        AssertPoints({P(5645, -45, 1152), P(5905, -45, 1152), P(6045, 95, 1152), P(6045, 355, 1152)}, handRails(4).Polyline.Vertices)
         Assert.Equal(5, Made(Of PolyBeam)(rule, c_MRRail_Role).Count)
     End Sub
 
@@ -38,10 +38,10 @@ Public Class PaneledCreateObjectsTests
                          End Sub)
         Dim first = Made(Of PolyBeam)(rule, c_HRRail_Role)(0).Polyline.Vertices
         Assert.True(first.First = P(0, -45, 1152))
-        Assert.True(first.Last = P(2937.5, -45, 652))
-        Assert.Contains(first, Function(v) v = P(3197.5, -45, 1012))
+        Assert.True(first.Last = P(2862.5, -45, 652))
+        Assert.Contains(first, Function(v) v = P(3122.5, -45, 1012))
         Dim firstMid = Made(Of PolyBeam)(rule, c_MRRail_Role)(0).Polyline.Vertices
-        AssertPoints({P(0, -45, 652), P(2977.5, -45, 652)}, firstMid)
+        AssertPoints({P(0, -45, 652), P(2902.5, -45, 652)}, firstMid)
     End Sub
 
     <Fact>
