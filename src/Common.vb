@@ -450,10 +450,13 @@ Public Module Common
   ''' <summary>
   ''' Creates and records the segment's kick plate from KPStartPoint to KPEndPoint (a panel's
   ''' from PanelStart to PanelEnd), HRKPProfile high and thick: PostToKPBack from the post axis
-  ''' on the side KPFlip picks, centred at the kick plate offset's height plus KPVertOffset.
-  ''' FixPoints gets where it meets each of PostPoints.
+  ''' on the side KPFlip picks, centred at the kick plate offset's height plus KPVertOffset. It is
+  ''' welded (KPWeld) to each of Posts where it meets its point, else BoltTo bolts it there, with
+  ''' the bracket's bolt rows, to {kick plate, post}.
   ''' </summary>
-  Public Function CreateKickPlate(ByVal Seg As HandRail_linear_SegmentData, ByVal PanelStart As Point3d, ByVal PanelEnd As Point3d, ByVal PostPoints As List(Of Point3d), ByVal Material As String, ByRef arrCOI As List(Of CreatedObjectInformation), ByRef KPNo As Integer, ByRef FixPoints As List(Of Point3d)) As Plate
+  Public Sub CreateKickPlate(ByVal Seg As HandRail_linear_SegmentData, ByVal PanelStart As Point3d, ByVal PanelEnd As Point3d, ByVal Posts As List(Of SpecialPart), ByVal PostPoints As List(Of Point3d), ByVal Material As String,
+                             ByVal WeldType As Integer, ByVal WeldSize As Double, ByRef arrCOI As List(Of CreatedObjectInformation), ByRef KPNo As Integer, ByRef WeldNo As Integer,
+                             ByVal BoltTo As Action(Of Point3d, Vector3d, Vector3d, Integer, Double, List(Of FilerObject)))
     Dim Offset As Double = If(Seg.KPFlip = 1, 1, -1) * CDbl(Seg.PostDataRecord("PostToKPBack"))
     ' VectorPerp points down, so the height goes against it.
     Dim VertOff As Double = -(CDbl(GetDatabaseData("KickPlateOffset").Rows(0)("OffsetToCentre")) + Seg.KPVertOffset)
@@ -465,17 +468,29 @@ Public Module Common
     Dim KickPlate As New Plate(New Plane(KPStart, Seg.VectorSegSide), Corners, KPSize.B1)
     KickPlate.Material = Material
     FinaliseObjects.FinalizeObjectAsCreatedObjectInformaiton(KickPlate, arrCOI, c_KickPlate_Role, KPNo)
-    FixPoints = PostPoints.Select(Function(pt) GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(pt, Seg.VectorSegSide, Offset), Seg.VectorPerp, VertOff)).ToList
-    Return KickPlate
-  End Function
+
+    Dim Bracket As DataRow = KickPlateBracket(Seg)
+    Dim VectorUp As Vector3d = GeometryFunctions.GetVectorInverse(Seg.VectorPerp, True)
+    For i As Integer = 0 To Posts.Count - 1
+      Dim FixPoint As Point3d = GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(PostPoints(i), Seg.VectorSegSide, Offset), Seg.VectorPerp, VertOff)
+      If Seg.KPWeld = 1 Then
+        CreateWeldAt(arrCOI, WeldType, WeldSize, KickPlate, Posts(i), FixPoint, Seg.VectorSegLength, VectorUp, WeldNo)
+      Else
+        BoltTo(FixPoint, Seg.VectorSegLength, VectorUp, Bracket("NYDirection"), Bracket("DYDirection"), New List(Of FilerObject) From {KickPlate, Posts(i)})
+      End If
+    Next
+  End Sub
 
   ''' <summary>
-  ''' Creates and records one rail through the points Rail holds: a single bent PolyBeam for rail
-  ''' connection types 0 and 1, straight rails with welded corner fittings for type 2, where
-  ''' interior corner k is shortened by the bend lengths of CornerSegs(k).
+  ''' Creates and records one rail through the points: the hand rail (HRProfile) on the top level,
+  ''' else a mid rail (MRProfile). Rail connection types 0 and 1 give a single bent PolyBeam, type
+  ''' 2 straight rails with welded corner fittings, interior corner k shortened by the bend
+  ''' lengths of CornerSegs(k).
   ''' </summary>
-  Public Sub CreateRail(ByVal Rail As PolyBeamByCorners, ByVal Role As String, ByVal RailConType As Integer, ByVal CornerSegs As List(Of HandRail_linear_SegmentData), ByVal HandRailType As DataRow, ByVal WeldType As Integer, ByVal WeldSize As Double,
-                        ByRef arrCOI As List(Of CreatedObjectInformation), ByRef RailNo As Integer, ByRef WeldNo As Integer, ByRef FittingNo As Integer)
+  Public Sub CreateRail(ByVal Points As List(Of Point3d), ByVal IsTop As Boolean, ByVal BendRadius As Double, ByVal RailConType As Integer, ByVal CornerSegs As List(Of HandRail_linear_SegmentData), ByVal HandRailType As DataRow,
+                        ByVal WeldType As Integer, ByVal WeldSize As Double, ByRef arrCOI As List(Of CreatedObjectInformation), ByRef RailNo As Integer, ByRef WeldNo As Integer, ByRef FittingNo As Integer)
+    Dim Rail As New PolyBeamByCorners(If(IsTop, HandRailType("HRProfile"), HandRailType("MRProfile"))) With {.AddPoints = Points, .BendRadius = BendRadius, .Material = HandRailType("Material")}
+    Dim Role As String = If(IsTop, c_HRRail_Role, c_MRRail_Role)
     If RailConType = 2 Then
       For Corner As Integer = 0 To Rail.PointCount - 3
         Rail.CornerShorteningAtIndex(CornerSegs(Corner).BendLengthPrevious, CornerSegs(Corner).BendLengthNext)

@@ -598,44 +598,24 @@ Public Class Norvolio_OneRun
         Dim HandRailType As DataRow = GetHandRailType(m_iHandrailType)
         Dim SegHeights As New ArrayList
         Dim PostNo, RailNo, WeldNo, BoltNo, FittingNo, KPNo As Integer
+        ' Kick plates are bolted with the kick plate bolt set.
+        Dim BoltTo As Action(Of Point3d, Vector3d, Vector3d, Integer, Double, List(Of FilerObject)) =
+            Sub(At, XVector, YVector, NY, DY, Objects) CreateBoltAt(arrCOI, At, XVector, YVector, m_sBoltTypeKP, m_sBoltSetKP, m_sBoltGradeKP, m_dBoltDiamKP, m_dBoltHoleTolKP, 1, NY, 0, DY, Objects, m_iKPBoltFix, BoltNo)
 
         For Each Seg As HandRail_linear_SegmentData In m_objLineSegs
             Dim Heights As List(Of Double) = Nothing
             Dim Posts As List(Of SpecialPart) = Common.CreateSegmentPosts(Seg, HandRailType, arrCOI, PostNo, Heights)
             SegHeights.Add(Heights)
             If Common.KickPlateBracket(Seg)("Key") <> 0 Then
-                CreateKickPlate(arrCOI, Seg, Nothing, Nothing, Posts, Enumerable.Range(0, Seg.PostCount).Select(Function(i) Seg(i).PostPoint(0)).ToList, HandRailType("Material"), KPNo, WeldNo, BoltNo)
+                Common.CreateKickPlate(Seg, Nothing, Nothing, Posts, Enumerable.Range(0, Seg.PostCount).Select(Function(i) Seg(i).PostPoint(0)).ToList, HandRailType("Material"), m_iWeld, m_dWeldSize, arrCOI, KPNo, WeldNo, BoltTo)
             End If
         Next
 
-        ' The top level is the hand rail, the levels below it mid rails.
-        Dim TopLevel As Integer = SegHeights(0).Count - 1
-        For Level As Integer = 0 To TopLevel
-            Dim Rail As New PolyBeamByCorners(If(Level = TopLevel, HandRailType("HRProfile"), HandRailType("MRProfile"))) With {
-                .AddPoints = GetRailPoints(Level, SegHeights, m_dRailInsertLength), .BendRadius = m_dStandardBendRadius, .Material = HandRailType("Material")}
-            Common.CreateRail(Rail, If(Level = TopLevel, c_HRRail_Role, c_MRRail_Role), m_iRailConType, m_objLineSegs, HandRailType, m_iWeld, m_dWeldSize, arrCOI, RailNo, WeldNo, FittingNo)
+        For Level As Integer = 0 To SegHeights(0).Count - 1
+            Common.CreateRail(GetRailPoints(Level, SegHeights, m_dRailInsertLength), Level = SegHeights(0).Count - 1, m_dStandardBendRadius, m_iRailConType, m_objLineSegs, HandRailType, m_iWeld, m_dWeldSize, arrCOI, RailNo, WeldNo, FittingNo)
         Next
 
         DirectCast(DatabaseManager.Open(JointId), IJoint).SetCreatedObjects(arrCOI)
-    End Sub
-
-    ''' <summary>
-    ''' The segment's kick plate, welded (KPWeld) or bolted with the kick plate bolts to each post.
-    ''' </summary>
-    Private Sub CreateKickPlate(ByRef arrCOI As List(Of CreatedObjectInformation), ByVal Seg As HandRail_linear_SegmentData, ByVal PanelStart As Point3d, ByVal PanelEnd As Point3d,
-                                ByVal Posts As List(Of SpecialPart), ByVal PostPoints As List(Of Point3d), ByVal Material As String, ByRef KPNo As Integer, ByRef WeldNo As Integer, ByRef BoltNo As Integer)
-        Dim FixPoints As List(Of Point3d) = Nothing
-        Dim KickPlate As Plate = Common.CreateKickPlate(Seg, PanelStart, PanelEnd, PostPoints, Material, arrCOI, KPNo, FixPoints)
-        Dim Bracket As DataRow = Common.KickPlateBracket(Seg)
-        Dim VectorUp As Vector3d = GeometryFunctions.GetVectorInverse(Seg.VectorPerp, True)
-        For i As Integer = 0 To Posts.Count - 1
-            If Seg.KPWeld = 1 Then
-                Common.CreateWeldAt(arrCOI, m_iWeld, m_dWeldSize, KickPlate, Posts(i), FixPoints(i), Seg.VectorSegLength, VectorUp, WeldNo)
-            Else
-                CreateBoltAt(arrCOI, FixPoints(i), Seg.VectorSegLength, VectorUp, m_sBoltTypeKP, m_sBoltSetKP, m_sBoltGradeKP, m_dBoltDiamKP, m_dBoltHoleTolKP,
-                             1, Bracket("NYDirection"), 0, Bracket("DYDirection"), New List(Of FilerObject) From {KickPlate, Posts(i)}, m_iKPBoltFix, BoltNo)
-            End If
-        Next
     End Sub
 #End Region
 #Region "Process"

@@ -1243,6 +1243,9 @@ Public Class Norvolio_Paneled
         Dim arrCOI As New List(Of CreatedObjectInformation)
         Dim HandRailType As DataRow = GetHandRailType(m_iHandrailType)
         Dim PostNo, RailNo, WeldNo, BoltNo, FittingNo, KPNo As Integer
+        ' Kick plates are bolted with the kick plate bolt set.
+        Dim BoltTo As Action(Of Point3d, Vector3d, Vector3d, Integer, Double, List(Of FilerObject)) =
+            Sub(At, XVector, YVector, NY, DY, Objects) CreateBoltAt(arrCOI, At, XVector, YVector, m_sBoltTypeKP, m_sBoltSetKP, m_sBoltGradeKP, m_dBoltDiamKP, m_dBoltHoleTolKP, 1, NY, 0, DY, Objects, m_iKPBoltFix, BoltNo)
 
         For i As Integer = 1 To m_objLineSegs.Count - 1
             m_objLineSegs(i - 1).EndOffset = m_dCornerTol
@@ -1265,11 +1268,11 @@ Public Class Norvolio_Paneled
             For i As Integer = 0 To Seg.PostCount - 2
                 Dim PanelStart As Point3d = Seg(i).PostPoint(0), PanelEnd As Point3d = Seg(i + 1).PostPoint(0)
                 For Level As Integer = 0 To Heights.Count - 1
-                    CreateRail(GetRailPoints(Level, SegHeights, Seg.ConnType_Start, Seg.ConnType_End, 0, 0, PanelStart, PanelEnd, Seg.VectorSegLength, m_dRailInsertLength, PostVector),
-                               Level = Heights.Count - 1, Seg.BendRadius, New List(Of HandRail_linear_SegmentData) From {Seg}, HandRailType, arrCOI, RailNo, WeldNo, FittingNo)
+                    Common.CreateRail(GetRailPoints(Level, SegHeights, Seg.ConnType_Start, Seg.ConnType_End, 0, 0, PanelStart, PanelEnd, Seg.VectorSegLength, m_dRailInsertLength, PostVector),
+                                      Level = Heights.Count - 1, Seg.BendRadius, m_iRailConType, New List(Of HandRail_linear_SegmentData) From {Seg}, HandRailType, m_iWeld, m_dWeldSize, arrCOI, RailNo, WeldNo, FittingNo)
                 Next
                 If Common.KickPlateBracket(Seg)("Key") <> 0 AndAlso i + 1 < Posts.Count Then
-                    CreateKickPlate(arrCOI, Seg, PanelStart, PanelEnd, New List(Of SpecialPart) From {Posts(i), Posts(i + 1)}, New List(Of Point3d) From {PanelStart, PanelEnd}, HandRailType("Material"), KPNo, WeldNo, BoltNo)
+                    Common.CreateKickPlate(Seg, PanelStart, PanelEnd, New List(Of SpecialPart) From {Posts(i), Posts(i + 1)}, New List(Of Point3d) From {PanelStart, PanelEnd}, HandRailType("Material"), m_iWeld, m_dWeldSize, arrCOI, KPNo, WeldNo, BoltTo)
                 End If
             Next
         Next
@@ -1278,40 +1281,12 @@ Public Class Norvolio_Paneled
             Dim Corner As New List(Of HandRail_linear_SegmentData) From {m_objLineSegs(i - 1), m_objLineSegs(i)}
             Dim CornerHeights As New ArrayList From {AllHeights(i - 1), AllHeights(i)}
             For Level As Integer = 0 To CornerHeights(0).Count - 1
-                CreateRail(GetRailPoints(Level, CornerHeights, Corner(0).ConnType_Start, Corner(1).ConnType_End, 0, 0, Corner, m_dRailInsertLength),
-                           Level = CornerHeights(0).Count - 1, Corner(0).BendRadius, Corner, HandRailType, arrCOI, RailNo, WeldNo, FittingNo)
+                Common.CreateRail(GetRailPoints(Level, CornerHeights, Corner(0).ConnType_Start, Corner(1).ConnType_End, 0, 0, Corner, m_dRailInsertLength),
+                                  Level = CornerHeights(0).Count - 1, Corner(0).BendRadius, m_iRailConType, Corner, HandRailType, m_iWeld, m_dWeldSize, arrCOI, RailNo, WeldNo, FittingNo)
             Next
         Next
 
         DirectCast(DatabaseManager.Open(JointId), IJoint).SetCreatedObjects(arrCOI)
-    End Sub
-
-    ''' <summary>
-    ''' One rail through the points: the hand rail on the top level, else a mid rail.
-    ''' </summary>
-    Private Sub CreateRail(ByVal Points As List(Of Point3d), ByVal IsTop As Boolean, ByVal BendRadius As Double, ByVal CornerSegs As List(Of HandRail_linear_SegmentData), ByVal HandRailType As DataRow,
-                           ByRef arrCOI As List(Of CreatedObjectInformation), ByRef RailNo As Integer, ByRef WeldNo As Integer, ByRef FittingNo As Integer)
-        Dim Rail As New PolyBeamByCorners(If(IsTop, HandRailType("HRProfile"), HandRailType("MRProfile"))) With {.AddPoints = Points, .BendRadius = BendRadius, .Material = HandRailType("Material")}
-        Common.CreateRail(Rail, If(IsTop, c_HRRail_Role, c_MRRail_Role), m_iRailConType, CornerSegs, HandRailType, m_iWeld, m_dWeldSize, arrCOI, RailNo, WeldNo, FittingNo)
-    End Sub
-
-    ''' <summary>
-    ''' A panel's kick plate, welded (KPWeld) or bolted with the kick plate bolts to its posts.
-    ''' </summary>
-    Private Sub CreateKickPlate(ByRef arrCOI As List(Of CreatedObjectInformation), ByVal Seg As HandRail_linear_SegmentData, ByVal PanelStart As Point3d, ByVal PanelEnd As Point3d,
-                                ByVal Posts As List(Of SpecialPart), ByVal PostPoints As List(Of Point3d), ByVal Material As String, ByRef KPNo As Integer, ByRef WeldNo As Integer, ByRef BoltNo As Integer)
-        Dim FixPoints As List(Of Point3d) = Nothing
-        Dim KickPlate As Plate = Common.CreateKickPlate(Seg, PanelStart, PanelEnd, PostPoints, Material, arrCOI, KPNo, FixPoints)
-        Dim Bracket As DataRow = Common.KickPlateBracket(Seg)
-        Dim VectorUp As Vector3d = GeometryFunctions.GetVectorInverse(Seg.VectorPerp, True)
-        For i As Integer = 0 To Posts.Count - 1
-            If Seg.KPWeld = 1 Then
-                Common.CreateWeldAt(arrCOI, m_iWeld, m_dWeldSize, KickPlate, Posts(i), FixPoints(i), Seg.VectorSegLength, VectorUp, WeldNo)
-            Else
-                CreateBoltAt(arrCOI, FixPoints(i), Seg.VectorSegLength, VectorUp, m_sBoltTypeKP, m_sBoltSetKP, m_sBoltGradeKP, m_dBoltDiamKP, m_dBoltHoleTolKP,
-                             1, Bracket("NYDirection"), 0, Bracket("DYDirection"), New List(Of FilerObject) From {KickPlate, Posts(i)}, m_iKPBoltFix, BoltNo)
-            End If
-        Next
     End Sub
 
     Public Function GetTableName() As String Implements IRule.GetTableName

@@ -38,6 +38,29 @@ Friend Module Host
         Return fresh
     End Function
 
+    ''' <summary>Two aligned beams along X, then one along Y (310UB: gauge 90, top of steel 152).</summary>
+    Friend Function RunWithTurn() As List(Of FilerObject)
+        Return Beams(P(0, 0, 0), P(3000, 0, 0), P(3000, 0, 0), P(6000, 0, 0), P(6000, 0, 0), P(6000, 4000, 0))
+    End Function
+
+    ''' <summary>The rule placed on RunWithTurn from its start to its end.</summary>
+    Friend Function Placed(Of T As {IRule, New})() As T
+        Return Place(Of T)(RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0))
+    End Function
+
+    ''' <summary>The rule Placed, its saved values edited and loaded when Edit is given, and
+    ''' built.</summary>
+    Friend Function Built(Of T As {IRule, New})(Optional Edit As Action(Of Filer) = Nothing) As T
+        Dim rule = Placed(Of T)()
+        If Edit IsNot Nothing Then rule = Reload(rule, Edit)
+        rule.CreateObjects()
+        Return rule
+    End Function
+
+    Friend Function PostPoints(Seg As HandRail_linear_SegmentData) As List(Of Point3d)
+        Return Enumerable.Range(0, Seg.PostCount).Select(Function(i) Seg(i).PostPoint(0)).ToList()
+    End Function
+
     Friend Function JointOf(Rule As IRule) As Joint
         Return DirectCast(DatabaseManager.Open(Rule.JointId), Joint)
     End Function

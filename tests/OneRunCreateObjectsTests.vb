@@ -1,19 +1,12 @@
 Imports Autodesk.AutoCAD.DatabaseServices
 
-''' <summary>Norvolio_OneRun.CreateObjects on the run of QueryTests.RunWithTurn.</summary>
+''' <summary>Norvolio_OneRun.CreateObjects on the run of Host.RunWithTurn.</summary>
 Public Class OneRunCreateObjectsTests
-    Private Shared Function Built(Optional Edit As Action(Of Filer) = Nothing) As Norvolio_OneRun
-        Dim rule = Place(Of Norvolio_OneRun)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0))
-        If Edit IsNot Nothing Then rule = Reload(rule, Edit)
-        rule.CreateObjects()
-        Return rule
-    End Function
-
     <Fact>
     Public Sub PostsAndOneHandRailAndOneMidRailThroughTheCorner()
-        Dim rule = Built()
+        Dim rule = Built(Of Norvolio_OneRun)()
         Dim posts = Made(Of SpecialPart)(rule, c_Post_Role)
-        AssertPoints(rule.m_objLineSegs.SelectMany(Function(s) QueryTests.PostPoints(s)).ToArray(), posts.Select(Function(sp) sp.CenterPoint))
+        AssertPoints(rule.m_objLineSegs.SelectMany(Function(s) PostPoints(s)).ToArray(), posts.Select(Function(sp) sp.CenterPoint))
         Assert.All(posts, Sub(sp) Assert.Equal("Post_Top", sp.BlockName))
 
         ' Balls at 500 and 1000 above the top of steel (152): the mid rail starts its insert
@@ -27,7 +20,7 @@ Public Class OneRunCreateObjectsTests
 
     <Fact>
     Public Sub RailConnectionTwoGivesStraightRailsWithWeldedCornerFittings()
-        Dim rule = Built(Sub(f) f.Items("RailConType") = 2)
+        Dim rule = Built(Of Norvolio_OneRun)(Sub(f) f.Items("RailConType") = 2)
         Assert.Empty(Made(Of PolyBeam)(rule))
         Dim rails = Made(Of StraightBeam)(rule, c_HRRail_Role)
         Assert.Equal(2, rails.Count)
@@ -48,7 +41,7 @@ Public Class OneRunCreateObjectsTests
 
     <Fact>
     Public Sub KickPlateIsBoltedToEachPostOfItsSegment()
-        Dim rule = Built(Sub(f) f.Items("Seg_0_HRKPType") = 1)
+        Dim rule = Built(Of Norvolio_OneRun)(Sub(f) f.Items("Seg_0_HRKPType") = 1)
         Dim kickPlate = Assert.Single(Made(Of Plate)(rule, c_KickPlate_Role))
         ' 100 high from the top of steel, 6 thick, 60 from the post axis, along the first segment.
         AssertPoints({P(0, 15, 252), P(6045, 15, 252), P(6045, 15, 152), P(0, 15, 152)}, kickPlate.Corners)
@@ -72,7 +65,7 @@ Public Class OneRunCreateObjectsTests
 
     <Fact>
     Public Sub KickPlateIsWeldedWhenKPWeldIsSet()
-        Dim rule = Built(Sub(f)
+        Dim rule = Built(Of Norvolio_OneRun)(Sub(f)
                              f.Items("Seg_1_HRKPType") = 1
                              f.Items("Seg_1_KPWeld") = 1
                              f.Items("Seg_1_KPFlip") = 1

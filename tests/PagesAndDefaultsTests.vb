@@ -4,8 +4,8 @@ Imports Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess
 Public Class PagesAndDefaultsTests
     <Fact>
     Public Sub EveryPageKeyIsASavedValueAndEverySelectorTableExists()
-        For Each rule As IRule In New IRule() {Place(Of Norvolio_OneRun)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0)),
-                                                Place(Of Norvolio_Paneled)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0))}
+        For Each rule As IRule In New IRule() {Placed(Of Norvolio_OneRun)(),
+                                                Placed(Of Norvolio_Paneled)()}
             Dim saved As New Filer
             rule.Save(saved)
             Dim pages As New RuleUIBuilder
@@ -30,19 +30,19 @@ Public Class PagesAndDefaultsTests
 
     <Fact>
     Public Sub DefaultsComeFromTheDefaultRowElseTheBuiltInValues()
-        Dim oneRun = Place(Of Norvolio_OneRun)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0))
+        Dim oneRun = Placed(Of Norvolio_OneRun)()
         Assert.Equal(1800, oneRun.m_dMaxSpacing)
         Assert.Equal(150, oneRun.m_dOffsetStart)
         Assert.Equal(16, oneRun.m_dBoltDiam)
         WithoutTable("RULE_Norvolio_Handrail", Sub()
-                                                   Dim builtIn = Place(Of Norvolio_OneRun)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0))
+                                                   Dim builtIn = Placed(Of Norvolio_OneRun)()
                                                    Assert.Equal(2000, builtIn.m_dMaxSpacing)
                                                    Assert.Equal(300, builtIn.m_dOffsetStart)
                                                    Assert.Equal(20, builtIn.m_dBoltDiam)
                                                    Assert.Equal("AS 1111", builtIn.m_sBoltTypeKP)
                                                End Sub)
 
-        Assert.Equal(400, Place(Of Norvolio_Paneled)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0)).m_dCornerTol)
-        WithoutTable("RULE_Norvolio_Handrail_P", Sub() Assert.Equal(300, Place(Of Norvolio_Paneled)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0)).m_dCornerTol))
+        Assert.Equal(400, Placed(Of Norvolio_Paneled)().m_dCornerTol)
+        WithoutTable("RULE_Norvolio_Handrail_P", Sub() Assert.Equal(300, Placed(Of Norvolio_Paneled)().m_dCornerTol))
     End Sub
 End Class

@@ -1,15 +1,8 @@
-''' <summary>Norvolio_Paneled.CreateObjects on the run of QueryTests.RunWithTurn.</summary>
+''' <summary>Norvolio_Paneled.CreateObjects on the run of Host.RunWithTurn.</summary>
 Public Class PaneledCreateObjectsTests
-    Private Shared Function Built(Optional Edit As Action(Of Filer) = Nothing) As Norvolio_Paneled
-        Dim rule = Place(Of Norvolio_Paneled)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0))
-        If Edit IsNot Nothing Then rule = Reload(rule, Edit)
-        rule.CreateObjects()
-        Return rule
-    End Function
-
     <Fact>
     Public Sub PanelsStopCornerTolShortOfTheCornerAndACornerPanelPassesIt()
-        Dim rule = Built()
+        Dim rule = Built(Of Norvolio_Paneled)()
         Dim a = rule.m_objLineSegs(0), b = rule.m_objLineSegs(1)
         ' CornerTol 400 from the corner (6045,-45): the corner posts.
         AssertPoints({P(5645, -45, 152)}, a.PostCnrPoints(Norvolio_Enums.mwCnrPostLocation.mw_PanelEnd))
@@ -32,7 +25,7 @@ Public Class PaneledCreateObjectsTests
         ' Rail connection 1: at a closed end (type 1) the hand rail runs 300 past the post, bends
         ' down to the mid rail's height and back, and the mid rail runs its insert length (80)
         ' into the post; at an open end (type 0) both stop at the post.
-        Dim rule = Built(Sub(f)
+        Dim rule = Built(Of Norvolio_Paneled)(Sub(f)
                              f.Items("RailConType") = 1
                              f.Items("Seg_0_StartConType") = 0
                          End Sub)
@@ -46,14 +39,14 @@ Public Class PaneledCreateObjectsTests
 
     <Fact>
     Public Sub EditedCornerTolAndPanelLengthTakeEffectAfterLoad()
-        Dim rule = Built(Sub(f)
+        Dim rule = Built(Of Norvolio_Paneled)(Sub(f)
                              f.Items("CornerTol") = 500.0
                              f.Items("Seg_1_MaxPanelLength") = 1000.0
                          End Sub)
         AssertPoints({P(5545, -45, 152)}, rule.m_objLineSegs(0).PostCnrPoints(Norvolio_Enums.mwCnrPostLocation.mw_PanelEnd))
         ' 3545 from the corner post to the end in panels of at most 1000: four panels.
         Dim b = rule.m_objLineSegs(1)
-        AssertPoints({P(6045, 455, 152), P(6045, 1341.25, 152), P(6045, 2227.5, 152), P(6045, 3113.75, 152), P(6045, 4000, 152)}, QueryTests.PostPoints(b))
+        AssertPoints({P(6045, 455, 152), P(6045, 1341.25, 152), P(6045, 2227.5, 152), P(6045, 3113.75, 152), P(6045, 4000, 152)}, PostPoints(b))
         Assert.True(Made(Of PolyBeam)(rule, c_HRRail_Role).Last.Polyline.Vertices.Last = P(6045, 455, 1152))
     End Sub
 End Class

@@ -2,15 +2,6 @@ Imports Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess
 
 ''' <summary>Query as the host runs it: beams picked, a start and an end point.</summary>
 Public Class QueryTests
-    ''' <summary>Two aligned beams along X, then one along Y (310UB: gauge 90, top of steel 152).</summary>
-    Friend Shared Function RunWithTurn() As List(Of FilerObject)
-        Return Beams(P(0, 0, 0), P(3000, 0, 0), P(3000, 0, 0), P(6000, 0, 0), P(6000, 0, 0), P(6000, 4000, 0))
-    End Function
-
-    Friend Shared Function PostPoints(Seg As HandRail_linear_SegmentData) As List(Of Point3d)
-        Return Enumerable.Range(0, Seg.PostCount).Select(Function(i) Seg(i).PostPoint(0)).ToList()
-    End Function
-
     <Fact>
     Public Sub OneRunSplitsAtTheTurnMeetsAtTheCornerAndSpacesPosts()
         Dim sel = RunWithTurn()
@@ -46,7 +37,7 @@ Public Class QueryTests
 
     <Fact>
     Public Sub PaneledLaysPanelsNoLongerThanMaxPanelLength()
-        Dim rule = Place(Of Norvolio_Paneled)(RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0))
+        Dim rule = Placed(Of Norvolio_Paneled)()
         Assert.Equal(2, rule.m_objLineSegs.Count)
         ' 6045 long with panels of at most 3000: three panels, a post at each end.
         Dim pa = PostPoints(rule.m_objLineSegs(0))

@@ -1,12 +1,12 @@
 ''' <summary>Save, then Load on a fresh instance with the same joint, as after a property edit.</summary>
 Public Class SaveLoadTests
     Private Shared Function Layout(Segs As List(Of HandRail_linear_SegmentData)) As String
-        Return String.Join(" | ", Segs.Select(Function(s) $"{s.StartPoint_Seg}->{s.EndPoint_Seg} {s.StartOffset}/{s.EndOffset}: " & String.Join(" ", QueryTests.PostPoints(s))))
+        Return String.Join(" | ", Segs.Select(Function(s) $"{s.StartPoint_Seg}->{s.EndPoint_Seg} {s.StartOffset}/{s.EndOffset}: " & String.Join(" ", PostPoints(s))))
     End Function
 
     <Fact>
     Public Sub OneRunReloadsTheSameLayoutAndTakesEditedValues()
-        Dim rule = Place(Of Norvolio_OneRun)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0))
+        Dim rule = Placed(Of Norvolio_OneRun)()
         Assert.Equal(Layout(rule.m_objLineSegs), Layout(Reload(rule).m_objLineSegs))
 
         ' A closer spacing gives more posts on that segment only.
@@ -16,7 +16,7 @@ Public Class SaveLoadTests
 
         ' Side posts sit on the web planes: half the post (21.2) off the section's side (82.5).
         Dim side = Reload(rule, Sub(f) f.Items("Seg_0_HRPostType") = 1)
-        Assert.All(QueryTests.PostPoints(side.m_objLineSegs(0)), Sub(pt) Assert.Equal(-103.7, pt.y, 6))
+        Assert.All(PostPoints(side.m_objLineSegs(0)), Sub(pt) Assert.Equal(-103.7, pt.y, 6))
 
         ' Handrail type 1 has a standard radius of 200, above the saved 150.
         Assert.Equal(150, rule.m_dStandardBendRadius)
@@ -25,7 +25,7 @@ Public Class SaveLoadTests
 
     <Fact>
     Public Sub OneRunReadsOlderVersionsWithTheirFallbacks()
-        Dim rule = Place(Of Norvolio_OneRun)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0))
+        Dim rule = Placed(Of Norvolio_OneRun)()
         rule.m_objLineSegs(0).PostsPerpendicular = 1
         Dim old = Reload(rule, Sub(f)
                                    f.Version = 1
@@ -48,7 +48,7 @@ Public Class SaveLoadTests
 
     <Fact>
     Public Sub PaneledReloadsTheSameLayoutTakesEditsAndReadsVersionOne()
-        Dim rule = Place(Of Norvolio_Paneled)(QueryTests.RunWithTurn(), P(0, 0, 0), P(6000, 4000, 0))
+        Dim rule = Placed(Of Norvolio_Paneled)()
         rule.m_objLineSegs(1).PostsPerpendicular = 1
         Assert.Equal(Layout(rule.m_objLineSegs), Layout(Reload(rule).m_objLineSegs))
         Assert.Equal(1, Reload(rule).m_objLineSegs(1).PostsPerpendicular)

@@ -16,11 +16,12 @@ Namespace Autodesk.AdvanceSteel.DotNetRoots.Units
 End Namespace
 
 Namespace Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess
-    ''' <summary>Reads tab-separated tables: first line the column names; a column is Int32 when all
-    ''' its values are whole numbers, Double when all are numbers, else String.</summary>
+    ''' <summary>Reads tab-separated tables: lines starting with # are comments, the first other
+    ''' line the column names; a column is Int32 when all its values are whole numbers, Double when
+    ''' all are numbers, else String.</summary>
     Friend Module TextTables
         Friend Function Read(FilePath As String, TableName As String) As DataTable
-            Dim lines As String() = File.ReadAllLines(FilePath).Where(Function(l) l.Trim() <> "").ToArray
+            Dim lines As String() = File.ReadAllLines(FilePath).Where(Function(l) l.Trim() <> "" AndAlso Not l.StartsWith("#")).ToArray
             Dim names As String() = lines(0).Split(ControlChars.Tab)
             Dim rows As List(Of String()) = lines.Skip(1).Select(Function(l) l.Split(ControlChars.Tab)).ToList
             Dim dt As New DataTable(TableName)
@@ -83,8 +84,7 @@ Namespace Autodesk.AdvanceSteel.DotNetRoots.DatabaseAccess
     Public Class AstorSettings
         Public Shared ReadOnly Property Instance As New AstorSettings
         Private ReadOnly m_Values As Dictionary(Of String, String) =
-            File.ReadAllLines(Path.Combine(AppContext.BaseDirectory, "HostData", "Settings.txt")).Skip(1).Where(Function(l) l.Contains(ControlChars.Tab)).
-                ToDictionary(Function(l) l.Split(ControlChars.Tab)(0), Function(l) l.Split(ControlChars.Tab)(1))
+            TextTables.Read(Path.Combine(AppContext.BaseDirectory, "HostData", "Settings.txt"), "Settings").AsEnumerable().ToDictionary(Function(r) CStr(r("Name")), Function(r) CStr(r("Value")))
         Public Function GetDefaultString(Name As String) As String
             Return m_Values(Name)
         End Function
