@@ -52,9 +52,6 @@ Namespace Autodesk.AdvanceSteel.Geometry
         Public Shared Operator +(p As Point3d, v As Vector3d) As Point3d
             Return New Point3d(p.x + v.x, p.y + v.y, p.z + v.z)
         End Operator
-        Public Shared Operator -(p As Point3d, v As Vector3d) As Point3d
-            Return New Point3d(p.x - v.x, p.y - v.y, p.z - v.z)
-        End Operator
         Public Shared Operator =(a As Point3d, b As Point3d) As Boolean
             If a Is Nothing OrElse b Is Nothing Then Return a Is b
             Return a.IsEqualTo(b)
@@ -182,10 +179,6 @@ Namespace Autodesk.AdvanceSteel.Geometry
             Origin = New Point3d(m_Origin)
             XAxis = New Vector3d(m_X) : YAxis = New Vector3d(m_Y) : ZAxis = New Vector3d(m_Z)
         End Sub
-        ''' <summary>Maps a point given in this system to world coordinates.</summary>
-        Public Function Transform(p As Point3d) As Point3d
-            Return m_Origin + m_X * p.x + m_Y * p.y + m_Z * p.z
-        End Function
     End Class
 
     Public Class Matrix2d
