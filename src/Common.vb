@@ -416,12 +416,15 @@ Public Module Common
   ''' </summary>
   Public Function CreateSegmentPosts(ByVal Seg As HandRail_linear_SegmentData, ByVal HandRailType As DataRow, ByRef arrCOI As List(Of CreatedObjectInformation), ByRef PostNo As Integer, ByRef Heights As List(Of Double)) As List(Of SpecialPart)
     Dim Posts As New List(Of SpecialPart)
+    Dim AngleBase As DataTable = GetDatabaseData("AngleBase")
+    Dim Bracket As DataRow = KickPlateBracket(Seg)
+    Dim KPOffset As DataRow = GetDatabaseData("KickPlateOffset").Rows(0)
     For i As Integer = 0 To Math.Max(Seg.PostCount, 1) - 1
       Dim Post As New CreatePostAtStraightBeam(Seg.GetSupportBeam.GetObjectId(), Seg.ManualGauge)
       Post.Material = HandRailType("Material")
       Post.BallDiameter = HandRailType("BallDiameter")
       Post.RailDiameters(RailDiameter(HandRailType("HRProfile")), RailDiameter(HandRailType("MRProfile")))
-      Heights = Post.PostData(Seg.PostDataRecord, HandRailType("PostProfile"), GetDatabaseData("AngleBase"), KickPlateBracket(Seg), GetDatabaseData("KickPlateOffset").Rows(0))
+      Heights = Post.PostData(Seg.PostDataRecord, HandRailType("PostProfile"), AngleBase, Bracket, KPOffset)
       If i < Seg.PostCount Then
         If Seg.PostsPerpendicular = 1 Then Post.SetPostPerpToBeam(Seg.VectorPerp)
         Dim SP As SpecialPart = Nothing
