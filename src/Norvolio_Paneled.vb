@@ -1265,13 +1265,14 @@ Public Class Norvolio_Paneled
             AllHeights.Add(Heights)
             Dim SegHeights As New ArrayList From {Heights}
             Dim PostVector As Vector3d = If(Seg.PostsPerpendicular = 1, GeometryFunctions.GetVectorInverse(Seg.VectorPerp, True), Vector3d.kZAxis)
+            Dim HasKickPlate As Boolean = Common.KickPlateBracket(Seg)("Key") <> 0
             For i As Integer = 0 To Seg.PostCount - 2
                 Dim PanelStart As Point3d = Seg(i).PostPoint(0), PanelEnd As Point3d = Seg(i + 1).PostPoint(0)
                 For Level As Integer = 0 To Heights.Count - 1
                     Common.CreateRail(GetRailPoints(Level, SegHeights, Seg.ConnType_Start, Seg.ConnType_End, 0, 0, PanelStart, PanelEnd, Seg.VectorSegLength, m_dRailInsertLength, PostVector),
                                       Level = Heights.Count - 1, Seg.BendRadius, m_iRailConType, New List(Of HandRail_linear_SegmentData) From {Seg}, HandRailType, m_iWeld, m_dWeldSize, arrCOI, RailNo, WeldNo, FittingNo)
                 Next
-                If Common.KickPlateBracket(Seg)("Key") <> 0 AndAlso i + 1 < Posts.Count Then
+                If HasKickPlate AndAlso i + 1 < Posts.Count Then
                     Common.CreateKickPlate(Seg, PanelStart, PanelEnd, New List(Of SpecialPart) From {Posts(i), Posts(i + 1)}, New List(Of Point3d) From {PanelStart, PanelEnd}, HandRailType("Material"), m_iWeld, m_dWeldSize, arrCOI, KPNo, WeldNo, BoltTo)
                 End If
             Next
