@@ -242,9 +242,10 @@ Public Class CreatePostAtStraightBeam
 				If posrw.Item("AngleMin") <= sAngle And posrw.Item("AngleMax") > sAngle Then
 					Dim s As String = posrw.Item("PostKeys").ToString
 					' The trailing comma means every key in PostKeys, the last one included, must
-					' be followed by a comma to be matched.
-					Dim key As String = m_drPostDataRw.Item("Key") & ","
-					If s.Contains(key) Then
+					' be followed by a comma to be matched; the leading one keeps key 1 from
+					' matching 11.
+					Dim key As String = "," & m_drPostDataRw.Item("Key") & ","
+					If ("," & s).Contains(key) Then
 						SelectedPosts.Add(posrw)
 					End If
 				End If

@@ -261,13 +261,18 @@ Public Class CreatePostBase
         Dim SaveDB As CADLink.Database.Database = MyDoc.CurrentCADDatabase
         ' The Advance Steel objects written in CreatePostElements go into whichever database is
         ' current, so the new database is swapped in first. It is swapped back just before
-        ' returning.
+        ' returning, or when creating the elements fails.
         MyDoc.CurrentCADDatabase = MyDB
 
-        Using MyDocAcc = New DocumentAccess(MyDoc, False)
-            CreatePostElements(lstBlkObjectIDs, dAngle, dXPos)
-            MyDocAcc.Commit()
-        End Using
+        Try
+            Using MyDocAcc = New DocumentAccess(MyDoc, False)
+                CreatePostElements(lstBlkObjectIDs, dAngle, dXPos)
+                MyDocAcc.Commit()
+            End Using
+        Catch
+            MyDoc.CurrentCADDatabase = SaveDB
+            Throw
+        End Try
 
         ' ----------------- Then create a block from entity and save back
 
@@ -394,8 +399,9 @@ Public Class CreatePostBase
                     sbPostPartial.SinglePartUsedForBOM = False
                     sbPostPartial.WriteToDb()
                     ' The notch radius is half the rail diameter plus 4, which leaves 2 of
-                    ' clearance per side. For example, a rail of 42.4 gives 23.2.
-                    Dim EndNotch As BeamMultiContourNotch = New BeamMultiContourNotch(sbPostPartial, Beam.eEnd.kEnd, m_lstSpherePoints(i), vTempVector, Vector3d.kYAxis, If(i > 0, (m_dHRDia + 4) / 2, (m_dMRDia + 4) / 2))
+                    ' clearance per side. For example, a rail of 42.4 gives 23.2. The last sphere
+                    ' takes the top rail.
+                    Dim EndNotch As BeamMultiContourNotch = New BeamMultiContourNotch(sbPostPartial, Beam.eEnd.kEnd, m_lstSpherePoints(i), vTempVector, Vector3d.kYAxis, If(i = m_lstSpherePoints.Count - 1, (m_dHRDia + 4) / 2, (m_dMRDia + 4) / 2))
                     EndNotch.ReprMode = 0
                     sbPostPartial.AddFeature(EndNotch)
                     sbPostPartial.ReprMode = 1
