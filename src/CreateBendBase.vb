@@ -141,23 +141,26 @@ Public Class CreateBendBase
     OpenDatabase = doc.registerDatabase(pDatabase)
     DocumentManager.UnlockCurrentDocument()
 
-    ' The original database is kept here so it can be restored once the elements are committed.
+    ' The original database is kept here so it can be restored once the elements are committed,
+    ' or when creating them fails.
     Dim currentCADDatabase = doc.CurrentCADDatabase
 
     ''Switch the current database so we save the new elements into the new DB instead
     doc.CurrentCADDatabase = pDatabase
     '  Create drawing elements
     '
-    Using docAccess As New DocumentAccess(doc, False)
-      CreateBendElements()
+    Try
+      Using docAccess As New DocumentAccess(doc, False)
+        CreateBendElements()
 
-      ' The commit happens inside the Using block and before the original database is restored.
-      docAccess.Commit()
+        ' The commit happens inside the Using block and before the original database is restored.
+        docAccess.Commit()
 
-    End Using
-
-    ''Switch back to the original database
-    doc.CurrentCADDatabase = currentCADDatabase
+      End Using
+    Finally
+      ''Switch back to the original database
+      doc.CurrentCADDatabase = currentCADDatabase
+    End Try
 
     Return OpenDatabase
   End Function

@@ -245,6 +245,10 @@ Public Module DebugUtilities
                         oSphere.BooleanOperation(BooleanOperationType.BoolSubtract, oFrustum)
                         oSphere.BooleanOperation(BooleanOperationType.BoolSubtract, oBox)
                         If TopSphere = False Then oSphere.BooleanOperation(BooleanOperationType.BoolSubtract, oBase)
+                        ' The cutting solids were appended only to act as Boolean operands.
+                        oFrustum.Erase()
+                        oBox.Erase()
+                        If TopSphere = False Then oBase.Erase()
 
                         ' Set the color
                         oSphere.Color = Color.FromColorIndex(ColorMethod.ByColor, 50)
@@ -273,7 +277,7 @@ Public Module DebugUtilities
                     oBox.Dispose()
                 End If
 
-                If TopSphere = False Then
+                If TopSphere = False AndAlso Nothing IsNot oBase Then
                     oBase.Close()
                     oBase.Dispose()
                 End If
@@ -401,8 +405,9 @@ Public Module DebugUtilities
     End Function
 
     ''' <summary>
-    ''' Moves the listed entities into a new block definition named BlockName. Returns ObjectId.Null
-    ''' if the name cannot be added, for example when it already exists.
+    ''' Moves the listed entities into a new block definition named BlockName, with its base point
+    ''' at Point. Returns ObjectId.Null if the name cannot be added, for example when it already
+    ''' exists, or the entities cannot be moved.
     ''' </summary>
     Public Function CreateBlock(ByVal BlockName As String, ByVal Point As Point3d, ByVal ListObjectID As List(Of ObjectId)) As ObjectId
         Dim acDoc As Document = Acadapp.DocumentManager.MdiActiveDocument
@@ -418,6 +423,7 @@ Public Module DebugUtilities
             Try
                 ' Add the new block to the block table
                 blkRec.Name = BlockName
+                blkRec.Origin = Point
                 ' Uniform scaling means inserts of this block can only be scaled equally on all
                 ' axes.
                 blkRec.Units = UnitsValue.Millimeters
@@ -448,6 +454,9 @@ Public Module DebugUtilities
 
                 ed.WriteMessage(vbLf + "Created block named ""{0}"" containing {1} entities.", BlockName, blkCount)
             Catch ex As System.Exception
+                ' A block whose entities could not be moved is not left behind or returned.
+                If NewBlockId <> ObjectId.Null Then blkRec.Erase()
+                NewBlockId = ObjectId.Null
             Finally
                 If Nothing IsNot blkRec Then
                     blkRec.Close()

@@ -71,6 +71,8 @@ Public Class IntersectionRay
         Dim li As New Geometry.Line3d
         li.Set(pt1, pt2)
         bHasIntersect = m_IntersectionObject.GetModeler(m_eResolution).IntersectWith(li, m_HitPoints)
+        ' Each ray keeps only its own hits.
+        m_LstPoints.Clear()
         If bHasIntersect = True Then
             For Each timePoint In m_HitPoints
                 ' Distance is measured from pt1, the segment start, so sorting by it follows the
@@ -89,8 +91,8 @@ Public Class IntersectionRay
 
     Default Public ReadOnly Property GetHitPoint(PointIndex As Integer) As Geometry.Point3d
         Get
-            ' An index past the end returns Nothing instead of throwing.
-            If m_HitPoints.Count <= PointIndex Then
+            ' An index before the first hit or past the last returns Nothing instead of throwing.
+            If PointIndex < 0 OrElse m_HitPoints.Count <= PointIndex Then
                 Return Nothing
             Else
                 Return m_HitPoints(PointIndex)

@@ -227,6 +227,7 @@ Public Module FinaliseObjects
                 .Attributes = {CType(1, eObjectsAttribute), CType(2, eObjectsAttribute)}
             }
             arrCOI.Add(FinalCOI)
+            RoleIndex += 1
 
             RetVal = True
         End If

@@ -298,6 +298,7 @@ Namespace Autodesk.AutoCAD.DatabaseServices
         Implements IEnumerable(Of ObjectId)
         Public Const ModelSpace As String = "*Model_Space"
         Public Property Name As String
+        Public Property Origin As Point3d
         Public Property Units As UnitsValue
         Public Property BlockScaling As BlockScaling
         Private ReadOnly m_Entities As New List(Of ObjectId)
