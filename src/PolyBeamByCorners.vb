@@ -123,8 +123,9 @@ Public Class PolyBeamByCorners
                 lstExtendedLines.Add(lnSeg)
 
                 Select Case i
-                    Case 0  'first point
+                    Case 0  'first point, and the end point of a two-point path
                         Me.m_lstOffsetCornerPoints.Item(i) = (GeometryFunctions.GetPointInDirection(Me.m_lstOffsetCornerPoints.Item(i), vctParallel, Me.m_dOffSet))
+                        If i = Me.m_lstOffsetCornerPoints.Count - 2 Then Me.m_lstOffsetCornerPoints.Item(i + 1) = (GeometryFunctions.GetPointInDirection(Me.m_lstOffsetCornerPoints.Item(i + 1), vctParallel, Me.m_dOffSet))
                     Case Me.m_lstOffsetCornerPoints.Count - 2   'end point
                         Dim lstCommonPoints() As Point3d = Nothing
                         ' The corner moves to where the two offset lines cross; parallel or
@@ -421,14 +422,14 @@ Public Class PolyBeamByCorners
 
                     CreatedFitting = NorvolioSTDComponents.CreateRBAtPoint(vctPtBruce, Me.m_sProfileName, MatrixZ, MatrixY, vctWebNormal, dSeg1, dSeg2, dSeg3, dSeg4, Me.m_dBendRadius, Norvolio_Enums.mwBendType.mwBendCorner, sAddLegName, Me.m_sMaterial)
 
-                    ' The fitting is added to CreatedElements only when recording succeeds,
-                    ' but it joins the weld list either way, welded at the end point of the
-                    ' part before it.
-                    If FinaliseObjects.FinalizeObjectAsCreatedObjectInformation(CreatedFitting, arrCOI, "HR_Fitting", FittingCounter) Then CreatedElements.Add(CreatedFitting)
+                    ' The fitting is added to CreatedElements, and welded, only when recording
+                    ' succeeds. Like each straight it is welded at its own end, where the
+                    ' straight after it starts.
+                    temp1.AddedToDB = FinaliseObjects.FinalizeObjectAsCreatedObjectInformation(CreatedFitting, arrCOI, "HR_Fitting", FittingCounter)
+                    If temp1.AddedToDB Then CreatedElements.Add(CreatedFitting)
 
-                    temp1.AddedToDB = True
                     temp1.CreatedObj = CreatedFitting
-                    temp1.WeldPoint = lstCreatedRailPart.Last.WeldPoint
+                    temp1.WeldPoint = Me.m_arrMyPoints(i)
                     lstCreatedRailPart.Add(temp1)
                 End If
             End If
@@ -440,9 +441,7 @@ Public Class PolyBeamByCorners
 
         Dim FirstCreatedObect As CreatedRailSubPart = q.FirstOrDefault
         If IsNothing(FirstCreatedObect) = False Then
-            ' Parts are looked up in lstCreatedRailPart by their position in CreatedElements,
-            ' so the two lists must line up one to one.
-            For i1 As Integer = 0 To CreatedElements.Count - 1
+            For i1 As Integer = 0 To lstCreatedRailPart.Count - 1
                 Dim TempCrSubPart As CreatedRailSubPart = lstCreatedRailPart.Item(i1)
                 If TempCrSubPart.AddedToDB Then
                     Common.CreateWeldAt(arrCOI, WeldType, WeldSize, TempCrSubPart.CreatedObj, FirstCreatedObect.CreatedObj, TempCrSubPart.WeldPoint, Vector3d.kXAxis, Vector3d.kYAxis, WeldNo)

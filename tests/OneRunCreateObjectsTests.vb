@@ -35,7 +35,8 @@ Public Class OneRunCreateObjectsTests
         Assert.IsType(Of PolyBeam)(Assert.Single(BlockContents("RB_300x300")))
         Dim welds = Made(Of WeldPoint)(rule)
         Assert.Equal(6, welds.Count)
-        Assert.Contains(welds, Function(w) w.ConnectedObjects.SequenceEqual(New FilerObject() {fittings(1), rails(0)}))
+        ' A fitting is welded at its own end, where the straight after it starts.
+        Assert.Contains(welds, Function(w) w.ConnectedObjects.SequenceEqual(New FilerObject() {fittings(1), rails(0)}) AndAlso w.Point = rails(1).GetPointAtStart())
         Assert.All(welds, Sub(w) Assert.Equal(4, w.Thickness))
     End Sub
 

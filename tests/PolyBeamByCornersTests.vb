@@ -23,4 +23,12 @@ Public Class PolyBeamByCornersTests
         Assert.Equal(100, inDrawing.Polyline.VertexInfos(1).Radius)
         Assert.Equal("HR_Fitting", inDrawing.Role)
     End Sub
+
+    <Fact>
+    Public Sub OffsetMovesBothEndsOfAStraightRail()
+        Dim rail As New PolyBeamByCorners(RailProfile) With {
+            .AddPoints = New List(Of Point3d) From {New Point3d(0, 0, 1000), New Point3d(2000, 0, 1000)}, .OffSet = 50}
+        Assert.True(rail.PointsOffset(0) = New Point3d(0, -50, 1000))
+        Assert.True(rail.PointsOffset(1) = New Point3d(2000, -50, 1000))
+    End Sub
 End Class
