@@ -168,7 +168,8 @@ Public Class HandRail_linear_SegmentData
         Me.EndPoint_Seg = EdPt
         Me.MaxSpacing = PanelMaxSpacing
         Me.BendRadius = PanelBendRadius
-        Me.CreatePostLocations()
+        ' With no beam added yet the end point stays Nothing, and no posts can be placed.
+        If Not IsNothing(Me.EndPoint_Seg) Then Me.CreatePostLocations()
 
     End Sub
 
@@ -998,7 +999,7 @@ Public Class HandRail_linear_SegmentData
             Dim TempPoint0 As Geometry.Point3d = InitalPoint.OrthoProject(TempList(Me.m_iWhichPlane)).OrthoProject(TempList(5))
             Dim TempPoint1 As Geometry.Point3d = InitalPoint.OrthoProject(TempList(Me.m_iWhichPlane)).OrthoProject(TempList(6))
             Dim TempVec As Geometry.Vector3d = TempPoint0.Subtract(TempPoint1).GetNormal
-            Dim TempDistance As Double = TempVec.GetLength
+            Dim TempDistance As Double = TempPoint0.DistanceTo(TempPoint1)
 
             ' Planes exist only once a straight beam was added, so index 0 is present. The profile
             ' type and coordinate system are always taken from the first straight beam, whatever

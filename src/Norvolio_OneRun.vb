@@ -330,7 +330,7 @@ Public Class Norvolio_OneRun
                 m_objLineSegs(JCounter).GetPostData(JPostLength, dPostDistance)
 
                 Filer.WriteItem(CDbl(dPostDistance), m_sPrefixD & "Distance")
-
+                iTempLineCount += 1
             Next
             Filer.WriteItem(CInt(iTempLineCount), m_sPrefixJ & "PostIndexEnd")
 
@@ -406,6 +406,9 @@ Public Class Norvolio_OneRun
         End If
 
         Dim supportBeamCounts = 0
+        ' One entry per loaded segment; each Load starts the lists afresh.
+        m_lstPostIndexStart.Clear()
+        m_lstPostIndexEnd.Clear()
         Dim iSegCount As Integer = Convert.ToInt32(Filer.ReadItem("SegmentCount"))
 
         For iCounter As Integer = 0 To iSegCount - 1

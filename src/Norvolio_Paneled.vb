@@ -311,7 +311,7 @@ Public Class Norvolio_Paneled
 
                     Seg_Z.GetPostData(i, iPostDis)
                     Filer.WriteItem(iPostDis, myName & "Distance")
-
+                    postIndexLast += 1
                 Next
                 Filer.WriteItem(postIndexLast, SegName & "PostIndexEnd")
 
@@ -376,6 +376,8 @@ Public Class Norvolio_Paneled
         m_dBoltHoleTolKP = Convert.ToDouble(Filer.ReadItem("BoltTolKP"))
 
         Dim indx As Integer = 0
+        m_lstPostIndexStart.Clear()
+        m_lstPostIndexEnd.Clear()
         Dim NoOfSegments As Integer = Convert.ToInt32(Filer.ReadItem("SegmentCount"))
         For i As Integer = 0 To NoOfSegments - 1
             Dim SegName As String = "Seg_" & i.ToString & "_"
@@ -457,7 +459,7 @@ Public Class Norvolio_Paneled
 
             Seg_Z.PostHaveBeenMoved = Convert.ToBoolean(Convert.ToInt32(Filer.ReadItem(SegName & "ManualMoved")))
 
-            ' One entry is appended per loaded segment on every Load.
+            ' One entry per loaded segment; each Load starts the lists afresh.
             m_lstPostIndexStart.Add(Convert.ToInt32(Filer.ReadItem(SegName & "PostIndexStart")))
             m_lstPostIndexEnd.Add(Convert.ToInt32(Filer.ReadItem(SegName & "PostIndexEnd")))
 
@@ -998,12 +1000,13 @@ Public Class Norvolio_Paneled
 
 
             ' Where consecutive segments turn, the corner is the point where the line through the
-            ' two raised points meets a plane normal to this segment's VectorPerp. If that misses,
+            ' two raised points, each raised by its own segment's post vector and heights, meets a
+            ' plane normal to this segment's VectorPerp. If that misses,
             ' a plane from the previous segment's side vector is tried. A corner with no
             ' intersection is left out.
             If Not (Seg_.VectorPerp.IsParallelTo(Seg_.PreviousSegData.VectorPerp)) Then
                 Dim Rpt1 As New Point3d(GeometryFunctions.GetPointInDirection(EndR(i), PostPerpR, Common.GetSumAtLevel(SegHeights(i), Level)))
-                Dim Rpt2 As New Point3d(GeometryFunctions.GetPointInDirection(EndR(i - 1), PostPerpR, Common.GetSumAtLevel(SegHeights(i), Level)))
+                Dim Rpt2 As New Point3d(GeometryFunctions.GetPointInDirection(EndR(i - 1), PostPerpR2, Common.GetSumAtLevel(SegHeights(i - 1), Level)))
                 LineDirection = GeometryFunctions.GetVectorBetweenPoints(Rpt1, Rpt2)
                 Dim _plane As New Plane(GeometryFunctions.GetPointInDirection(EndR(1), PostPerpR, Common.GetSumAtLevel(SegHeights(i - 1), Level)), Seg_.VectorPerp)
 

@@ -69,7 +69,8 @@ Public Class Post_Point_Data
     End Sub
 
     Public Sub SetPost(Index As Integer, PostPoint As Point3d, PostDistanceFromStart As Double)
-        ' Only the point is stored; index and distance are set through PostIndex and PostDistance.
+        Me.m_iPostIndex = Index
+        Me.m_dPostDistance = PostDistanceFromStart
         Me.m_lstPostInserts.Add(PostPoint)
     End Sub
 

@@ -21,6 +21,20 @@ Public Class PaneledCreateObjectsTests
     End Sub
 
     <Fact>
+    Public Sub CornerPanelBendsOntoARisingSegmentWithPostsSquareToIt()
+        Dim rule = Place(Of Norvolio_Paneled)(Beams(P(0, 0, 0), P(3000, 0, 0), P(3000, 0, 0), P(3000, 3000, 1500)), P(0, 0, 0), P(3000, 3000, 1500))
+        rule = Reload(rule, Sub(f) f.Items("Seg_1_PostPerp") = 1)
+        rule.CreateObjects()
+        ' From the flat segment's rail at its corner post, round the corner, to the rising
+        ' segment's rail, raised square to it.
+        Dim handRails = Made(Of PolyBeam)(rule, c_HRRail_Role)
+        Dim corner = handRails.Last.Polyline.Vertices
+        Assert.True(corner.First = handRails(0).Polyline.Vertices.Last)
+        Assert.True(corner.Last = handRails(1).Polyline.Vertices.First)
+        Assert.Equal(4, corner.Length)
+    End Sub
+
+    <Fact>
     Public Sub ConnectionTypesSetThePanelRailEnds()
         ' Rail connection 1: at a closed end (type 1) the hand rail runs 300 past the post, bends
         ' down to the mid rail's height and back, and the mid rail runs its insert length (80)

@@ -24,6 +24,10 @@ Public Class QueryTests
         Assert.True(pa.First = P(150, -45, 152))
         Assert.True(pa.Last = P(5745, -45, 152))
         Assert.All(Enumerable.Range(1, pa.Count - 1), Sub(i) Assert.InRange(pa(i).DistanceTo(pa(i - 1)), 1, 1800))
+        ' Posts are numbered from 1 and keep their distance along the segment.
+        Dim second As Double
+        a.GetPostData(2, second)
+        Assert.Equal(pa(1).DistanceTo(a.StartPoint_Seg), second, 6)
         Dim pb = PostPoints(b)
         Assert.True(pb.First = P(6045, 255, 152))
         Assert.True(pb.Last = P(6045, 3850, 152))
@@ -46,6 +50,11 @@ Public Class QueryTests
         Assert.True(pa.Last = P(6045, -45, 152))
         Assert.InRange(pa(1).DistanceTo(pa(0)), 2014.9, 2015.1)
         Assert.Equal(3, rule.m_objLineSegs(1).PostCount)
+    End Sub
+
+    <Fact>
+    Public Sub SegmentFromTwoPointsBeforeAnyBeamHasNoPostsYet()
+        Assert.Equal(0, New HandRail_linear_SegmentData(P(0, 0, 0), 0, 2000, 140, P(4000, 0, 0), 0).PostCount)
     End Sub
 
     <Fact>

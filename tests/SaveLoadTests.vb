@@ -14,9 +14,10 @@ Public Class SaveLoadTests
         Assert.Equal(7, spaced.m_objLineSegs(0).PostCount)
         Assert.Equal(rule.m_objLineSegs(1).PostCount, spaced.m_objLineSegs(1).PostCount)
 
-        ' Side posts sit on the web planes: half the post (21.2) off the section's side (82.5).
+        ' Side posts sit on the web planes, half the post (21.2) off the section's side (82.5),
+        ' at the top of steel (152).
         Dim side = Reload(rule, Sub(f) f.Items("Seg_0_HRPostType") = 1)
-        Assert.All(PostPoints(side.m_objLineSegs(0)), Sub(pt) Assert.Equal(-103.7, pt.y, 6))
+        Assert.All(PostPoints(side.m_objLineSegs(0)), Sub(pt) Assert.True(pt.IsEqualTo(P(pt.x, -103.7, 152))))
 
         ' Handrail type 1 has a standard radius of 200, above the saved 150.
         Assert.Equal(150, rule.m_dStandardBendRadius)
