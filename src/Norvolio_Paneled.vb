@@ -1001,9 +1001,8 @@ Public Class Norvolio_Paneled
 
             ' Where consecutive segments turn, the corner is the point where the line through the
             ' two raised points, each raised by its own segment's post vector and heights, meets a
-            ' plane normal to this segment's VectorPerp. If that misses,
-            ' a plane from the previous segment's side vector is tried. A corner with no
-            ' intersection is left out.
+            ' plane normal to this segment's VectorPerp. If that misses, a plane from the previous
+            ' segment's side vector is tried. A corner with no intersection is left out.
             If Not (Seg_.VectorPerp.IsParallelTo(Seg_.PreviousSegData.VectorPerp)) Then
                 Dim Rpt1 As New Point3d(GeometryFunctions.GetPointInDirection(EndR(i), PostPerpR, Common.GetSumAtLevel(SegHeights(i), Level)))
                 Dim Rpt2 As New Point3d(GeometryFunctions.GetPointInDirection(EndR(i - 1), PostPerpR2, Common.GetSumAtLevel(SegHeights(i - 1), Level)))
