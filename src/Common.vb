@@ -254,7 +254,6 @@ Public Module Common
   ''' <returns>Indicates if planes created</returns>
   ''' <remarks></remarks>
   Public Function GetPlanes(ByVal PassedObject As Beam, ByRef ThreePlaneList As List(Of Plane), ByVal OffsetFromWeb As Double, ByVal BeamGaugeOffset As Double, Optional ByVal TestingPoints As List(Of Point3d) = Nothing) As Boolean
-    Dim pntObjectCenter As Point3d = (DirectCast(PassedObject, ConstructionElement)).CenterPoint
     Dim pntBeamStart As Point3d = PassedObject.GetPointAtStart()
     Dim pntBeamEnd As Point3d = PassedObject.GetPointAtEnd()
 
@@ -272,7 +271,7 @@ Public Module Common
 
     End Select
 
-    Dim extTempObj = DirectCast(PassedObject, ConstructionElement).GeomExtents
+    Dim extTempObj = PassedObject.GeomExtents
 
     'Variables for intersection
     Dim pntLastIntersection As Point3d = GeometryFunctions.GetMidPointBetween(extTempObj.MinPoint, extTempObj.MaxPoint)
@@ -470,7 +469,7 @@ Public Module Common
                                 GeometryFunctions.GetPointInDirection(KPEnd, Seg.VectorPerp, KPSize.H1 / 2), GeometryFunctions.GetPointInDirection(KPStart, Seg.VectorPerp, KPSize.H1 / 2)}
     Dim KickPlate As New Plate(New Plane(KPStart, Seg.VectorSegSide), Corners, KPSize.B1)
     KickPlate.Material = Material
-    FinaliseObjects.FinalizeObjectAsCreatedObjectInformaiton(KickPlate, arrCOI, c_KickPlate_Role, KPNo)
+    FinaliseObjects.FinalizeObjectAsCreatedObjectInformation(KickPlate, arrCOI, c_KickPlate_Role, KPNo)
 
     Dim Bracket As DataRow = KickPlateBracket(Seg)
     Dim VectorUp As Vector3d = GeometryFunctions.GetVectorInverse(Seg.VectorPerp, True)

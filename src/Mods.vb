@@ -14,13 +14,13 @@ Public Module FinaliseObjects
     ''' to arrCOI with a transfer id and the attributes the connection tracks. A Nothing object
     ''' returns False and leaves arrCOI and RoleIndex unchanged; arrCOI itself must not be Nothing.
     ''' </summary>
-    Public Function FinalizeObjectAsCreatedObjectInformaiton(ByRef FinalObject As BeamShortening, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
+    Public Function FinalizeObjectAsCreatedObjectInformation(ByRef FinalObject As BeamShortening, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
         Dim RetVal As Boolean = False
         If Not IsNothing(FinalObject) Then
             ' Change Role
             FinalObject.Role = Role
 
-            DirectCast(FinalObject, FilerObject).WriteToDb()
+            FinalObject.WriteToDb()
 
             ' The transfer id is the role, "#" and the current index. For example, Role "Plate"
             ' with RoleIndex 3 gives "Plate#3".
@@ -42,13 +42,13 @@ Public Module FinaliseObjects
     ''' <summary>
     ''' Same steps as the BeamShortening overload; only the tracked attribute list differs.
     ''' </summary>
-    Public Function FinalizeObjectAsCreatedObjectInformaiton(ByRef FinalObject As StraightBeam, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
+    Public Function FinalizeObjectAsCreatedObjectInformation(ByRef FinalObject As StraightBeam, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
         Dim RetVal As Boolean = False
         If Not IsNothing(FinalObject) Then
             ' Change Role
             FinalObject.Role = Role
 
-            DirectCast(FinalObject, FilerObject).WriteToDb()
+            FinalObject.WriteToDb()
 
             Dim FinalCOI As CreatedObjectInformation = New CreatedObjectInformation With {
                 .CreatedObject = FinalObject,
@@ -67,13 +67,13 @@ Public Module FinaliseObjects
     ''' Same steps for a bent beam. Its attribute list is the straight-beam list with one extra
     ''' leading entry.
     ''' </summary>
-    Public Function FinalizeObjectAsCreatedObjectInformaiton(ByRef FinalObject As BentBeam, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
+    Public Function FinalizeObjectAsCreatedObjectInformation(ByRef FinalObject As BentBeam, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
         Dim RetVal As Boolean = False
         If Not IsNothing(FinalObject) Then
             ' Change Role
             FinalObject.Role = Role
 
-            DirectCast(FinalObject, FilerObject).WriteToDb()
+            FinalObject.WriteToDb()
 
             Dim FinalCOI As CreatedObjectInformation = New CreatedObjectInformation With {
                 .CreatedObject = FinalObject,
@@ -91,13 +91,13 @@ Public Module FinaliseObjects
     ''' <summary>
     ''' Same steps for a poly beam, with the same attribute list as a straight beam.
     ''' </summary>
-    Public Function FinalizeObjectAsCreatedObjectInformaiton(ByRef FinalObject As PolyBeam, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
+    Public Function FinalizeObjectAsCreatedObjectInformation(ByRef FinalObject As PolyBeam, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
         Dim RetVal As Boolean = False
         If Not IsNothing(FinalObject) Then
             ' Change Role
             FinalObject.Role = Role
 
-            DirectCast(FinalObject, FilerObject).WriteToDb()
+            FinalObject.WriteToDb()
 
             Dim FinalCOI As CreatedObjectInformation = New CreatedObjectInformation With {
                 .CreatedObject = FinalObject,
@@ -144,7 +144,7 @@ Public Module FinaliseObjects
             ' Change Role
             FinalObject.Role = Role
 
-            DirectCast(FinalObject, FilerObject).WriteToDb()
+            FinalObject.WriteToDb()
             ' The weld is written to the database first, so Connect is called on an object that is
             ' already stored.
             FinalObject.Connect(MyFilerList, CType(2, AtomicElement.eAssemblyLocation))
@@ -166,7 +166,7 @@ Public Module FinaliseObjects
     ''' Sets the role of a bolt pattern and records it with its transfer id, then advances
     ''' RoleIndex.
     ''' </summary>
-    Public Function FinalizeObjectAsCreatedObjectInformaiton(ByRef FinalObject As InfinitMidScrewBoltPattern, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
+    Public Function FinalizeObjectAsCreatedObjectInformation(ByRef FinalObject As InfinitMidScrewBoltPattern, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
         Dim RetVal As Boolean = False
         If Not IsNothing(FinalObject) Then
             ' Change Role
@@ -188,13 +188,13 @@ Public Module FinaliseObjects
     ''' <summary>
     ''' Same steps for an anchor pattern, with a single tracked attribute.
     ''' </summary>
-    Public Function FinalizeObjectAsCreatedObjectInformaiton(ByRef FinalObject As AnchorPattern, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
+    Public Function FinalizeObjectAsCreatedObjectInformation(ByRef FinalObject As AnchorPattern, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
         Dim RetVal As Boolean = False
         If Not IsNothing(FinalObject) Then
             ' Change Role
             FinalObject.Role = Role
 
-            DirectCast(FinalObject, FilerObject).WriteToDb()
+            FinalObject.WriteToDb()
 
             Dim FinalCOI As CreatedObjectInformation = New CreatedObjectInformation With {
                 .CreatedObject = FinalObject,
@@ -213,13 +213,13 @@ Public Module FinaliseObjects
     ''' Sets the role of a plate fillet feature, stores it and records it with two tracked
     ''' attributes.
     ''' </summary>
-    Public Function FinalizeObjectAsCreatedObjectInformaiton(ByRef FinalObject As PlateFeatVertFillet, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
+    Public Function FinalizeObjectAsCreatedObjectInformation(ByRef FinalObject As PlateFeatVertFillet, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
         Dim RetVal As Boolean = False
         If Not IsNothing(FinalObject) Then
             ' Change Role
             FinalObject.Role = Role
 
-            DirectCast(FinalObject, FilerObject).WriteToDb()
+            FinalObject.WriteToDb()
 
             Dim FinalCOI As CreatedObjectInformation = New CreatedObjectInformation With {
                 .CreatedObject = FinalObject,
@@ -237,13 +237,13 @@ Public Module FinaliseObjects
     ''' <summary>
     ''' Same steps for a plate, with the plate-specific attribute list.
     ''' </summary>
-    Public Function FinalizeObjectAsCreatedObjectInformaiton(ByRef FinalObject As Plate, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
+    Public Function FinalizeObjectAsCreatedObjectInformation(ByRef FinalObject As Plate, ByRef arrCOI As List(Of CreatedObjectInformation), Role As String, ByRef RoleIndex As Integer) As Boolean
         Dim RetVal As Boolean = False
         If Not IsNothing(FinalObject) Then
             ' Change Role
             FinalObject.Role = Role
 
-            DirectCast(FinalObject, FilerObject).WriteToDb()
+            FinalObject.WriteToDb()
 
             Dim FinalCOI As CreatedObjectInformation = New CreatedObjectInformation With {
                 .CreatedObject = FinalObject,

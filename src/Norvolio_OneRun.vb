@@ -286,42 +286,42 @@ Public Class Norvolio_OneRun
             ' per-segment pages in GetRulePages.
             Dim m_sPrefixJ = "Seg_" & JCounter.ToString() & "_"
 
-            Filer.WriteItem(CStr(m_objLineSegs(JCounter).PanelName), m_sPrefixJ & "PanelName")
+            Filer.WriteItem(m_objLineSegs(JCounter).PanelName, m_sPrefixJ & "PanelName")
 
-            Filer.WriteItem(CDbl(m_objLineSegs(JCounter).ManualGauge), m_sPrefixJ & "SegManualGauge")
+            Filer.WriteItem(m_objLineSegs(JCounter).ManualGauge, m_sPrefixJ & "SegManualGauge")
 
-            Filer.WriteItem(CDbl(m_objLineSegs(JCounter).SegmentLength), m_sPrefixJ & "SegmentLength")
-            Filer.WriteItem(CDbl(m_objLineSegs(JCounter).PreviousSegmentLength), m_sPrefixJ & "PrevSegmentLength")
+            Filer.WriteItem(m_objLineSegs(JCounter).SegmentLength, m_sPrefixJ & "SegmentLength")
+            Filer.WriteItem(m_objLineSegs(JCounter).PreviousSegmentLength, m_sPrefixJ & "PrevSegmentLength")
 
 
-            Filer.WriteItem(CDbl(m_objLineSegs(JCounter).StartOffset), m_sPrefixJ & "StartOffset")
-            Filer.WriteItem(CDbl(m_objLineSegs(JCounter).EndOffset), m_sPrefixJ & "EndOffset")
+            Filer.WriteItem(m_objLineSegs(JCounter).StartOffset, m_sPrefixJ & "StartOffset")
+            Filer.WriteItem(m_objLineSegs(JCounter).EndOffset, m_sPrefixJ & "EndOffset")
 
-            Filer.WriteItem(CDbl(m_objLineSegs(JCounter).BendRadius), m_sPrefixJ & "BendRadius")
-            Filer.WriteItem(CDbl(m_objLineSegs(JCounter).MaxSpacing), m_sPrefixJ & "MaxSpace")
+            Filer.WriteItem(m_objLineSegs(JCounter).BendRadius, m_sPrefixJ & "BendRadius")
+            Filer.WriteItem(m_objLineSegs(JCounter).MaxSpacing, m_sPrefixJ & "MaxSpace")
 
-            Filer.WriteItem(CDbl(m_objLineSegs(JCounter).BendLengthPrevious), m_sPrefixJ & "BendLength1")
-            Filer.WriteItem(CDbl(m_objLineSegs(JCounter).BendLengthNext), m_sPrefixJ & "BendLength2")
+            Filer.WriteItem(m_objLineSegs(JCounter).BendLengthPrevious, m_sPrefixJ & "BendLength1")
+            Filer.WriteItem(m_objLineSegs(JCounter).BendLengthNext, m_sPrefixJ & "BendLength2")
 
-            Filer.WriteItem(CBool(m_objLineSegs(JCounter).PostHaveBeenMoved), m_sPrefixJ & "ManualMoved")
-            Filer.WriteItem(CInt(m_objLineSegs(JCounter).WhichBeam), m_sPrefixJ & "WhichBeam")
+            Filer.WriteItem(m_objLineSegs(JCounter).PostHaveBeenMoved, m_sPrefixJ & "ManualMoved")
+            Filer.WriteItem(m_objLineSegs(JCounter).WhichBeam, m_sPrefixJ & "WhichBeam")
             Filer.WriteItem(m_objLineSegs(JCounter).HRLocation, m_sPrefixJ & "HRLocation")
             Filer.WriteItem(m_objLineSegs(JCounter).HRPostType, m_sPrefixJ & "HRPostType")
-            Filer.WriteItem(CInt(m_objLineSegs(JCounter).HRKPType), m_sPrefixJ & "HRKPType")
+            Filer.WriteItem(m_objLineSegs(JCounter).HRKPType, m_sPrefixJ & "HRKPType")
 
-            Filer.WriteItem(CInt(m_objLineSegs(JCounter).PostsPerpendicular), m_sPrefixJ & "PostPerp")
+            Filer.WriteItem(m_objLineSegs(JCounter).PostsPerpendicular, m_sPrefixJ & "PostPerp")
 
-            Filer.WriteItem(CDbl(m_objLineSegs(JCounter).KPStartOffset), m_sPrefixJ & "KPStOffset")
-            Filer.WriteItem(CDbl(m_objLineSegs(JCounter).KPEndOffset), m_sPrefixJ & "KPEdOffset")
-            Filer.WriteItem(CDbl(m_objLineSegs(JCounter).KPVertOffset), m_sPrefixJ & "KPVertOffset")
-            Filer.WriteItem(CInt(m_objLineSegs(JCounter).KPFlip), m_sPrefixJ & "KPFlip")
-            Filer.WriteItem(CInt(m_objLineSegs(JCounter).KPWeld), m_sPrefixJ & "KPWeld")
+            Filer.WriteItem(m_objLineSegs(JCounter).KPStartOffset, m_sPrefixJ & "KPStOffset")
+            Filer.WriteItem(m_objLineSegs(JCounter).KPEndOffset, m_sPrefixJ & "KPEdOffset")
+            Filer.WriteItem(m_objLineSegs(JCounter).KPVertOffset, m_sPrefixJ & "KPVertOffset")
+            Filer.WriteItem(m_objLineSegs(JCounter).KPFlip, m_sPrefixJ & "KPFlip")
+            Filer.WriteItem(m_objLineSegs(JCounter).KPWeld, m_sPrefixJ & "KPWeld")
 
-            Filer.WriteItem(CStr(m_objLineSegs(JCounter).HRKPProfile), m_sPrefixJ & "KPProfile")
+            Filer.WriteItem(m_objLineSegs(JCounter).HRKPProfile, m_sPrefixJ & "KPProfile")
 
             ''Post length Values
-            Filer.WriteItem(CInt(m_objLineSegs(JCounter).PostCount), m_sPrefixJ & "PostCount")
-            Filer.WriteItem(CInt(iTempLineCount), m_sPrefixJ & "PostIndexStart")
+            Filer.WriteItem(m_objLineSegs(JCounter).PostCount, m_sPrefixJ & "PostCount")
+            Filer.WriteItem(iTempLineCount, m_sPrefixJ & "PostIndexStart")
             ' Each post's distance is saved under "Seg_J_Post-K_Distance". Load reads these only
             ' for segments whose posts were moved by hand.
             For JPostLength = 0 To m_objLineSegs(JCounter).PostCount - 1
@@ -329,15 +329,15 @@ Public Class Norvolio_OneRun
                 Dim m_sPrefixD As String = m_sPrefixJ & "Post-" & JPostLength.ToString() & "_"
                 m_objLineSegs(JCounter).GetPostData(JPostLength, dPostDistance)
 
-                Filer.WriteItem(CDbl(dPostDistance), m_sPrefixD & "Distance")
+                Filer.WriteItem(dPostDistance, m_sPrefixD & "Distance")
                 iTempLineCount += 1
             Next
-            Filer.WriteItem(CInt(iTempLineCount), m_sPrefixJ & "PostIndexEnd")
+            Filer.WriteItem(iTempLineCount, m_sPrefixJ & "PostIndexEnd")
 
             ' Load gives each segment this many input objects, taken one after another. For
             ' example, segment counts 2, 1 and 3 take inputs 0-1, 2 and 3-5, and the points sit at
             ' 6 and 7. The counts must therefore add up to the selected objects, in segment order.
-            Filer.WriteItem(CInt(m_objLineSegs(JCounter).SupportBeamCount(Norvolio_Enums.eMW_SupportBeamCountType.AllBeamCount)), m_sPrefixJ & "SupportBeamCount")
+            Filer.WriteItem(m_objLineSegs(JCounter).SupportBeamCount(Norvolio_Enums.eMW_SupportBeamCountType.AllBeamCount), m_sPrefixJ & "SupportBeamCount")
         Next
     End Sub
 
@@ -766,7 +766,7 @@ Public Class Norvolio_OneRun
             ' set holedefinition for the connected plate
             KP_bp.SetHoleDefinition(connElemIdx, hole_def)
 
-            FinaliseObjects.FinalizeObjectAsCreatedObjectInformaiton(KP_bp, CreatedEntityCollection, "Bolt", BoltNo)
+            FinaliseObjects.FinalizeObjectAsCreatedObjectInformation(KP_bp, CreatedEntityCollection, "Bolt", BoltNo)
 
         End If
     End Sub

@@ -1144,7 +1144,7 @@ Public Class Norvolio_Paneled
             HandRailBolt.SetHoleDefinition(_indxKpPost, _hole)
 
             ' BoltNo is passed on by reference to the finalising call.
-            FinaliseObjects.FinalizeObjectAsCreatedObjectInformaiton(HandRailBolt, CreatedEntityCollection, "Bolt", BoltNo)
+            FinaliseObjects.FinalizeObjectAsCreatedObjectInformation(HandRailBolt, CreatedEntityCollection, "Bolt", BoltNo)
         End If
 
     End Sub

@@ -177,7 +177,7 @@ Public Class PolyBeamByCorners
             Case Else
                 ' Each interior corner becomes two tangent points and the ends stay single,
                 ' e.g. 4 corner points give 2 * 2 + 2 = 6.
-                Dim PointsOutCount As Integer = CType(Me.m_lstOffsetCornerPoints.Count - 2, Integer) * 2 + 2
+                Dim PointsOutCount As Integer = (Me.m_lstOffsetCornerPoints.Count - 2) * 2 + 2
 
 
                 Dim PrevPoint As Point3d = Nothing
@@ -289,7 +289,7 @@ Public Class PolyBeamByCorners
                 CreatedPolyBeam.RefAxis = CType(9, Beam.eRefAxis)
                 CreatedPolyBeam.Material = Me.m_sMaterial
 
-                bNoAddErrors = FinaliseObjects.FinalizeObjectAsCreatedObjectInformaiton(CreatedPolyBeam, arrCOI, Role, RoleNo)
+                bNoAddErrors = FinaliseObjects.FinalizeObjectAsCreatedObjectInformation(CreatedPolyBeam, arrCOI, Role, RoleNo)
             End If
         End If
         Return bNoAddErrors
@@ -341,7 +341,7 @@ Public Class PolyBeamByCorners
             ' finalised nor welded.
             If Me.IsNegetiveSegment(Me.m_lstOffsetCornerPoints.Item(iVectCount), Me.m_arrMyPoints(i), Me.m_arrMyPoints(i + 1)) = False Then
 
-                bSBCreated = FinaliseObjects.FinalizeObjectAsCreatedObjectInformaiton(CreatedSB, arrCOI, Role, RoleNo)
+                bSBCreated = FinaliseObjects.FinalizeObjectAsCreatedObjectInformation(CreatedSB, arrCOI, Role, RoleNo)
                 Dim temp1 As CreatedRailSubPart
                 temp1.AddedToDB = True
                 temp1.CreatedObj = CreatedSB

@@ -35,7 +35,7 @@ Public Class DrawingHelpersTests
         DocumentManager.NewDrawing()
         Dim made As New List(Of CreatedObjectInformation), no As Integer = 0
         For i As Integer = 1 To 2
-            FinaliseObjects.FinalizeObjectAsCreatedObjectInformaiton(New PlateFeatVertFillet, made, "Fillet", no)
+            FinaliseObjects.FinalizeObjectAsCreatedObjectInformation(New PlateFeatVertFillet, made, "Fillet", no)
         Next
         Assert.Equal({"Fillet#0", "Fillet#1"}, made.Select(Function(c) c.JointTransferId))
     End Sub
