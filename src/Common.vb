@@ -377,7 +377,7 @@ Public Module Common
   ''' <remarks>
   ''' Needed when ACB are cut out in the general block creation method
   ''' </remarks>
-  Public Function GetBasedOneObjectType(ByVal BeamX As FilerObject) As Double
+  Public Function GetOffsetBasedOnObjectType(ByVal BeamX As FilerObject) As Double
 
     Dim Offset As Double = 0
     ' Throws InvalidCastException unless the object is a Beam.

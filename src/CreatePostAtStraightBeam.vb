@@ -218,8 +218,8 @@ Public Class CreatePostAtStraightBeam
 		End Set
 	End Property
 
-	Private Sub AddSphereLocation(ByVal SphereLoaction As Double)
-		m_listSphereLocations.Add(SphereLoaction)
+	Private Sub AddSphereLocation(ByVal SphereLocation As Double)
+		m_listSphereLocations.Add(SphereLocation)
 	End Sub
 
 	Public Function Create(ByVal InsertPoint As Point3d, ByVal DirectionReference As Vector3d, ByVal AMRefPlane As Plane, ByRef PostNumber As Integer, ByRef SP As SpecialPart, ByRef Created As Boolean) As CreatedObjectInformation
@@ -256,18 +256,18 @@ Public Class CreatePostAtStraightBeam
 			End If
 		End If
 		Dim cp As New CreatePostBase(m_PostName)
-		cp.Materail = m_sMaterial
+		cp.Material = m_sMaterial
 		cp(m_ProfileName) = m_PostType
 		Select Case m_PostType
 			Case mwPostType.mwPostType_Top, mwPostType.mwPostType_Through
-				cp.PlatePlate = New Plane(New Point3d(0, 0, 0), Vector3d.kZAxis)
+				cp.PlatePlane = New Plane(New Point3d(0, 0, 0), Vector3d.kZAxis)
 			Case mwPostType.mwPostType_SideOffset
-				cp.PlatePlate = New Plane(New Point3d(0, 0, 0), Vector3d.kYAxis)
+				cp.PlatePlane = New Plane(New Point3d(0, 0, 0), Vector3d.kYAxis)
 			Case mwPostType.mwPostType_Side
-				cp.PlatePlate = New Plane(New Point3d(0, 0, 0), Vector3d.kYAxis)
+				cp.PlatePlane = New Plane(New Point3d(0, 0, 0), Vector3d.kYAxis)
 			Case mwPostType.mwPostType_AngleBase
 				' AngleBase posts need a non-Nothing AMRefPlane, unlike the other post types.
-				cp.PlatePlate = New Plane(New Point3d(0, 0, 0), AMRefPlane.Normal)
+				cp.PlatePlane = New Plane(New Point3d(0, 0, 0), AMRefPlane.Normal)
 		End Select
 		cp.StartValue = StartValue
 		cp.EndValue = EndValue

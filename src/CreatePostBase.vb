@@ -23,10 +23,10 @@ Public Class CreatePostBase
     Private m_sBlockName As String
     Private m_PostType As Norvolio_Enums.mwPostType
     Private m_sProfileName As String
-    Private m_dPostDiamter As Double
+    Private m_dPostDiameter As Double
     Private m_bBlockNameExists As Boolean
     Private m_BlockID As ObjectId = ObjectId.Null
-    Private m_pPlatePlate As Plane
+    Private m_pPlatePlane As Plane
     Private m_ptOrigin As Point3d
     Private m_vXAxis As Vector3d
     Private m_vYAxis As Vector3d
@@ -87,7 +87,7 @@ Public Class CreatePostBase
         Return m_sBlockName
     End Function
 
-    Public WriteOnly Property Materail() As String
+    Public WriteOnly Property Material() As String
         Set(ByVal value As String)
             m_sMaterial = value
         End Set
@@ -123,16 +123,16 @@ Public Class CreatePostBase
             m_PostType = value
             m_sProfileName = ProfileName
             Dim ProfType As ProfileType = ProfilesManager.GetProfileType(New ProfileName(m_sProfileName))
-            m_dPostDiamter = ProfType.GetDSTVValues.H1
+            m_dPostDiameter = ProfType.GetDSTVValues.H1
         End Set
     End Property
 
-    Public Property PlatePlate() As Plane
+    Public Property PlatePlane() As Plane
         Get
-            Return m_pPlatePlate
+            Return m_pPlatePlane
         End Get
         Set(ByVal value As Plane)
-            m_pPlatePlate = value
+            m_pPlatePlane = value
         End Set
     End Property
 
@@ -186,11 +186,11 @@ Public Class CreatePostBase
         m_dKPThickness = Thickness
     End Sub
 
-    Public Sub KPHoleData(HoleDia As Double, SlotSize As Double, XOffset As Double, YSapce As Double, YCount As Integer)
+    Public Sub KPHoleData(HoleDia As Double, SlotSize As Double, XOffset As Double, YSpace As Double, YCount As Integer)
         m_dKPDia = HoleDia
         m_dKPSlotSize = SlotSize
         m_dKPHoleXOffset = XOffset
-        m_dKPYSpace = YSapce
+        m_dKPYSpace = YSpace
         m_dKPYCount = YCount
     End Sub
 
@@ -251,7 +251,7 @@ Public Class CreatePostBase
         ' sphere surface. For example, ball 50 and post 30 give sqrt(25² − 15²) = 20. BallDiameter
         ' must be at least the post diameter, otherwise the square root of a negative gives NaN.
         ' The post diameter comes from the PostType setter, so set both before calling.
-        dXPos = Math.Sqrt((Math.Pow((BallDiameter / 2), 2) - Math.Pow((m_dPostDiamter / 2), 2)))
+        dXPos = Math.Sqrt((Math.Pow((BallDiameter / 2), 2) - Math.Pow((m_dPostDiameter / 2), 2)))
         DocumentManager.LockCurrentDocument()
         Dim MyDB As CADLink.Database.Database = CADLink.Database.Database.CreateDatabase(True, False)
         Dim MyDoc As Document = DocumentManager.GetCurrentDocument()
@@ -355,14 +355,14 @@ Public Class CreatePostBase
                 Dim ThickOffset As Double = m_dThickness / Math.Sin(m_dSlopingAngle) * Math.Tan(m_dSlopingAngle)
                 HandRailAngle = HandRailAngle - m_dSlopingAngle
                 Dim pPlateOrigin As Point3d = GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(m_ptOrigin, m_vXAxis, m_dXOffset), m_vYAxis, m_dYOffset), m_vZAxis, m_dZOffset)
-                Dim vTempVector As Vector3d = m_vYAxis.CrossProduct(m_pPlatePlate.Normal)
-                ' Only the normal of the incoming PlatePlate is kept. The plane is rebuilt at the
+                Dim vTempVector As Vector3d = m_vYAxis.CrossProduct(m_pPlatePlane.Normal)
+                ' Only the normal of the incoming PlatePlane is kept. The plane is rebuilt at the
                 ' offset plate origin, moved back by SlopingOffset along the in-plane direction
-                ' perpendicular to Y. PlatePlate returns this new plane afterwards.
-                m_pPlatePlate = New Plane(GeometryFunctions.GetPointInDirection(pPlateOrigin, vTempVector, -m_dSlopingOffset), m_pPlatePlate.Normal)
+                ' perpendicular to Y. PlatePlane returns this new plane afterwards.
+                m_pPlatePlane = New Plane(GeometryFunctions.GetPointInDirection(pPlateOrigin, vTempVector, -m_dSlopingOffset), m_pPlatePlane.Normal)
                 ' Width and length are given in the opposite order to the other cases. The hole
                 ' call below likewise passes the Y spacing and count first.
-                Dim ConPlate As Plate = New Plate(m_pPlatePlate, m_pPlatePlate.Origin, m_dWidth, m_dLength)
+                Dim ConPlate As Plate = New Plate(m_pPlatePlane, m_pPlatePlane.Origin, m_dWidth, m_dLength)
                 ConPlate.Thickness = m_dThickness
                 ConPlate.Portioning = 0
                 ConPlate.Material = m_sMaterial
@@ -422,7 +422,7 @@ Public Class CreatePostBase
                         Shortening.ReprMode = 0
                         ' This cuts the first segment's start to the sloping plate's face, which
                         ' lies ThickOffset above the plate origin.
-                        Shortening.Set(GeometryFunctions.GetPointInDirection(pPlateOrigin, m_vZAxis, ThickOffset), m_pPlatePlate.Normal, Beam.eEnd.kStart)
+                        Shortening.Set(GeometryFunctions.GetPointInDirection(pPlateOrigin, m_vZAxis, ThickOffset), m_pPlatePlane.Normal, Beam.eEnd.kStart)
                         MyEntObjectIDs.Add(Common.GetAutoCADOID(Shortening))
                     End If
                     MyEntObjectIDs.Add(Common.GetAutoCADOID(sbPostPartial))
@@ -461,10 +461,10 @@ Public Class CreatePostBase
                 End If
                 ' Base Plate
                 Dim pPlateOrigin As Point3d = GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(m_ptOrigin, m_vXAxis, m_dXOffset), m_vYAxis, m_dYOffset), m_vZAxis, m_dZOffset)
-                ' The plate normal here is the reverse of the one passed in through PlatePlate.
-                ' PlatePlate must be set before this call because its normal is read.
-                m_pPlatePlate = New Plane(pPlateOrigin, GeometryFunctions.GetVectorInverse(m_pPlatePlate.Normal, False))
-                Dim BasePlate As Plate = New Plate(m_pPlatePlate, pPlateOrigin, m_dLength, m_dWidth)
+                ' The plate normal here is the reverse of the one passed in through PlatePlane.
+                ' PlatePlane must be set before this call because its normal is read.
+                m_pPlatePlane = New Plane(pPlateOrigin, GeometryFunctions.GetVectorInverse(m_pPlatePlane.Normal, False))
+                Dim BasePlate As Plate = New Plate(m_pPlatePlane, pPlateOrigin, m_dLength, m_dWidth)
                 BasePlate.Thickness = m_dThickness
                 BasePlate.Portioning = 0
                 BasePlate.Material = m_sMaterial
@@ -510,8 +510,8 @@ Public Class CreatePostBase
                 ' Portioning 1, unlike the other plates.
                 If m_dLength > 0 Then
                     Dim pPlateOrigin As Point3d = GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(m_ptOrigin, m_vXAxis, m_dXOffset), m_vYAxis, m_dYOffset), m_vZAxis, m_dZOffset)
-                    m_pPlatePlate = New Plane(pPlateOrigin, m_pPlatePlate.Normal)
-                    Dim BasePlate As Plate = New Plate(m_pPlatePlate, pPlateOrigin, m_dLength, m_dWidth)
+                    m_pPlatePlane = New Plane(pPlateOrigin, m_pPlatePlane.Normal)
+                    Dim BasePlate As Plate = New Plate(m_pPlatePlane, pPlateOrigin, m_dLength, m_dWidth)
                     BasePlate.Thickness = m_dThickness
                     BasePlate.Portioning = 1
                     BasePlate.Material = m_sMaterial
@@ -563,8 +563,8 @@ Public Class CreatePostBase
                 ' point. The plate origin is moved half the profile height (H1 / 2) along Y,
                 ' placing it at the post face rather than the post axis.
                 Dim pPlateOrigin As Point3d = GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(m_ptOrigin, m_vXAxis, m_dXOffset), m_vYAxis, m_dYOffset + SideBeam.GetProfType().GetDSTVValues().H1 / 2), m_vZAxis, m_dZOffset)
-                m_pPlatePlate = New Plane(pPlateOrigin, m_pPlatePlate.Normal)
-                Dim BasePlate As Plate = New Plate(m_pPlatePlate, pPlateOrigin, m_dLength, m_dWidth)
+                m_pPlatePlane = New Plane(pPlateOrigin, m_pPlatePlane.Normal)
+                Dim BasePlate As Plate = New Plate(m_pPlatePlane, pPlateOrigin, m_dLength, m_dWidth)
                 m_ptExtraOrigin = pPlateOrigin
                 BasePlate.Thickness = m_dThickness
                 BasePlate.Portioning = 0
@@ -621,8 +621,8 @@ Public Class CreatePostBase
                     End If
                 End If
                 Dim pPlateOrigin As Point3d = GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(m_ptOrigin, m_vXAxis, m_dXOffset), m_vYAxis, m_dYOffset), m_vZAxis, m_dZOffset)
-                m_pPlatePlate = New Plane(pPlateOrigin, m_pPlatePlate.Normal)
-                Dim BasePlate As Plate = New Plate(m_pPlatePlate, pPlateOrigin, m_dLength, m_dWidth)
+                m_pPlatePlane = New Plane(pPlateOrigin, m_pPlatePlane.Normal)
+                Dim BasePlate As Plate = New Plate(m_pPlatePlane, pPlateOrigin, m_dLength, m_dWidth)
                 m_ptExtraOrigin = pPlateOrigin
                 BasePlate.Thickness = m_dThickness
                 BasePlate.Portioning = 0
@@ -656,7 +656,7 @@ Public Class CreatePostBase
         ' 120, 10 and 80 give 70. CreateKPBracket moves the same amount along −Y.
         PointAtZ = GeometryFunctions.GetPointInDirection(PointAtZ, Vector3d.kYAxis, m_dKPOffsetFront - m_dKPThickness - m_dKPLongLeg / 2)
         ' Create Bracket
-        Dim Bracket As Plate = New Plate(New Plane(PointAtZ, vDir), GetPointsFromLengWidthAtPoint(PointAtZ, m_dKPLongLeg, m_dKPwidth, Vector3d.kYAxis, Vector3d.kZAxis, ptDummy), m_dKPThickness)
+        Dim Bracket As Plate = New Plate(New Plane(PointAtZ, vDir), GetPointsFromLengthWidthAtPoint(PointAtZ, m_dKPLongLeg, m_dKPwidth, Vector3d.kYAxis, Vector3d.kZAxis, ptDummy), m_dKPThickness)
         If Not IsNothing(Bracket) Then
             Bracket.Role = "HR_Post"
             Bracket.Material = m_sMaterial
@@ -672,7 +672,7 @@ Public Class CreatePostBase
             Dim PointAtXSide As Point3d = GeometryFunctions.GetPointInDirection(PointAtZ, vDir, m_dKPShortLeg / 2)
             Dim OriginHoles As Point3d = GeometryFunctions.GetPointInDirection(PointAtZ, vDir, m_dKPHoleXOffset)
             PointAtXSide = GeometryFunctions.GetPointInDirection(PointAtXSide, Vector3d.kYAxis, m_dKPLongLeg / 2)
-            Dim TopPlate As Plate = New Plate(New Plane(PointAtXSide, Vector3d.kYAxis), GetPointsFromLengWidthAtPoint(PointAtXSide, m_dKPShortLeg, m_dKPwidth, vDir, Vector3d.kZAxis, ptDummy2), m_dKPThickness)
+            Dim TopPlate As Plate = New Plate(New Plane(PointAtXSide, Vector3d.kYAxis), GetPointsFromLengthWidthAtPoint(PointAtXSide, m_dKPShortLeg, m_dKPwidth, vDir, Vector3d.kZAxis, ptDummy2), m_dKPThickness)
             If Not IsNothing(TopPlate) Then
                 TopPlate.Role = "HR_Post" ' There is only one final object
                 TopPlate.Material = m_sMaterial
@@ -706,7 +706,7 @@ Public Class CreatePostBase
         PointAtZ = GeometryFunctions.GetPointInDirection(PointAtZ, vDir, OffsetY)
         PointAtZ = GeometryFunctions.GetPointInDirection(PointAtZ, GeometryFunctions.GetVectorInverse(Vector3d.kYAxis, False), m_dKPOffsetFront - m_dKPThickness - m_dKPLongLeg / 2)
         ' Create Bracket
-        Dim Bracket As Plate = New Plate(New Plane(PointAtZ, vDir), GetPointsFromLengWidthAtPoint(PointAtZ, m_dKPLongLeg, m_dKPwidth, Vector3d.kYAxis, Vector3d.kZAxis, ptDummy), m_dKPThickness)
+        Dim Bracket As Plate = New Plate(New Plane(PointAtZ, vDir), GetPointsFromLengthWidthAtPoint(PointAtZ, m_dKPLongLeg, m_dKPwidth, Vector3d.kYAxis, Vector3d.kZAxis, ptDummy), m_dKPThickness)
         If Not IsNothing(Bracket) Then
             Bracket.Role = "HR_Post"
             Bracket.Portioning = 1
@@ -722,7 +722,7 @@ Public Class CreatePostBase
             Dim PointAtXSide As Point3d = GeometryFunctions.GetPointInDirection(PointAtZ, vDir, m_dKPShortLeg / 2)
             Dim OriginHoles As Point3d = GeometryFunctions.GetPointInDirection(PointAtZ, vDir, m_dKPHoleXOffset)
             PointAtXSide = GeometryFunctions.GetPointInDirection(PointAtXSide, GeometryFunctions.GetVectorInverse(Vector3d.kYAxis, False), m_dKPLongLeg / 2)
-            Dim TopPlate As Plate = New Plate(New Plane(PointAtXSide, GeometryFunctions.GetVectorInverse(Vector3d.kYAxis, False)), GetPointsFromLengWidthAtPoint(PointAtXSide, m_dKPShortLeg, m_dKPwidth, vDir, Vector3d.kZAxis, ptDummy2), m_dKPThickness)
+            Dim TopPlate As Plate = New Plate(New Plane(PointAtXSide, GeometryFunctions.GetVectorInverse(Vector3d.kYAxis, False)), GetPointsFromLengthWidthAtPoint(PointAtXSide, m_dKPShortLeg, m_dKPwidth, vDir, Vector3d.kZAxis, ptDummy2), m_dKPThickness)
             If Not IsNothing(TopPlate) Then
                 TopPlate.Role = "HR_Post" ' There is only one final object
                 TopPlate.Material = m_sMaterial
@@ -742,7 +742,7 @@ Public Class CreatePostBase
         Return bIsCreated
     End Function
 
-    Private Function GetPointsFromLengWidthAtPoint(ByVal StartPoint As Point3d, ByVal Length As Double, ByVal Width As Double, ByVal XVec As Vector3d, ByVal YVec As Vector3d, ByRef RelationShipPoint As Point3d) As Point3d()
+    Private Function GetPointsFromLengthWidthAtPoint(ByVal StartPoint As Point3d, ByVal Length As Double, ByVal Width As Double, ByVal XVec As Vector3d, ByVal YVec As Vector3d, ByRef RelationShipPoint As Point3d) As Point3d()
         Dim lstPoints As New List(Of Point3d)
         ' The corners go round a rectangle centred on StartPoint: (+L/2,+W/2), (−L/2,+W/2),
         ' (−L/2,−W/2), (+L/2,−W/2). RelationShipPoint becomes the middle of the −YVec edge. For

@@ -8,8 +8,8 @@ Imports Autodesk.AutoCAD.Geometry
 Imports Autodesk.AutoCAD.Colors
 Public Module DebugUtilities
     Public Const InDebugMode As Boolean = False
-    Public Sub PrintMessage(ByVal MessageNote As String, Optional ByVal AddCarrageReturn As Boolean = False)
-        Acadapp.DocumentManager.MdiActiveDocument.Editor.WriteMessage(MessageNote & If(AddCarrageReturn = True, vbCrLf, ""))
+    Public Sub PrintMessage(ByVal MessageNote As String, Optional ByVal AddCarriageReturn As Boolean = False)
+        Acadapp.DocumentManager.MdiActiveDocument.Editor.WriteMessage(MessageNote & If(AddCarriageReturn = True, vbCrLf, ""))
     End Sub
     Public Function AddLine(ByVal pt1 As Point3d, ByVal pt2 As Point3d, Optional ByVal OverrideDebugStatus As Boolean = False) As Boolean
         Dim blnCreated As Boolean
@@ -169,7 +169,7 @@ Public Module DebugUtilities
     ''' 150, and the lower box spans Z -110 to -10, removing everything below Z -10.
     ''' </summary>
     Public Function AddSphere(ByVal pt1 As Point3d, ByVal Radius As Double,
-                             ByVal PipeDia As Double, ByVal PipeAngRad As Double, ByVal BaseShpereOffset As Double,
+                             ByVal PipeDia As Double, ByVal PipeAngRad As Double, ByVal BaseSphereOffset As Double,
                              ByVal TopSphere As Boolean) As ObjectId
 
         Dim Db As Database
@@ -211,9 +211,9 @@ Public Module DebugUtilities
                         oBox.CreateBox(Radius * 2, Radius * 2, Radius * 2)
                         oBox.Color = Color.FromColorIndex(ColorMethod.ByColor, 50)
                         Dim mX As Matrix3d = Nothing
-                        ' The cube's top face sits at pt1.Z - BaseShpereOffset, so the sphere is
+                        ' The cube's top face sits at pt1.Z - BaseSphereOffset, so the sphere is
                         ' cut flat there.
-                        mX = Matrix3d.Displacement((New Point3d(pt1.X, pt1.Y, pt1.Z - Radius - BaseShpereOffset)).GetAsVector())
+                        mX = Matrix3d.Displacement((New Point3d(pt1.X, pt1.Y, pt1.Z - Radius - BaseSphereOffset)).GetAsVector())
                         oBox.TransformBy(mX)
 
                         If TopSphere = False Then
@@ -222,8 +222,8 @@ Public Module DebugUtilities
                             oBase.Color = Color.FromColorIndex(ColorMethod.ByColor, 50)
                             Dim mBase As Matrix3d = Nothing
                             ' For a lower sphere a second cube removes everything above pt1.Z +
-                            ' BaseShpereOffset, leaving a band 2 * BaseShpereOffset thick.
-                            mBase = Matrix3d.Displacement((New Point3d(pt1.X, pt1.Y, pt1.Z + Radius + BaseShpereOffset)).GetAsVector())
+                            ' BaseSphereOffset, leaving a band 2 * BaseSphereOffset thick.
+                            mBase = Matrix3d.Displacement((New Point3d(pt1.X, pt1.Y, pt1.Z + Radius + BaseSphereOffset)).GetAsVector())
                             oBase.TransformBy(mBase)
                         End If
 
@@ -321,7 +321,7 @@ Public Module DebugUtilities
     ''' failure.
     ''' </summary>
     Public Function AddSphere(ByRef trAcad As Transaction, ByRef oBTR As BlockTableRecord, ByVal pt1 As Point3d, ByVal Radius As Double,
-                             ByVal PipeDia As Double, ByVal PipeAngRad As Double, ByVal BaseShpereOffset As Double,
+                             ByVal PipeDia As Double, ByVal PipeAngRad As Double, ByVal BaseSphereOffset As Double,
                              ByVal TopSphere As Boolean) As ObjectId
 
         Dim oSphereID As ObjectId = ObjectId.Null
@@ -351,7 +351,7 @@ Public Module DebugUtilities
             oBox.CreateBox(Radius * 2, Radius * 2, Radius * 2)
             oBox.Color = Color.FromColorIndex(ColorMethod.ByColor, 50)
             Dim mX As Matrix3d = Nothing
-            mX = Matrix3d.Displacement((New Point3d(pt1.X, pt1.Y, pt1.Z - Radius - BaseShpereOffset)).GetAsVector())
+            mX = Matrix3d.Displacement((New Point3d(pt1.X, pt1.Y, pt1.Z - Radius - BaseSphereOffset)).GetAsVector())
             oBox.TransformBy(mX)
 
 
@@ -361,7 +361,7 @@ Public Module DebugUtilities
                 oBase.CreateBox(Radius * 2, Radius * 2, Radius * 2)
                 oBase.Color = Color.FromColorIndex(ColorMethod.ByColor, 50)
                 Dim mBase As Matrix3d = Nothing
-                mBase = Matrix3d.Displacement((New Point3d(pt1.X, pt1.Y, pt1.Z + Radius + BaseShpereOffset)).GetAsVector())
+                mBase = Matrix3d.Displacement((New Point3d(pt1.X, pt1.Y, pt1.Z + Radius + BaseSphereOffset)).GetAsVector())
                 oBase.TransformBy(mBase)
             End If
 

@@ -11,7 +11,7 @@ Public Class HandRail_linear_SegmentData
     '   ANY other added to keep track of things should be coded a Public PROPERITY to ensure this
     '***************************************************************************************************
 
-    Private m_dPysicalClear As Double = 60  'This is the minimum clearence between hand rail and face of beam or element being fixed to
+    Private m_dPhysicalClear As Double = 60  'This is the minimum clearence between hand rail and face of beam or element being fixed to
     Private m_bPanelised As Integer = 0
     Private m_dConTypeStart As Integer = 0  'checking if we use this anywhere
     Private m_dConTypeEnd As Integer = 0  'not currently checking for connection congfig
@@ -120,7 +120,7 @@ Public Class HandRail_linear_SegmentData
     ''' MaxSpacing and BendRadius keep their defaults of 2000 and 140; Panelised 1 selects the panel
     ''' layout.
     ''' </summary>
-    Public Sub New(ByVal StOffset As Double, ByVal EdOffset As Double, ByVal SetAsPanalised As Integer)
+    Public Sub New(ByVal StOffset As Double, ByVal EdOffset As Double, ByVal SetAsPanelised As Integer)
         '****************************************************************************
         ' Typically used to setup a new Segment Data record for panelisation
         ' fills in the MAIN class objects in the correct order for panelisation
@@ -128,7 +128,7 @@ Public Class HandRail_linear_SegmentData
 
         Me.StartOffset = StOffset
         Me.EndOffset = EdOffset
-        Me.Panelised = SetAsPanalised
+        Me.Panelised = SetAsPanelised
     End Sub
     Public Sub New(ByVal StOffset As Double, ByVal EdOffset As Double, ByVal PanelMaxSpacing As Double, ByVal PanelBendRadius As Double)
         '****************************************************************************
@@ -466,13 +466,13 @@ Public Class HandRail_linear_SegmentData
     ''' The previous segment's posts are rebuilt here; this segment's are rebuilt only when
     ''' IsLastSegment is True.
     ''' </summary>
-    Public Sub InitialisStartPreviousEndPoints(ByVal IsLastSegment As Boolean)
+    Public Sub InitialiseStartPreviousEndPoints(ByVal IsLastSegment As Boolean)
 
 
         'this sub trys to sort out a lot of endless issues with start and finish points on the the previous and current Segment Data objects
 
-        Dim IntersersctionPoint As Geometry.Point3d = Nothing
-        Dim TolleranceToUse As New Geometry.Tol(0.0001, 0.0001)
+        Dim IntersectionPoint As Geometry.Point3d = Nothing
+        Dim ToleranceToUse As New Geometry.Tol(0.0001, 0.0001)
 
         If Not IsNothing(Me.m_PreviousSegData) Then
             ' The previous segment's plane list is read with this segment's WhichBeam index.
@@ -484,20 +484,20 @@ Public Class HandRail_linear_SegmentData
             ' segment's direction is used.
             If test1(5).IsParallel(test2(5), New Geometry.Tol(0.0001, 0.0001)) Then
                 'check if intersects... if it does we have two good points set it as the start and previous end of the segment
-                If test1(Me.m_iWhichPlane).IntersectWith(Me.m_PreviousSegData.RailLine, IntersersctionPoint, TolleranceToUse) Then
+                If test1(Me.m_iWhichPlane).IntersectWith(Me.m_PreviousSegData.RailLine, IntersectionPoint, ToleranceToUse) Then
                     ' Written straight to the field, so this segment's vectors and length are not
                     ' recomputed. The previous segment's end goes through its setter and is
                     ' re-spaced there.
-                    Me.m_ptStartPoint_Seg = IntersersctionPoint
-                    Me.m_PreviousSegData.EndPoint_Seg = IntersersctionPoint
+                    Me.m_ptStartPoint_Seg = IntersectionPoint
+                    Me.m_PreviousSegData.EndPoint_Seg = IntersectionPoint
                     ' Rebuilds the previous segment's posts after its setter re-spaced them,
                     ' unless its posts have been moved.
                     Me.m_PreviousSegData.CreatePostLocations()
                 End If
             Else
-                If GetTestPlane(m_ptEndPoint_Seg.Subtract(m_ptStartPoint_Seg)).IntersectWith(Me.m_PreviousSegData.RailLine, IntersersctionPoint, TolleranceToUse) Then
-                    Me.m_ptStartPoint_Seg = IntersersctionPoint
-                    Me.m_PreviousSegData.EndPoint_Seg = IntersersctionPoint
+                If GetTestPlane(m_ptEndPoint_Seg.Subtract(m_ptStartPoint_Seg)).IntersectWith(Me.m_PreviousSegData.RailLine, IntersectionPoint, ToleranceToUse) Then
+                    Me.m_ptStartPoint_Seg = IntersectionPoint
+                    Me.m_PreviousSegData.EndPoint_Seg = IntersectionPoint
                     Me.m_PreviousSegData.CreatePostLocations()
                 End If
             End If
@@ -565,12 +565,12 @@ Public Class HandRail_linear_SegmentData
         End Set
     End Property
 
-    Public Property PysicalClear() As Double
+    Public Property PhysicalClear() As Double
         Get
-            Return Me.m_dPysicalClear
+            Return Me.m_dPhysicalClear
         End Get
         Set(ByVal Value As Double)
-            Me.m_dPysicalClear = Value
+            Me.m_dPhysicalClear = Value
         End Set
     End Property
 
@@ -989,15 +989,15 @@ Public Class HandRail_linear_SegmentData
     ''' onto plane 5, or plane 6 in one case. Returns Nothing until a straight beam has been added,
     ''' because working planes are only created in AddStraightBeam.
     ''' </summary>
-    Public Function GetPointOnBeamWorkPlane(ByVal InitalPoint As Geometry.Point3d) As Geometry.Point3d
+    Public Function GetPointOnBeamWorkPlane(ByVal InitialPoint As Geometry.Point3d) As Geometry.Point3d
 
         Dim ReturnPoint As Geometry.Point3d = Nothing
         Dim TempList As List(Of Geometry.Plane)
         If Me.m_lstWorkingPlanes.Count > 0 Then
             TempList = CType(Me.m_lstWorkingPlanes.Item(Me.m_iWhichBeam), List(Of Geometry.Plane))
             'guaranteeing that the output point will lay in the centre plane of the passed point
-            Dim TempPoint0 As Geometry.Point3d = InitalPoint.OrthoProject(TempList(Me.m_iWhichPlane)).OrthoProject(TempList(5))
-            Dim TempPoint1 As Geometry.Point3d = InitalPoint.OrthoProject(TempList(Me.m_iWhichPlane)).OrthoProject(TempList(6))
+            Dim TempPoint0 As Geometry.Point3d = InitialPoint.OrthoProject(TempList(Me.m_iWhichPlane)).OrthoProject(TempList(5))
+            Dim TempPoint1 As Geometry.Point3d = InitialPoint.OrthoProject(TempList(Me.m_iWhichPlane)).OrthoProject(TempList(6))
             Dim TempVec As Geometry.Vector3d = TempPoint0.Subtract(TempPoint1).GetNormal
             Dim TempDistance As Double = TempPoint0.DistanceTo(TempPoint1)
 
@@ -1025,16 +1025,16 @@ Public Class HandRail_linear_SegmentData
                     ' PostDataRecord must already have been set through HRPostType when this
                     ' branch is reached.
                     If Me.PostDataRecord.Item(3) = 1 Then
-                        ReturnPoint = InitalPoint.OrthoProject(TempList(Me.m_iWhichPlane)).OrthoProject(TempList(6))
+                        ReturnPoint = InitialPoint.OrthoProject(TempList(Me.m_iWhichPlane)).OrthoProject(TempList(6))
                     Else
-                        ReturnPoint = InitalPoint.OrthoProject(TempList(Me.m_iWhichPlane)).OrthoProject(TempList(5))
+                        ReturnPoint = InitialPoint.OrthoProject(TempList(Me.m_iWhichPlane)).OrthoProject(TempList(5))
                     End If
 
                 Else
-                    ReturnPoint = InitalPoint.OrthoProject(TempList(Me.m_iWhichPlane)).OrthoProject(TempList(5))
+                    ReturnPoint = InitialPoint.OrthoProject(TempList(Me.m_iWhichPlane)).OrthoProject(TempList(5))
                 End If
             Else
-                ReturnPoint = InitalPoint.OrthoProject(TempList(Me.m_iWhichPlane)).OrthoProject(TempList(5))
+                ReturnPoint = InitialPoint.OrthoProject(TempList(Me.m_iWhichPlane)).OrthoProject(TempList(5))
             End If
         End If
         Return ReturnPoint
@@ -1373,7 +1373,7 @@ Public Class HandRail_linear_SegmentData
     End Property
 
     ''' <summary>
-    ''' AddStraightBeam, GetTestPlane and InitialisStartPreviousEndPoints use this link and write
+    ''' AddStraightBeam, GetTestPlane and InitialiseStartPreviousEndPoints use this link and write
     ''' this segment's start into the previous segment's end, so set it before adding beams.
     ''' </summary>
     Public Sub SetPreviousSegData(ByRef Value As HandRail_linear_SegmentData)

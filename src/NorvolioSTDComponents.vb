@@ -122,7 +122,7 @@ Module NorvolioSTDComponents
         Return CreateSpecialPart(BlckSt, AsDb, BlockName, InsertPoint, TmpVEct, BlockName, Material)
     End Function
 
-    Private Function CreateSpecialPart(BlockID As Autodesk.AutoCAD.DatabaseServices.ObjectId, AsDb As Autodesk.AdvanceSteel.DocumentManagement.OpenDatabase, BlockName As String, OriginPoint As Point3d, XVector As Vector3d, ItemNumber As String, Materail As String) As Modelling.SpecialPart
+    Private Function CreateSpecialPart(BlockID As Autodesk.AutoCAD.DatabaseServices.ObjectId, AsDb As Autodesk.AdvanceSteel.DocumentManagement.OpenDatabase, BlockName As String, OriginPoint As Point3d, XVector As Vector3d, ItemNumber As String, Material As String) As Modelling.SpecialPart
 
         XVector = XVector.GetNormal
         Dim ZVector As Vector3d = Vector3d.kZAxis
@@ -141,7 +141,7 @@ Module NorvolioSTDComponents
             spPart.SetFrom(AsDb, BlockName, False, 1)
         End If
         spPart.ItemNumber = ItemNumber
-        spPart.Material = Materail
+        spPart.Material = Material
         spPart.Scale = 1
         spPart.Role = "HR_Post"
         ' Weight is read after the block and scale are set on the part.

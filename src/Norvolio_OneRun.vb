@@ -141,7 +141,7 @@ Public Class Norvolio_OneRun
                 m_objLineSegs(iSegNum).HRPostType = Norvolio_Enums.mwPostType.mwPostType_Top
                 m_objLineSegs(iSegNum).StartPoint_Seg = m_ptStartPoint
                 m_objLineSegs(iSegNum).StartOffset = m_dOffsetStart
-                m_objLineSegs(iSegNum).ManualGauge = GetBasedOneObjectType(colObjects(i))
+                m_objLineSegs(iSegNum).ManualGauge = GetOffsetBasedOnObjectType(colObjects(i))
 
                 'Add all the selected beams
                 m_objLineSegs(iSegNum).AddSupportBeam = colObjects(i)
@@ -151,11 +151,11 @@ Public Class Norvolio_OneRun
                 If objCurrent.IsKindOf(FilerObject.eObjectType.kContourPlate) = True Then    'Add Kick plate (knocks colObjects)
                     If m_objLineSegs.Count > 1 Then
                         'Run initalisation (set previous end point and start point) on the previous segment
-                        m_objLineSegs(m_objLineSegs.Count - 1).InitialisStartPreviousEndPoints(False)
+                        m_objLineSegs(m_objLineSegs.Count - 1).InitialiseStartPreviousEndPoints(False)
                     End If
                     CreateNewSegment(DefaultSeg, iSegNum)
                     m_objLineSegs(iSegNum).HRPostType = Norvolio_Enums.mwPostType.mwPostType_Top
-                    m_objLineSegs(iSegNum).ManualGauge = GetBasedOneObjectType(objCurrent)
+                    m_objLineSegs(iSegNum).ManualGauge = GetOffsetBasedOnObjectType(objCurrent)
                     m_objLineSegs(iSegNum).AddSupportBeam = objCurrent
                 ElseIf objCurrent.IsKindOf(FilerObject.eObjectType.kBeam) = True Then 'New Beam Startpoint is based on end point
                     ' A segment holding one bent beam takes nothing more, so the next beam starts
@@ -163,13 +163,13 @@ Public Class Norvolio_OneRun
                     If m_objLineSegs(iSegNum).SupportBeamCount(Norvolio_Enums.eMW_SupportBeamCountType.BentBeamCount) = 1 Then
                         If m_objLineSegs.Count > 1 Then
                             'Run initalisation (set previous end point and start point) on the previous segment
-                            m_objLineSegs(m_objLineSegs.Count - 1).InitialisStartPreviousEndPoints(False)
+                            m_objLineSegs(m_objLineSegs.Count - 1).InitialiseStartPreviousEndPoints(False)
                         End If
 
                         ''End Point of the New Segment is start point of the start of the beam prerequisite to next point to the following beam
                         CreateNewSegment(DefaultSeg, iSegNum)
                         m_objLineSegs(iSegNum).HRPostType = Norvolio_Enums.mwPostType.mwPostType_Top
-                        m_objLineSegs(iSegNum).ManualGauge = GetBasedOneObjectType(objCurrent)
+                        m_objLineSegs(iSegNum).ManualGauge = GetOffsetBasedOnObjectType(objCurrent)
                         m_objLineSegs(iSegNum).AddSupportBeam = objCurrent
 
                     ElseIf m_objLineSegs(iSegNum).SupportBeamCount(Norvolio_Enums.eMW_SupportBeamCountType.StraightBeamCount) > 0 Then
@@ -181,13 +181,13 @@ Public Class Norvolio_OneRun
                         Else 'Add new Segment for new Line
                             'Run initalisation (set previous end point and start point) on the previous segment
                             If m_objLineSegs.Count() >= 1 Then
-                                m_objLineSegs.Last.InitialisStartPreviousEndPoints(False)
+                                m_objLineSegs.Last.InitialiseStartPreviousEndPoints(False)
                             End If
 
                             'End Point of the New Segment is start point of the start of the beam prerequisite to next point to the following beam
                             CreateNewSegment(DefaultSeg, iSegNum)
                             m_objLineSegs(iSegNum).HRPostType = Norvolio_Enums.mwPostType.mwPostType_Top
-                            m_objLineSegs(iSegNum).ManualGauge = GetBasedOneObjectType(objCurrent)
+                            m_objLineSegs(iSegNum).ManualGauge = GetOffsetBasedOnObjectType(objCurrent)
                             m_objLineSegs(iSegNum).AddSupportBeam = objCurrent
                         End If
                     Else   'For First Bent beam
@@ -203,7 +203,7 @@ Public Class Norvolio_OneRun
         m_objLineSegs(iSegNum).EndOffset = m_dOffsetEnd
 
         m_objLineSegs(iSegNum).EndPoint_Seg = m_objLineSegs(iSegNum).GetPointOnBeamWorkPlane(m_ptEndPoint)
-        m_objLineSegs(iSegNum).InitialisStartPreviousEndPoints(True)
+        m_objLineSegs(iSegNum).InitialiseStartPreviousEndPoints(True)
 
         ' VB passes a property ByRef by copying it in and writing it back, so each segment's
         ' PreviousSegmentLength ends up equal to its own SegmentLength. The helper's return value

@@ -103,7 +103,7 @@ Public Class Norvolio_Paneled
                 m_objLineSegs(sr_int).ConnType_Start = 1
                 m_objLineSegs(sr_int).ConnType_End = 1
 
-                m_objLineSegs(sr_int).ManualGauge = Common.GetBasedOneObjectType(RailPath(i))
+                m_objLineSegs(sr_int).ManualGauge = Common.GetOffsetBasedOnObjectType(RailPath(i))
                 m_objLineSegs(sr_int).AddSupportBeam = RailPath(i)
                 Continue For
             End If
@@ -120,7 +120,7 @@ Public Class Norvolio_Paneled
                 If m_objLineSegs.Count > 1 Then
                     ' The current last segment is finalised before a new one is linked to it. This
                     ' happens only when more than one segment exists.
-                    m_objLineSegs(m_objLineSegs.Count - 1).InitialisStartPreviousEndPoints(False)
+                    m_objLineSegs(m_objLineSegs.Count - 1).InitialiseStartPreviousEndPoints(False)
                 End If
 
                 CreateNewSegment(SegLoc, sr_int)
@@ -128,7 +128,7 @@ Public Class Norvolio_Paneled
                 m_objLineSegs(sr_int).ConnType_Start = 1
                 m_objLineSegs(sr_int).ConnType_End = 1
 
-                m_objLineSegs(sr_int).ManualGauge = Common.GetBasedOneObjectType(curBeam)
+                m_objLineSegs(sr_int).ManualGauge = Common.GetOffsetBasedOnObjectType(curBeam)
                 m_objLineSegs(sr_int).AddSupportBeam = curBeam
 
 
@@ -138,7 +138,7 @@ Public Class Norvolio_Paneled
                 If m_objLineSegs(sr_int).SupportBeamCount(Norvolio_Enums.eMW_SupportBeamCountType.BentBeamCount) = 1 Then
                     'we need to add another segment
                     If m_objLineSegs.Count > 1 Then
-                        m_objLineSegs(m_objLineSegs.Count - 1).InitialisStartPreviousEndPoints(False)
+                        m_objLineSegs(m_objLineSegs.Count - 1).InitialiseStartPreviousEndPoints(False)
                     End If
 
 
@@ -147,7 +147,7 @@ Public Class Norvolio_Paneled
                     m_objLineSegs(sr_int).ConnType_Start = 1
                     m_objLineSegs(sr_int).ConnType_End = 1
 
-                    m_objLineSegs(sr_int).ManualGauge = Common.GetBasedOneObjectType(curBeam)
+                    m_objLineSegs(sr_int).ManualGauge = Common.GetOffsetBasedOnObjectType(curBeam)
                     m_objLineSegs(sr_int).AddSupportBeam = curBeam
 
                 ElseIf m_objLineSegs(sr_int).SupportBeamCount(Norvolio_Enums.eMW_SupportBeamCountType.StraightBeamCount) > 0 Then
@@ -158,7 +158,7 @@ Public Class Norvolio_Paneled
                         m_objLineSegs(sr_int).AddSupportBeam = curBeam
                     Else
                         If m_objLineSegs.Count >= 1 Then
-                            m_objLineSegs.Last.InitialisStartPreviousEndPoints(False)
+                            m_objLineSegs.Last.InitialiseStartPreviousEndPoints(False)
                         End If
 
                         CreateNewSegment(SegLoc, sr_int)
@@ -166,7 +166,7 @@ Public Class Norvolio_Paneled
                         m_objLineSegs(sr_int).ConnType_Start = 1
                         m_objLineSegs(sr_int).ConnType_End = 1
 
-                        m_objLineSegs(sr_int).ManualGauge = Common.GetBasedOneObjectType(curBeam)
+                        m_objLineSegs(sr_int).ManualGauge = Common.GetOffsetBasedOnObjectType(curBeam)
                         m_objLineSegs(sr_int).AddSupportBeam = curBeam
 
 
@@ -186,7 +186,7 @@ Public Class Norvolio_Paneled
         m_objLineSegs(sr_int).EndPoint_Seg = m_objLineSegs(sr_int).GetPointOnBeamWorkPlane(m_ptEndPoint)
 
         ' Only the last segment is finalised with True.
-        m_objLineSegs(sr_int).InitialisStartPreviousEndPoints(True)
+        m_objLineSegs(sr_int).InitialiseStartPreviousEndPoints(True)
         ' After Query every segment's previous length equals its current length, so both saved
         ' lengths start out the same.
         m_objLineSegs.ForEach(Sub(x) x.PreviousSegmentLength = x.SegmentLength)
@@ -270,7 +270,7 @@ Public Class Norvolio_Paneled
                 Filer.WriteItem(Seg_Z.ConnType_Start, SegName & "StartConType")
                 Filer.WriteItem(Seg_Z.ConnType_End, SegName & "EndConType")
                 Filer.WriteItem(Seg_Z.MaxPanelLength, SegName & "MaxPanelLength")
-                Filer.WriteItem(Seg_Z.PysicalClear, SegName & "PhysicalClear")
+                Filer.WriteItem(Seg_Z.PhysicalClear, SegName & "PhysicalClear")
                 Filer.WriteItem(Seg_Z.ManualGauge, SegName & "SegManualGauge")
                 Filer.WriteItem(Seg_Z.SegmentLength, SegName & "SegmentLength")
                 Filer.WriteItem(Seg_Z.PreviousSegmentLength, SegName & "PrevSegmentLength")
@@ -399,7 +399,7 @@ Public Class Norvolio_Paneled
 
             Seg_Z.ConnType_Start = Convert.ToInt32(Filer.ReadItem(SegName & "StartConType"))
             Seg_Z.ConnType_End = Convert.ToInt32(Filer.ReadItem(SegName & "EndConType"))
-            Seg_Z.PysicalClear = Convert.ToDouble(Filer.ReadItem(SegName & "PhysicalClear"))
+            Seg_Z.PhysicalClear = Convert.ToDouble(Filer.ReadItem(SegName & "PhysicalClear"))
             Seg_Z.MaxPanelLength = Convert.ToDouble(Filer.ReadItem(SegName & "MaxPanelLength"))
             Seg_Z.SegmentLength = Convert.ToDouble(Filer.ReadItem(SegName & "SegmentLength"))
             Seg_Z.PreviousSegmentLength = Convert.ToDouble(Filer.ReadItem(SegName & "PrevSegmentLength"))

@@ -28,8 +28,8 @@ Public Class PolyBeamByCorners
     Private m_pStoredStartPoint As Point3d
     Private m_pStoredEndPoint As Point3d
 
-    Public Sub New(ProfileHHashName As String)
-        m_sProfileName = ProfileHHashName
+    Public Sub New(ProfileHashName As String)
+        m_sProfileName = ProfileHashName
         m_sClassName = Common.GetProfileClass(m_sProfileName)
         m_sSectionName = Common.GetProfileName(m_sProfileName)
     End Sub
@@ -301,14 +301,14 @@ Public Class PolyBeamByCorners
     ''' have reversed or collapsed the segment. Equal distances count as negative, so a
     ''' zero-length segment is skipped.
     ''' </summary>
-    Private Function IsNegetiveSegment(SP As Point3d, SP_SegPt As Point3d, EP_SegPt As Point3d) As Boolean
-        Dim bNegetive As Boolean = True
+    Private Function IsNegativeSegment(SP As Point3d, SP_SegPt As Point3d, EP_SegPt As Point3d) As Boolean
+        Dim bNegative As Boolean = True
         Dim d1 As Double = SP.DistanceTo(EP_SegPt)
         Dim d2 As Double = SP.DistanceTo(SP_SegPt)
 
-        If d1 - d2 > 0 Then bNegetive = False
+        If d1 - d2 > 0 Then bNegative = False
 
-        Return bNegetive
+        Return bNegative
     End Function
 
     Private Structure CreatedRailSubPart
@@ -339,7 +339,7 @@ Public Class PolyBeamByCorners
             Dim sAddLegName As String
             ' A reversed segment is still built and listed but not recorded, so it is neither
             ' finalised nor welded.
-            If Me.IsNegetiveSegment(Me.m_lstOffsetCornerPoints.Item(iVectCount), Me.m_arrMyPoints(i), Me.m_arrMyPoints(i + 1)) = False Then
+            If Me.IsNegativeSegment(Me.m_lstOffsetCornerPoints.Item(iVectCount), Me.m_arrMyPoints(i), Me.m_arrMyPoints(i + 1)) = False Then
 
                 bSBCreated = FinaliseObjects.FinalizeObjectAsCreatedObjectInformation(CreatedSB, arrCOI, Role, RoleNo)
                 Dim temp1 As CreatedRailSubPart
@@ -439,12 +439,12 @@ Public Class PolyBeamByCorners
         ' Every recorded part is welded to the first recorded part at its own weld point.
         Dim q As IEnumerable(Of CreatedRailSubPart) = From X As CreatedRailSubPart In lstCreatedRailPart Where X.AddedToDB
 
-        Dim FirstCreatedObect As CreatedRailSubPart = q.FirstOrDefault
-        If IsNothing(FirstCreatedObect) = False Then
+        Dim FirstCreatedObject As CreatedRailSubPart = q.FirstOrDefault
+        If IsNothing(FirstCreatedObject) = False Then
             For i1 As Integer = 0 To lstCreatedRailPart.Count - 1
                 Dim TempCrSubPart As CreatedRailSubPart = lstCreatedRailPart.Item(i1)
                 If TempCrSubPart.AddedToDB Then
-                    Common.CreateWeldAt(arrCOI, WeldType, WeldSize, TempCrSubPart.CreatedObj, FirstCreatedObect.CreatedObj, TempCrSubPart.WeldPoint, Vector3d.kXAxis, Vector3d.kYAxis, WeldNo)
+                    Common.CreateWeldAt(arrCOI, WeldType, WeldSize, TempCrSubPart.CreatedObj, FirstCreatedObject.CreatedObj, TempCrSubPart.WeldPoint, Vector3d.kXAxis, Vector3d.kYAxis, WeldNo)
 
                 End If
             Next

@@ -23,7 +23,7 @@ Public Class PostTests
         DocumentManager.NewDrawing()
         Dim post As New CreatePostBase("Post_ThreeBalls")
         post(PostProfile) = Norvolio_Enums.mwPostType.mwPostType_AngleBase
-        post.PlatePlate = New Plane(P(0, 0, 0), New Vector3d(0, -1, 2))
+        post.PlatePlane = New Plane(P(0, 0, 0), New Vector3d(0, -1, 2))
         post.PlateDetails(10, 150, 150, 0, 0, 0, 0, Math.Atan(0.5))
         post.HoleData(14, 2, 2, 100, 100)
         post.BallDiameter = 60
