@@ -42,19 +42,19 @@ Public Module Common
 
 #Region "Functions"
 
-  Public Function GetProfileClass(ByVal passedPoint As String) As String
-    Dim szInputLine As String = "#@§@#"
+  Public Function GetProfileClass(ByVal ProfileHashName As String) As String
+    Dim szSeparator As String = "#@§@#"
 
     ' "A#@§@#B" gives class "A". Without the separator, the whole string comes back as the class.
-    Dim strArray() As String = passedPoint.Split(szInputLine, StringSplitOptions.None)
+    Dim strArray() As String = ProfileHashName.Split(szSeparator, StringSplitOptions.None)
     Return strArray(0)
   End Function
 
-  Public Function GetProfileName(ByVal passedPoint As String) As String
-    Dim szInputLine As String = "#@§@#"
+  Public Function GetProfileName(ByVal ProfileHashName As String) As String
+    Dim szSeparator As String = "#@§@#"
 
     ' Without the separator there is no element 1, so this throws IndexOutOfRangeException.
-    Dim strArray() As String = passedPoint.Split(szInputLine, StringSplitOptions.None)
+    Dim strArray() As String = ProfileHashName.Split(szSeparator, StringSplitOptions.None)
     Return strArray(1)
   End Function
 
@@ -223,10 +223,10 @@ Public Module Common
   ''' <summary>
   ''' Get Acad Point Id From AS Point 
   ''' </summary>
-  ''' <param name="PassedHole">Hole</param>
+  ''' <param name="PassedPart">Special part</param>
   ''' <returns></returns>
-  Function GetAutoCADOID(ByVal PassedHole As SpecialPart) As ObjectId
-    Dim ManagedId As Autodesk.AdvanceSteel.CADLink.Database.ObjectId = DatabaseManager.GetReprId(PassedHole)
+  Function GetAutoCADOID(ByVal PassedPart As SpecialPart) As ObjectId
+    Dim ManagedId As Autodesk.AdvanceSteel.CADLink.Database.ObjectId = DatabaseManager.GetReprId(PassedPart)
     Dim objId As ObjectId = New ObjectId(ManagedId.AsOldId())
     Return objId
   End Function
@@ -249,11 +249,11 @@ Public Module Common
   ''' GetPlanes
   ''' </summary>
   ''' <param name="PassedObject">Passed Object</param>
-  ''' <param name="ThreePlaneList">List All Three main Planes</param>
+  ''' <param name="PlaneList">Receives the seven working planes</param>
   ''' <param name="OffsetFromWeb">Offset From Web</param>
   ''' <returns>Indicates if planes created</returns>
   ''' <remarks></remarks>
-  Public Function GetPlanes(ByVal PassedObject As Beam, ByRef ThreePlaneList As List(Of Plane), ByVal OffsetFromWeb As Double, ByVal BeamGaugeOffset As Double, Optional ByVal TestingPoints As List(Of Point3d) = Nothing) As Boolean
+  Public Function GetPlanes(ByVal PassedObject As Beam, ByRef PlaneList As List(Of Plane), ByVal OffsetFromWeb As Double, ByVal BeamGaugeOffset As Double, Optional ByVal TestingPoints As List(Of Point3d) = Nothing) As Boolean
     Dim pntBeamStart As Point3d = PassedObject.GetPointAtStart()
     Dim pntBeamEnd As Point3d = PassedObject.GetPointAtEnd()
 
@@ -287,31 +287,31 @@ Public Module Common
     vCrossZ = vCrossX.CrossProduct(vCrossY)
 
     'Intersection
-    Dim InterSectionHole As IntersectionRay = New IntersectionRay(PassedObject, Autodesk.AdvanceSteel.Modeler.BodyContext.eBodyContext.kDetailed)
-    InterSectionHole.SetTolerance(1000.0, 1000.0)
-    Dim branchesCount As Integer = 0
+    Dim InterSectionFlange As IntersectionRay = New IntersectionRay(PassedObject, Autodesk.AdvanceSteel.Modeler.BodyContext.eBodyContext.kDetailed)
+    InterSectionFlange.SetTolerance(1000.0, 1000.0)
+    Dim HitCount As Integer = 0
 
     ' The first ray starts at the middle of the beam extents and runs across the beam along
     ' vCrossY, using the detailed body. Planes are added only when it hits.
-    If InterSectionHole.IntersectWith(pntLastIntersection, vCrossY, branchesCount) Then
+    If InterSectionFlange.IntersectWith(pntLastIntersection, vCrossY, HitCount) Then
       ' The list is appended to and never cleared, so it must not be Nothing. Callers read the
       ' planes by position: 0 goes through the beam start with normal vCrossY, 1 is gauge offset
       ' along vCrossY, 2 is gauge offset the opposite way with the normal reversed, 3 is the last
       ' hit plus OffsetFromWeb, and 4 is the first hit offset the opposite way. Indexes 5 and 6
       ' follow below, seven planes in total.
-      ThreePlaneList.Add(New Plane(GeometryFunctions.GetPointInDirection(pntBeamStart, vCrossY, 0.0), vCrossY))
-      ThreePlaneList.Add(New Plane(GeometryFunctions.GetPointInDirection(pntBeamStart, vCrossY, BeamGaugeOffset), vCrossY))
-      ThreePlaneList.Add(New Plane(GeometryFunctions.GetPointInDirection(pntBeamStart, GeometryFunctions.GetVectorInverse(vCrossY, False), BeamGaugeOffset), GeometryFunctions.GetVectorInverse(vCrossY, False)))
-      ThreePlaneList.Add(New Plane(GeometryFunctions.GetPointInDirection(InterSectionHole.GetLast, vCrossY, OffsetFromWeb), vCrossY))
-      ThreePlaneList.Add(New Plane(GeometryFunctions.GetPointInDirection(InterSectionHole.GetFirst, GeometryFunctions.GetVectorInverse(vCrossY, False), OffsetFromWeb), GeometryFunctions.GetVectorInverse(vCrossY, False)))
+      PlaneList.Add(New Plane(GeometryFunctions.GetPointInDirection(pntBeamStart, vCrossY, 0.0), vCrossY))
+      PlaneList.Add(New Plane(GeometryFunctions.GetPointInDirection(pntBeamStart, vCrossY, BeamGaugeOffset), vCrossY))
+      PlaneList.Add(New Plane(GeometryFunctions.GetPointInDirection(pntBeamStart, GeometryFunctions.GetVectorInverse(vCrossY, False), BeamGaugeOffset), GeometryFunctions.GetVectorInverse(vCrossY, False)))
+      PlaneList.Add(New Plane(GeometryFunctions.GetPointInDirection(InterSectionFlange.GetLast, vCrossY, OffsetFromWeb), vCrossY))
+      PlaneList.Add(New Plane(GeometryFunctions.GetPointInDirection(InterSectionFlange.GetFirst, GeometryFunctions.GetVectorInverse(vCrossY, False), OffsetFromWeb), GeometryFunctions.GetVectorInverse(vCrossY, False)))
 
       'Intersection
       Dim InterSectionWeb As IntersectionRay = New IntersectionRay(PassedObject, Autodesk.AdvanceSteel.Modeler.BodyContext.eBodyContext.kNormal)
       ' If this second ray misses, planes 0 to 4 stay in the list but the function returns False.
-      If InterSectionWeb.IntersectWith(pntLastIntersection, vCrossZ, branchesCount) Then
+      If InterSectionWeb.IntersectWith(pntLastIntersection, vCrossZ, HitCount) Then
         ' Index 5 is the highest Z hit and index 6 the lowest, both with normal vCrossZ.
-        ThreePlaneList.Add(New Plane(InterSectionWeb.GetHighestZPoint, vCrossZ))
-        ThreePlaneList.Add(New Plane(InterSectionWeb.GetLowestZPoint, vCrossZ))
+        PlaneList.Add(New Plane(InterSectionWeb.GetHighestZPoint, vCrossZ))
+        PlaneList.Add(New Plane(InterSectionWeb.GetLowestZPoint, vCrossZ))
         blnSuccess = True
       End If
 
@@ -512,9 +512,8 @@ Public Module Common
 #Region "Tools"
 
   Public Function GetSpecialPartWeight(sp As SpecialPart) As Double
-    Dim blockOID As ObjectId = Common.GetAutoCADOID(sp)
     Dim SPName As String = sp.BlockName
-    Dim sngWeight As Double = 0.0
+    Dim dWeight As Double = 0.0
 
     ' Only poly beams in the special part's block add weight. Other entities are skipped, and an
     ' empty block gives 0.
@@ -524,11 +523,11 @@ Public Module Common
       If oObjTemp.IsKindOf(FilerObject.eObjectType.kPolyBeamDBObject) Then
         Dim objPlBm As PolyBeam = CType(oObjTemp, PolyBeam)
         ' Each standard weight is multiplied by 1000, so 0.0125 adds 12.5.
-        sngWeight += (objPlBm.GetStandardWeight(2) * 1000)
+        dWeight += (objPlBm.GetStandardWeight(2) * 1000)
       End If
     Next
 
-    Return sngWeight
+    Return dWeight
   End Function
 
 

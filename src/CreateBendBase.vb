@@ -130,7 +130,7 @@ Public Class CreateBendBase
     ' The lock covers only creating and registering the new database. The element creation below
     ' runs after the unlock.
     DocumentManager.LockCurrentDocument()
-    Dim OpenDatabase As OpenDatabase = Nothing
+    Dim BendDatabase As OpenDatabase = Nothing
 
     ''Create a new database
     Dim pDatabase = Autodesk.AdvanceSteel.CADLink.Database.Database.CreateDatabase(True, False)
@@ -138,7 +138,7 @@ Public Class CreateBendBase
 
     ''Store it in our current DWG document
     Dim doc = DocumentManager.GetCurrentDocument()
-    OpenDatabase = doc.registerDatabase(pDatabase)
+    BendDatabase = doc.registerDatabase(pDatabase)
     DocumentManager.UnlockCurrentDocument()
 
     ' The original database is kept here so it can be restored once the elements are committed,
@@ -162,7 +162,7 @@ Public Class CreateBendBase
       doc.CurrentCADDatabase = currentCADDatabase
     End Try
 
-    Return OpenDatabase
+    Return BendDatabase
   End Function
 
   ''' <summary>

@@ -291,19 +291,18 @@ Public Class CreatePostAtStraightBeam
 		' Shifts the insert point horizontally, at right angles to the beam direction. m_dOffset
 		' is half of H1 for Side, the plate Y offset for SideOffset, and 0 for the other types.
 		InsertPoint = GetPointInDirection(InsertPoint, DirectionReference.CrossProduct(Vector3d.kZAxis).Negate, m_dOffset)
-		Dim TempSpecialPartDirection As Vector3d = DirectionReference
 		Dim BlockID As ObjectId = ObjectId.Null
 		Dim AsDb As OpenDatabase = Nothing
 		' An existing block is reused. Otherwise a block database is built, and CreateSpecialPart
 		' picks the source by checking whether BlockID is valid.
 		If Not cp.BlockExist Then
-			AsDb = cp.CreatePostBlockDatabase(TempSpecialPartDirection)
+			AsDb = cp.CreatePostBlockDatabase(DirectionReference)
 		Else
 			BlockID = cp.BlockID
 		End If
 
 		' Underscores in the block name become spaces in the item number.
-		Created = CreateSpecialPart(BlockID, AsDb, cp.GetBlockName, InsertPoint, TempSpecialPartDirection, cp.FinalPartBlockName.Replace("_", " "), PostNumber, m_sMaterial, m_drPostDataRw.Item("PostMass"), SP, PostCreatedInformation)
+		Created = CreateSpecialPart(BlockID, AsDb, cp.GetBlockName, InsertPoint, DirectionReference, cp.FinalPartBlockName.Replace("_", " "), PostNumber, m_sMaterial, m_drPostDataRw.Item("PostMass"), SP, PostCreatedInformation)
 		If Created Then
 			PostNumber += 1
 		End If
@@ -313,7 +312,6 @@ Public Class CreatePostAtStraightBeam
 	Private Function CreateSpecialPart(ByVal BlockID As ObjectId, ByVal AsDb As OpenDatabase, ByVal BlockName As String, ByVal OriginPoint As Point3d, ByVal XVector As Vector3d, ByVal ItemNumber As String, ByVal PostNumber As Integer, ByVal Mat As String, ByVal Mass As Double, ByRef SpecialPart As SpecialPart, ByRef PostInformation As CreatedObjectInformation) As Boolean
 		Dim OriginalHorizontalPartVector As Vector3d = Vector3d.kZAxis
 		' Set coordinate system.
-		Dim cv As Vector3d = XVector.CrossProduct(OriginalHorizontalPartVector)
 		Dim Mat3D As New Matrix3d
 		Dim WantedHorizontalPartVector As Vector3d = XVector.CrossProduct(OriginalHorizontalPartVector)
 		Dim WantedPostVector As Vector3d

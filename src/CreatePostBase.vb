@@ -61,10 +61,10 @@ Public Class CreatePostBase
     Private m_dKPSlotSize As Double
     Private m_dKPHoleXOffset As Double
     Private m_dKPYSpace As Double
-    Private m_dKPYCount As Integer
+    Private m_iKPYCount As Integer
     Private m_dBallDiameter As Double
     Private m_iKPSide As Integer
-    Private m_dVertOffset As Integer
+    Private m_iVertOffset As Integer
     Private m_sHashBracketCode As String
     Private m_sHashOffsetCode As String
 
@@ -191,14 +191,14 @@ Public Class CreatePostBase
         m_dKPSlotSize = SlotSize
         m_dKPHoleXOffset = XOffset
         m_dKPYSpace = YSpace
-        m_dKPYCount = YCount
+        m_iKPYCount = YCount
     End Sub
 
     Public Sub KPLocationData(ByVal Side As Integer, ByVal VertOffset As Double, HashBracketCode As String, HashOffsetCode As String)
         m_iKPSide = Side
-        ' m_dVertOffset is an Integer, so the Double is rounded here using VB's round-half-to-even
+        ' m_iVertOffset is an Integer, so the Double is rounded here using VB's round-half-to-even
         ' rule. For example, 12.5 becomes 12 and 13.5 becomes 14.
-        m_dVertOffset = VertOffset
+        m_iVertOffset = VertOffset
 
         m_sHashBracketCode = HashBracketCode
         m_sHashOffsetCode = HashOffsetCode
@@ -650,7 +650,7 @@ Public Class CreatePostBase
         Dim ptDummy2 As Point3d = Nothing
         ' Side values greater than 1 select +X here. CreateKPBracket uses the mirrored choice, −X.
         Dim vDir As Vector3d = If(m_iKPSide > 1, Vector3d.kXAxis, GeometryFunctions.GetVectorInverse(Vector3d.kXAxis, False))
-        Dim PointAtZ As Point3d = GeometryFunctions.GetPointInDirection(m_ptOrigin, Vector3d.kZAxis, m_dVertOffset)
+        Dim PointAtZ As Point3d = GeometryFunctions.GetPointInDirection(m_ptOrigin, Vector3d.kZAxis, m_iVertOffset)
         PointAtZ = GeometryFunctions.GetPointInDirection(PointAtZ, vDir, OffsetY)
         ' The bracket centre is moved along Y by OffsetFront − thickness − LongLeg/2. For example,
         ' 120, 10 and 80 give 70. CreateKPBracket moves the same amount along −Y.
@@ -687,7 +687,7 @@ Public Class CreatePostBase
                 ' offsets it by the plate thickness along vDir.
                 CSH.SetCoordSystem(OriginHoles.OrthoProject(New Plane(PointAtXSide, Vector3d.kYAxis)), vDir, Vector3d.kZAxis, vDir.CrossProduct(Vector3d.kZAxis))
                 ' DX 1 and NX 1 give a single column of YCount slotted holes spaced YSpace apart.
-                CreatedObjectIDs.Add(CreateHolesInPlate(TopPlate, CSH, m_dKPDia, 1, m_dKPYSpace, 1, m_dKPYCount))
+                CreatedObjectIDs.Add(CreateHolesInPlate(TopPlate, CSH, m_dKPDia, 1, m_dKPYSpace, 1, m_iKPYCount))
                 CreatedObjectIDs.Add(Common.GetAutoCADOID(TopPlate))
                 bIsCreated = True
             End If
@@ -702,7 +702,7 @@ Public Class CreatePostBase
         Dim ptDummy As Point3d = Nothing
         Dim ptDummy2 As Point3d = Nothing
         Dim vDir As Vector3d = If(m_iKPSide > 1, GeometryFunctions.GetVectorInverse(Vector3d.kXAxis, False), Vector3d.kXAxis)
-        Dim PointAtZ As Point3d = GeometryFunctions.GetPointInDirection(m_ptOrigin, Vector3d.kZAxis, m_dVertOffset)
+        Dim PointAtZ As Point3d = GeometryFunctions.GetPointInDirection(m_ptOrigin, Vector3d.kZAxis, m_iVertOffset)
         PointAtZ = GeometryFunctions.GetPointInDirection(PointAtZ, vDir, OffsetY)
         PointAtZ = GeometryFunctions.GetPointInDirection(PointAtZ, GeometryFunctions.GetVectorInverse(Vector3d.kYAxis, False), m_dKPOffsetFront - m_dKPThickness - m_dKPLongLeg / 2)
         ' Create Bracket
@@ -734,7 +734,7 @@ Public Class CreatePostBase
                 TopPlate.WriteToDb()
                 Dim CSH As Matrix3d = New Matrix3d
                 CSH.SetCoordSystem(GeometryFunctions.GetPointInDirection(PointAtXSide, vDir, m_dKPThickness), vDir, Vector3d.kZAxis, vDir.CrossProduct(Vector3d.kZAxis))
-                CreatedObjectIDs.Add(CreateHolesInPlate(TopPlate, CSH, m_dKPDia, 1, m_dKPYSpace, 1, m_dKPYCount))
+                CreatedObjectIDs.Add(CreateHolesInPlate(TopPlate, CSH, m_dKPDia, 1, m_dKPYSpace, 1, m_iKPYCount))
                 CreatedObjectIDs.Add(Common.GetAutoCADOID(TopPlate))
                 bIsCreated = True
             End If

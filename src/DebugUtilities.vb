@@ -98,7 +98,7 @@ Public Module DebugUtilities
                     IsBlockNameExist = True
                 End If
             End If
-        Catch generatedExceptionName As System.Exception
+        Catch ex As System.Exception
             ed.WriteMessage(vbLf + "Invalid block name.")
         Finally
             If Nothing IsNot blockTbl Then
@@ -136,9 +136,9 @@ Public Module DebugUtilities
                                             ' are looked up as Advance Steel filer objects; other
                                             ' entities are skipped.
                                             If objId.ObjectClass.DxfName.StartsWith("AS") Then
-                                                Dim ksGCADCoreObject As CADAccess.FilerObject
-                                                ksGCADCoreObject = CADAccess.FilerObject.GetFilerObject(CADAccess.DatabaseManager.GetFilerObjectId(New CADLink.Database.ObjectId(objId.OldIdPtr)))
-                                                If ksGCADCoreObject.IsKindOf(CADAccess.FilerObject.eObjectType.kSubElementGCADCollectionObject) Then
+                                                Dim oFilerObject As CADAccess.FilerObject
+                                                oFilerObject = CADAccess.FilerObject.GetFilerObject(CADAccess.DatabaseManager.GetFilerObjectId(New CADLink.Database.ObjectId(objId.OldIdPtr)))
+                                                If oFilerObject.IsKindOf(CADAccess.FilerObject.eObjectType.kSubElementGCADCollectionObject) Then
                                                     spBlockOIDValues.Add(objId)
                                                 End If
                                             End If
@@ -153,7 +153,7 @@ Public Module DebugUtilities
                     tr.Abort()
                 End Using
             End If
-        Catch generatedExceptionName As System.Exception
+        Catch ex As System.Exception
             ed.WriteMessage(vbLf + "Invalid block name.")
         Finally
             If Nothing IsNot blockTbl Then
@@ -282,7 +282,7 @@ Public Module DebugUtilities
                     oBase.Dispose()
                 End If
             End Try
-        Catch generatedExceptionName As System.Exception
+        Catch ex As System.Exception
         Finally
             If Nothing IsNot blockTbl Then
                 blockTbl.Close()
@@ -463,7 +463,7 @@ Public Module DebugUtilities
                     blkRec.Dispose()
                 End If
             End Try
-        Catch generatedExceptionName As System.Exception
+        Catch ex As System.Exception
         Finally
             If Nothing IsNot blockTbl Then
                 blockTbl.Close()

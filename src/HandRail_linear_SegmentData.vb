@@ -12,9 +12,9 @@ Public Class HandRail_linear_SegmentData
     '***************************************************************************************************
 
     Private m_dPhysicalClear As Double = 60  'This is the minimum clearence between hand rail and face of beam or element being fixed to
-    Private m_bPanelised As Integer = 0
-    Private m_dConTypeStart As Integer = 0  'checking if we use this anywhere
-    Private m_dConTypeEnd As Integer = 0  'not currently checking for connection congfig
+    Private m_iPanelised As Integer = 0
+    Private m_iConTypeStart As Integer = 0  'checking if we use this anywhere
+    Private m_iConTypeEnd As Integer = 0  'not currently checking for connection congfig
     '********************************************************************************************
     ' New Stuff
     Private m_vPanelSeg_XVec As Geometry.Vector3d
@@ -38,7 +38,7 @@ Public Class HandRail_linear_SegmentData
     Private m_dDistanceSmallest As Double = 1000000
     Private m_dDistanceLargest As Double = 0
 
-    Private m_bPostsPerpendicularToBeam As Integer = 0
+    Private m_iPostsPerpendicularToBeam As Integer = 0
 
     Private m_dSegmentLength As Double = 0
     Private m_dSegmentLengthPrevious As Double = 0
@@ -476,15 +476,15 @@ Public Class HandRail_linear_SegmentData
 
         If Not IsNothing(Me.m_PreviousSegData) Then
             ' The previous segment's plane list is read with this segment's WhichBeam index.
-            Dim test1 As List(Of Geometry.Plane) = m_lstWorkingPlanes(m_iWhichBeam)
-            Dim test2 As List(Of Geometry.Plane) = Me.m_PreviousSegData.m_lstWorkingPlanes(m_iWhichBeam)
+            Dim ThisPlanes As List(Of Geometry.Plane) = m_lstWorkingPlanes(m_iWhichBeam)
+            Dim PreviousPlanes As List(Of Geometry.Plane) = Me.m_PreviousSegData.m_lstWorkingPlanes(m_iWhichBeam)
 
             ' When plane 5 of both segments is parallel within 0.0001, this segment's selected
             ' plane is cut with the previous rail line. Otherwise the test plane built from this
             ' segment's direction is used.
-            If test1(5).IsParallel(test2(5), New Geometry.Tol(0.0001, 0.0001)) Then
+            If ThisPlanes(5).IsParallel(PreviousPlanes(5), New Geometry.Tol(0.0001, 0.0001)) Then
                 'check if intersects... if it does we have two good points set it as the start and previous end of the segment
-                If test1(Me.m_iWhichPlane).IntersectWith(Me.m_PreviousSegData.RailLine, IntersectionPoint, ToleranceToUse) Then
+                If ThisPlanes(Me.m_iWhichPlane).IntersectWith(Me.m_PreviousSegData.RailLine, IntersectionPoint, ToleranceToUse) Then
                     ' Written straight to the field, so this segment's vectors and length are not
                     ' recomputed. The previous segment's end goes through its setter and is
                     ' re-spaced there.
@@ -539,29 +539,29 @@ Public Class HandRail_linear_SegmentData
 
     Public Property ConnType_Start() As Integer
         Get
-            Return Me.m_dConTypeStart
+            Return Me.m_iConTypeStart
         End Get
         Set(ByVal SetConType_Start As Integer)
-            Me.m_dConTypeStart = SetConType_Start
+            Me.m_iConTypeStart = SetConType_Start
         End Set
     End Property
 
     Public Property ConnType_End() As Integer
         Get
-            Return Me.m_dConTypeEnd
+            Return Me.m_iConTypeEnd
         End Get
         Set(ByVal SetConType_End As Integer)
-            Me.m_dConTypeEnd = SetConType_End
+            Me.m_iConTypeEnd = SetConType_End
         End Set
 
     End Property
 
     Public Property PostsPerpendicular() As Integer
         Get
-            Return Me.m_bPostsPerpendicularToBeam
+            Return Me.m_iPostsPerpendicularToBeam
         End Get
         Set(ByVal Value As Integer)
-            Me.m_bPostsPerpendicularToBeam = Value
+            Me.m_iPostsPerpendicularToBeam = Value
         End Set
     End Property
 
@@ -865,11 +865,11 @@ Public Class HandRail_linear_SegmentData
         '1. index value Argument of the sub is used to get an index of the flattened array
         '2. Agument to call back the Post Location
         '*********************************************************************
-        Dim test1 = (From pt In m_lstPost
+        Dim FoundDistance = (From pt In m_lstPost
                             Where pt.PostIndex = Index
                             Select pt.PostDistance).FirstOrDefault
 
-        Distance = test1
+        Distance = FoundDistance
     End Sub
 
     ''' <summary>
@@ -881,12 +881,12 @@ Public Class HandRail_linear_SegmentData
         '2. Agument to call back the Post Location
         '*********************************************************************
 
-        Dim test1 = (From pt In m_lstCnrPost
+        Dim FoundDistance = (From pt In m_lstCnrPost
                             Where pt.PostIndex = Index
                             Select pt.PostDistance).FirstOrDefault
 
 
-        Distance = test1
+        Distance = FoundDistance
     End Sub
 
     ''' <summary>
@@ -901,20 +901,20 @@ Public Class HandRail_linear_SegmentData
         '2. Agument to call back the Post Location
         '*********************************************************************
 
-        Dim Temp As New Post_Point_Data
-        Temp.SetPost(PostIndex, Me.GetPointOnBeamWorkPlane(GeometryFunctions.GetPointInDirection(Me.StartPoint_Seg, m_vPanelSeg_XVec, PostDistance)), PostDistance)
-        m_lstPost.Add(Temp)
+        Dim NewPost As New Post_Point_Data
+        NewPost.SetPost(PostIndex, Me.GetPointOnBeamWorkPlane(GeometryFunctions.GetPointInDirection(Me.StartPoint_Seg, m_vPanelSeg_XVec, PostDistance)), PostDistance)
+        m_lstPost.Add(NewPost)
 
     End Sub
 
     Public Sub SetCnrPostData(ByVal PostIndex As Integer, ByVal CnrType As Norvolio_Enums.mwCnrPostLocation,
                               ByVal ActualPoint As Geometry.Point3d, ByVal PostDistance As Double)
-        Dim Temp As New Post_Point_Data
+        Dim NewPost As New Post_Point_Data
         ' PostType carries the corner location, and PostCnr, PostCnrCount and PostCnrPoints filter
         ' on it.
-        Temp.PostType = CType(CnrType, Integer)
-        Temp.SetPost(PostIndex, Me.GetPointOnBeamWorkPlane(ActualPoint), PostDistance)
-        m_lstCnrPost.Add(Temp)
+        NewPost.PostType = CType(CnrType, Integer)
+        NewPost.SetPost(PostIndex, Me.GetPointOnBeamWorkPlane(ActualPoint), PostDistance)
+        m_lstCnrPost.Add(NewPost)
     End Sub
 
 
@@ -1200,10 +1200,10 @@ Public Class HandRail_linear_SegmentData
     ''' </summary>
     Public Property Panelised() As Integer
         Get
-            Return m_bPanelised
+            Return m_iPanelised
         End Get
         Set(ByVal Value As Integer)
-            m_bPanelised = Value
+            m_iPanelised = Value
         End Set
     End Property
 
@@ -1424,14 +1424,14 @@ Public Class HandRail_linear_SegmentData
         ' previous end point, normal to PlaneVect. Without a previous segment the plane passes
         ' through this start point.
         If Not IsNothing(Me.m_PreviousSegData) Then
-            Dim test1 As List(Of Geometry.Plane) = m_lstWorkingPlanes(m_iWhichBeam)
-            Dim test2 As List(Of Geometry.Plane) = Me.m_PreviousSegData.m_lstWorkingPlanes(Me.m_PreviousSegData.m_iWhichBeam)
+            Dim ThisPlanes As List(Of Geometry.Plane) = m_lstWorkingPlanes(m_iWhichBeam)
+            Dim PreviousPlanes As List(Of Geometry.Plane) = Me.m_PreviousSegData.m_lstWorkingPlanes(Me.m_PreviousSegData.m_iWhichBeam)
 
 
-            If test1(5).IsParallel(test2(5), New Geometry.Tol(0.0001, 0.001)) Then
+            If ThisPlanes(5).IsParallel(PreviousPlanes(5), New Geometry.Tol(0.0001, 0.001)) Then
                 'just returns the correct plane to be worked on based on what is currently being processed use the alternative 
                 'logic when coming from a rail start or end that has a bend in it .... i think.
-                ReturnPlane = test2(Me.m_PreviousSegData.m_iWhichPlane)
+                ReturnPlane = PreviousPlanes(Me.m_PreviousSegData.m_iWhichPlane)
             Else
 
                 ReturnPlane = New Geometry.Plane(Me.m_PreviousSegData.m_ptEndPoint_Seg, PlaneVect)

@@ -31,7 +31,6 @@ Public Class IntersectionRay
     Sub New(IntBody As Modelling.Beam, Res As eBodyContext, MinVectorDistance As Double, MaxVectorDistance As Double)
         IntersectionBody = IntBody
         BodyResolution = Res
-        IntersectionBody = IntBody
         SetTolerance(MinVectorDistance, MaxVectorDistance)
     End Sub
     Public WriteOnly Property IntersectionBody As Modelling.Beam
@@ -56,17 +55,17 @@ Public Class IntersectionRay
         Dim bHasIntersect As Boolean = False
         Dim pt1 As New Geometry.Point3d(RayPoint)
         Dim pt2 As New Geometry.Point3d(RayPoint)
-        Dim Vy1 As New Geometry.Vector3d(RayDirection)
-        Dim vX2 As New Geometry.Vector3d(RayDirection)
+        Dim vBack As New Geometry.Vector3d(RayDirection)
+        Dim vAhead As New Geometry.Vector3d(RayDirection)
 
         ' The segment starts m_Min behind RayPoint so a hit at or just behind it is still found.
         ' With point (0,0,0), direction X, min 100 and max 500, the segment runs from (-100,0,0)
         ' to (500,0,0). The direction is not normalized, so both lengths scale with its magnitude.
-        vY1 *= -m_Min
-        vX2 *= m_Max
+        vBack *= -m_Min
+        vAhead *= m_Max
 
-        pt1.Add(vY1)
-        pt2.Add(vX2)
+        pt1.Add(vBack)
+        pt2.Add(vAhead)
 
         Dim li As New Geometry.Line3d
         li.Set(pt1, pt2)
@@ -74,10 +73,10 @@ Public Class IntersectionRay
         ' Each ray keeps only its own hits.
         m_LstPoints.Clear()
         If bHasIntersect = True Then
-            For Each timePoint In m_HitPoints
+            For Each ptHit In m_HitPoints
                 ' Distance is measured from pt1, the segment start, so sorting by it follows the
                 ' ray direction.
-                m_LstPoints.Add(New MyPoint(timePoint, timePoint.DistanceTo(pt1)))
+                m_LstPoints.Add(New MyPoint(ptHit, ptHit.DistanceTo(pt1)))
             Next
             m_LstPoints = m_LstPoints.OrderBy(Function(pta) pta.Distance).ToList
             ' The array is rebuilt from the sorted list so the indexer, GetFirst and GetLast see

@@ -75,7 +75,7 @@ Module NorvolioSTDComponents
     ''' reused by ID, and the bend values passed here do not reach it.
     ''' </summary>
     Public Function CreateRBAtPoint(InsertPoint As Point3d, ProfileName As String, XToInsertCnrToCnr As Vector3d, YToBendFromOrigin As Vector3d, ZVector As Vector3d, LengthPreviousLowerLeft As Double, LengthLowerRight As Double, LengthTriLower As Double, HeightTri As Double, BendRadius As Double, BendType As Norvolio_Enums.mwBendType, BlockName As String, Material As String) As Modelling.SpecialPart
-        Dim BlckSt As Autodesk.AutoCAD.DatabaseServices.ObjectId = Autodesk.AutoCAD.DatabaseServices.ObjectId.Null
+        Dim BlockID As Autodesk.AutoCAD.DatabaseServices.ObjectId = Autodesk.AutoCAD.DatabaseServices.ObjectId.Null
         Dim AsDb As Autodesk.AdvanceSteel.DocumentManagement.OpenDatabase = Nothing
         Dim oCreateBend As New CreateBendBase(BlockName)
         If Not (oCreateBend.BlockExist) Then
@@ -83,14 +83,14 @@ Module NorvolioSTDComponents
             oCreateBend.SetBendSpecs(LengthPreviousLowerLeft, LengthLowerRight, LengthTriLower, HeightTri, BendRadius)
             AsDb = oCreateBend.CreateBendBlockDatabase()
         Else
-            BlckSt = oCreateBend.BlockID
+            BlockID = oCreateBend.BlockID
         End If
-        ' Exactly one of BlckSt and AsDb is set. The callee chooses between them by
-        ' BlckSt.IsValid.
-        Return CreateSpecialPartNew(BlckSt, AsDb, BlockName, InsertPoint, XToInsertCnrToCnr, YToBendFromOrigin, ZVector, BlockName, Material)
+        ' Exactly one of BlockID and AsDb is set. The callee chooses between them by
+        ' BlockID.IsValid.
+        Return CreateSpecialPartNew(BlockID, AsDb, BlockName, InsertPoint, XToInsertCnrToCnr, YToBendFromOrigin, ZVector, BlockName, Material)
     End Function
     Public Function CreateCBAtPoint(InsertPoint As Point3d, ProfileName As String, DirectionReference As Vector3d, DirectionReferencePrevious As Vector3d, Redundant As Vector3d, LengthV2_N As Vector3d, BendRadius As Double, BendType As Norvolio_Enums.mwBendType, BlockName As String, Material As String) As Modelling.SpecialPart
-        Dim BlckSt As Autodesk.AutoCAD.DatabaseServices.ObjectId = Autodesk.AutoCAD.DatabaseServices.ObjectId.Null
+        Dim BlockID As Autodesk.AutoCAD.DatabaseServices.ObjectId = Autodesk.AutoCAD.DatabaseServices.ObjectId.Null
         Dim AsDb As Autodesk.AdvanceSteel.DocumentManagement.OpenDatabase = Nothing
         Dim oCreateBend As New CreateBendBase(BlockName)
         If Not (oCreateBend.BlockExist) Then
@@ -98,12 +98,12 @@ Module NorvolioSTDComponents
             oCreateBend.SetBendSpecs(DirectionReference, LengthV2_N, BendRadius)
             AsDb = oCreateBend.CreateBendBlockDatabase()
         Else
-            BlckSt = oCreateBend.BlockID
+            BlockID = oCreateBend.BlockID
         End If
-        Return CreateSpecialPart(BlckSt, AsDb, BlockName, InsertPoint, DirectionReference, BlockName, Material)
+        Return CreateSpecialPart(BlockID, AsDb, BlockName, InsertPoint, DirectionReference, BlockName, Material)
     End Function
     Public Function CreateACBAtPoint(InsertPoint As Point3d, ProfileName As String, DirectionReference As Vector3d, DirectionReferencePrevious As Vector3d, SlopeAng As Double, LengthV2_N As Vector3d, BendRadius As Double, BendType As Norvolio_Enums.mwBendType, BlockName As String, Material As String) As Modelling.SpecialPart
-        Dim BlckSt As Autodesk.AutoCAD.DatabaseServices.ObjectId = Autodesk.AutoCAD.DatabaseServices.ObjectId.Null
+        Dim BlockID As Autodesk.AutoCAD.DatabaseServices.ObjectId = Autodesk.AutoCAD.DatabaseServices.ObjectId.Null
         Dim AsDb As Autodesk.AdvanceSteel.DocumentManagement.OpenDatabase = Nothing
         Dim oCreateBend As New CreateBendBase(BlockName)
         If Not (oCreateBend.BlockExist) Then
@@ -113,13 +113,13 @@ Module NorvolioSTDComponents
             oCreateBend.SetBendSpecs(300, (300 * Math.Tan(SlopeAng)), 260, (260 * Math.Tan(SlopeAng)), BendRadius)
             AsDb = oCreateBend.CreateBendBlockDatabase()
         Else
-            BlckSt = oCreateBend.BlockID
+            BlockID = oCreateBend.BlockID
         End If
-        Dim TmpVEct As Vector3d = New Vector3d(DirectionReference)
+        Dim XVectorFlat As Vector3d = New Vector3d(DirectionReference)
         ' Zeroing Z keeps the part's X axis in the XY plane. A purely vertical DirectionReference
         ' leaves a zero vector.
-        TmpVEct.z = 0
-        Return CreateSpecialPart(BlckSt, AsDb, BlockName, InsertPoint, TmpVEct, BlockName, Material)
+        XVectorFlat.z = 0
+        Return CreateSpecialPart(BlockID, AsDb, BlockName, InsertPoint, XVectorFlat, BlockName, Material)
     End Function
 
     Private Function CreateSpecialPart(BlockID As Autodesk.AutoCAD.DatabaseServices.ObjectId, AsDb As Autodesk.AdvanceSteel.DocumentManagement.OpenDatabase, BlockName As String, OriginPoint As Point3d, XVector As Vector3d, ItemNumber As String, Material As String) As Modelling.SpecialPart

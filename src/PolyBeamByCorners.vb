@@ -85,15 +85,15 @@ Public Class PolyBeamByCorners
     Public Sub CornerShorteningAtIndex(ShorteningValue1 As Double, ShorteningValue2 As Double, Optional Index As Integer = -1)
         Select Case Index
             Case -1
-                Dim myVect As New CornerShorteningValues(ShorteningValue1, ShorteningValue2)
-                Me.m_lstCornerShortening.Add(myVect)
+                Dim Shortening As New CornerShorteningValues(ShorteningValue1, ShorteningValue2)
+                Me.m_lstCornerShortening.Add(Shortening)
             Case Else
                 If Index < Me.m_lstCornerShortening.Count Then
                     Me.m_lstCornerShortening.Item(Index).ShorteningValuePrevious = ShorteningValue1
                     Me.m_lstCornerShortening.Item(Index).ShorteningValueNext = ShorteningValue2
                 Else
-                    Dim myVect As New CornerShorteningValues(ShorteningValue1, ShorteningValue2)
-                    Me.m_lstCornerShortening.Add(myVect)
+                    Dim Shortening As New CornerShorteningValues(ShorteningValue1, ShorteningValue2)
+                    Me.m_lstCornerShortening.Add(Shortening)
                 End If
         End Select
     End Sub
@@ -342,18 +342,18 @@ Public Class PolyBeamByCorners
             If Me.IsNegativeSegment(Me.m_lstOffsetCornerPoints.Item(iVectCount), Me.m_arrMyPoints(i), Me.m_arrMyPoints(i + 1)) = False Then
 
                 bSBCreated = FinaliseObjects.FinalizeObjectAsCreatedObjectInformation(CreatedSB, arrCOI, Role, RoleNo)
-                Dim temp1 As CreatedRailSubPart
-                temp1.AddedToDB = True
-                temp1.CreatedObj = CreatedSB
-                temp1.WeldPoint = CreatedSB.GetPointAtEnd
-                lstCreatedRailPart.Add(temp1)
+                Dim RailPart As CreatedRailSubPart
+                RailPart.AddedToDB = True
+                RailPart.CreatedObj = CreatedSB
+                RailPart.WeldPoint = CreatedSB.GetPointAtEnd
+                lstCreatedRailPart.Add(RailPart)
             Else
                 bSBCreated = True
-                Dim temp1 As CreatedRailSubPart
-                temp1.AddedToDB = False
-                temp1.CreatedObj = CreatedSB
-                temp1.WeldPoint = CreatedSB.GetPointAtEnd
-                lstCreatedRailPart.Add(temp1)
+                Dim RailPart As CreatedRailSubPart
+                RailPart.AddedToDB = False
+                RailPart.CreatedObj = CreatedSB
+                RailPart.WeldPoint = CreatedSB.GetPointAtEnd
+                lstCreatedRailPart.Add(RailPart)
             End If
 
             sAddLegName = ""
@@ -382,12 +382,12 @@ Public Class PolyBeamByCorners
 
                     Dim MatrixA As New Matrix3d
 
-                    Dim myVectRestart As Point3d = New Point3d(Me.m_lstOffsetCornerPoints.Item(iVectCount))
+                    Dim ptCorner As Point3d = New Point3d(Me.m_lstOffsetCornerPoints.Item(iVectCount))
 
                     Dim vctPtBruce As Point3d = GeometryFunctions.GetMidPointBetween(Me.m_arrMyPoints(i), Me.m_arrMyPoints(i - 1))
 
                     'vector between the two backing lines so that its always on the centre of the two
-                    Dim vectSeg As Vector3d = GeometryFunctions.GetVectorBetweenPoints(vctPtBruce, myVectRestart)
+                    Dim vectSeg As Vector3d = GeometryFunctions.GetVectorBetweenPoints(vctPtBruce, ptCorner)
 
                     Dim MatrixX As New Vector3d(vectSeg)
                     ' The fitting frame runs along the chord between the two tangent points,
@@ -397,16 +397,16 @@ Public Class PolyBeamByCorners
                     Dim vctWebNormal As Vector3d = MatrixZ.CrossProduct(vectSeg)
                     Dim MatrixY As Vector3d = GeometryFunctions.GetVectorInverse(MatrixZ.CrossProduct(vctWebNormal), False)
 
-                    Dim NewVect As Point3d = Me.m_arrMyPoints(i - 1).OrthoProject(New Plane(myVectRestart, MatrixZ))
+                    Dim ptProjected As Point3d = Me.m_arrMyPoints(i - 1).OrthoProject(New Plane(ptCorner, MatrixZ))
 
                     ' For a 90° corner with both tangent points 100 from the corner, dSeg1 to
                     ' dSeg4 are each about 70.7.
                     Dim dSeg1 As Double = vctPtBruce.DistanceTo(Me.m_arrMyPoints(i - 1))
                     Dim dSeg2 As Double = vctPtBruce.DistanceTo(Me.m_arrMyPoints(i))
-                    Dim dSeg3 As Double = Me.m_arrMyPoints(i - 1).DistanceTo(NewVect)
-                    Dim dSeg4 As Double = NewVect.DistanceTo(myVectRestart)
+                    Dim dSeg3 As Double = Me.m_arrMyPoints(i - 1).DistanceTo(ptProjected)
+                    Dim dSeg4 As Double = ptProjected.DistanceTo(ptCorner)
 
-                    Dim temp1 As CreatedRailSubPart
+                    Dim RailPart As CreatedRailSubPart
 
                     If bPosOnPipe = False Then
                         Dim dAngle As Double = vctBruce1.GetAngleTo(vctBruce2) 'calculates the angle between the two vectors
@@ -425,12 +425,12 @@ Public Class PolyBeamByCorners
                     ' The fitting is added to CreatedElements, and welded, only when recording
                     ' succeeds. Like each straight it is welded at its own end, where the
                     ' straight after it starts.
-                    temp1.AddedToDB = FinaliseObjects.FinalizeObjectAsCreatedObjectInformation(CreatedFitting, arrCOI, "HR_Fitting", FittingCounter)
-                    If temp1.AddedToDB Then CreatedElements.Add(CreatedFitting)
+                    RailPart.AddedToDB = FinaliseObjects.FinalizeObjectAsCreatedObjectInformation(CreatedFitting, arrCOI, "HR_Fitting", FittingCounter)
+                    If RailPart.AddedToDB Then CreatedElements.Add(CreatedFitting)
 
-                    temp1.CreatedObj = CreatedFitting
-                    temp1.WeldPoint = Me.m_arrMyPoints(i)
-                    lstCreatedRailPart.Add(temp1)
+                    RailPart.CreatedObj = CreatedFitting
+                    RailPart.WeldPoint = Me.m_arrMyPoints(i)
+                    lstCreatedRailPart.Add(RailPart)
                 End If
             End If
             iVectCount += 1
