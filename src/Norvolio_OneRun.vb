@@ -205,10 +205,8 @@ Public Class Norvolio_OneRun
         m_objLineSegs(iSegNum).EndPoint_Seg = m_objLineSegs(iSegNum).GetPointOnBeamWorkPlane(m_ptEndPoint)
         m_objLineSegs(iSegNum).InitialiseStartPreviousEndPoints(True)
 
-        ' VB passes a property ByRef by copying it in and writing it back, so each segment's
-        ' PreviousSegmentLength ends up equal to its own SegmentLength. The helper's return value
-        ' is thrown away.
-        m_objLineSegs.ForEach(Function(x) InlineAssignHelper(x.PreviousSegmentLength, x.SegmentLength))
+        ' Each segment's PreviousSegmentLength ends up equal to its own SegmentLength.
+        m_objLineSegs.ForEach(Sub(x) x.PreviousSegmentLength = x.SegmentLength)
 
         ' The stored start and end points are read back from the segments, so the saved points are
         ' the ones the segments settled on.
@@ -284,60 +282,60 @@ Public Class Norvolio_OneRun
         For JCounter As Integer = 0 To m_objLineSegs.Count - 1
             ' Gives keys such as "Seg_0_StartOffset". These keys must match Load and the
             ' per-segment pages in GetRulePages.
-            Dim m_sPrefixJ = "Seg_" & JCounter.ToString() & "_"
+            Dim sPrefixJ = "Seg_" & JCounter.ToString() & "_"
 
-            Filer.WriteItem(m_objLineSegs(JCounter).PanelName, m_sPrefixJ & "PanelName")
+            Filer.WriteItem(m_objLineSegs(JCounter).PanelName, sPrefixJ & "PanelName")
 
-            Filer.WriteItem(m_objLineSegs(JCounter).ManualGauge, m_sPrefixJ & "SegManualGauge")
+            Filer.WriteItem(m_objLineSegs(JCounter).ManualGauge, sPrefixJ & "SegManualGauge")
 
-            Filer.WriteItem(m_objLineSegs(JCounter).SegmentLength, m_sPrefixJ & "SegmentLength")
-            Filer.WriteItem(m_objLineSegs(JCounter).PreviousSegmentLength, m_sPrefixJ & "PrevSegmentLength")
+            Filer.WriteItem(m_objLineSegs(JCounter).SegmentLength, sPrefixJ & "SegmentLength")
+            Filer.WriteItem(m_objLineSegs(JCounter).PreviousSegmentLength, sPrefixJ & "PrevSegmentLength")
 
 
-            Filer.WriteItem(m_objLineSegs(JCounter).StartOffset, m_sPrefixJ & "StartOffset")
-            Filer.WriteItem(m_objLineSegs(JCounter).EndOffset, m_sPrefixJ & "EndOffset")
+            Filer.WriteItem(m_objLineSegs(JCounter).StartOffset, sPrefixJ & "StartOffset")
+            Filer.WriteItem(m_objLineSegs(JCounter).EndOffset, sPrefixJ & "EndOffset")
 
-            Filer.WriteItem(m_objLineSegs(JCounter).BendRadius, m_sPrefixJ & "BendRadius")
-            Filer.WriteItem(m_objLineSegs(JCounter).MaxSpacing, m_sPrefixJ & "MaxSpace")
+            Filer.WriteItem(m_objLineSegs(JCounter).BendRadius, sPrefixJ & "BendRadius")
+            Filer.WriteItem(m_objLineSegs(JCounter).MaxSpacing, sPrefixJ & "MaxSpace")
 
-            Filer.WriteItem(m_objLineSegs(JCounter).BendLengthPrevious, m_sPrefixJ & "BendLength1")
-            Filer.WriteItem(m_objLineSegs(JCounter).BendLengthNext, m_sPrefixJ & "BendLength2")
+            Filer.WriteItem(m_objLineSegs(JCounter).BendLengthPrevious, sPrefixJ & "BendLength1")
+            Filer.WriteItem(m_objLineSegs(JCounter).BendLengthNext, sPrefixJ & "BendLength2")
 
-            Filer.WriteItem(m_objLineSegs(JCounter).PostHaveBeenMoved, m_sPrefixJ & "ManualMoved")
-            Filer.WriteItem(m_objLineSegs(JCounter).WhichBeam, m_sPrefixJ & "WhichBeam")
-            Filer.WriteItem(m_objLineSegs(JCounter).HRLocation, m_sPrefixJ & "HRLocation")
-            Filer.WriteItem(m_objLineSegs(JCounter).HRPostType, m_sPrefixJ & "HRPostType")
-            Filer.WriteItem(m_objLineSegs(JCounter).HRKPType, m_sPrefixJ & "HRKPType")
+            Filer.WriteItem(m_objLineSegs(JCounter).PostHaveBeenMoved, sPrefixJ & "ManualMoved")
+            Filer.WriteItem(m_objLineSegs(JCounter).WhichBeam, sPrefixJ & "WhichBeam")
+            Filer.WriteItem(m_objLineSegs(JCounter).HRLocation, sPrefixJ & "HRLocation")
+            Filer.WriteItem(m_objLineSegs(JCounter).HRPostType, sPrefixJ & "HRPostType")
+            Filer.WriteItem(m_objLineSegs(JCounter).HRKPType, sPrefixJ & "HRKPType")
 
-            Filer.WriteItem(m_objLineSegs(JCounter).PostsPerpendicular, m_sPrefixJ & "PostPerp")
+            Filer.WriteItem(m_objLineSegs(JCounter).PostsPerpendicular, sPrefixJ & "PostPerp")
 
-            Filer.WriteItem(m_objLineSegs(JCounter).KPStartOffset, m_sPrefixJ & "KPStOffset")
-            Filer.WriteItem(m_objLineSegs(JCounter).KPEndOffset, m_sPrefixJ & "KPEdOffset")
-            Filer.WriteItem(m_objLineSegs(JCounter).KPVertOffset, m_sPrefixJ & "KPVertOffset")
-            Filer.WriteItem(m_objLineSegs(JCounter).KPFlip, m_sPrefixJ & "KPFlip")
-            Filer.WriteItem(m_objLineSegs(JCounter).KPWeld, m_sPrefixJ & "KPWeld")
+            Filer.WriteItem(m_objLineSegs(JCounter).KPStartOffset, sPrefixJ & "KPStOffset")
+            Filer.WriteItem(m_objLineSegs(JCounter).KPEndOffset, sPrefixJ & "KPEdOffset")
+            Filer.WriteItem(m_objLineSegs(JCounter).KPVertOffset, sPrefixJ & "KPVertOffset")
+            Filer.WriteItem(m_objLineSegs(JCounter).KPFlip, sPrefixJ & "KPFlip")
+            Filer.WriteItem(m_objLineSegs(JCounter).KPWeld, sPrefixJ & "KPWeld")
 
-            Filer.WriteItem(m_objLineSegs(JCounter).HRKPProfile, m_sPrefixJ & "KPProfile")
+            Filer.WriteItem(m_objLineSegs(JCounter).HRKPProfile, sPrefixJ & "KPProfile")
 
             ''Post length Values
-            Filer.WriteItem(m_objLineSegs(JCounter).PostCount, m_sPrefixJ & "PostCount")
-            Filer.WriteItem(iTempLineCount, m_sPrefixJ & "PostIndexStart")
+            Filer.WriteItem(m_objLineSegs(JCounter).PostCount, sPrefixJ & "PostCount")
+            Filer.WriteItem(iTempLineCount, sPrefixJ & "PostIndexStart")
             ' Each post's distance is saved under "Seg_J_Post-K_Distance". Load reads these only
             ' for segments whose posts were moved by hand.
             For JPostLength = 0 To m_objLineSegs(JCounter).PostCount - 1
                 Dim dPostDistance As Double = 0
-                Dim m_sPrefixD As String = m_sPrefixJ & "Post-" & JPostLength.ToString() & "_"
+                Dim sPrefixD As String = sPrefixJ & "Post-" & JPostLength.ToString() & "_"
                 m_objLineSegs(JCounter).GetPostData(JPostLength, dPostDistance)
 
-                Filer.WriteItem(dPostDistance, m_sPrefixD & "Distance")
+                Filer.WriteItem(dPostDistance, sPrefixD & "Distance")
                 iTempLineCount += 1
             Next
-            Filer.WriteItem(iTempLineCount, m_sPrefixJ & "PostIndexEnd")
+            Filer.WriteItem(iTempLineCount, sPrefixJ & "PostIndexEnd")
 
             ' Load gives each segment this many input objects, taken one after another. For
             ' example, segment counts 2, 1 and 3 take inputs 0-1, 2 and 3-5, and the points sit at
             ' 6 and 7. The counts must therefore add up to the selected objects, in segment order.
-            Filer.WriteItem(m_objLineSegs(JCounter).SupportBeamCount(Norvolio_Enums.eMW_SupportBeamCountType.AllBeamCount), m_sPrefixJ & "SupportBeamCount")
+            Filer.WriteItem(m_objLineSegs(JCounter).SupportBeamCount(Norvolio_Enums.eMW_SupportBeamCountType.AllBeamCount), sPrefixJ & "SupportBeamCount")
         Next
     End Sub
 
@@ -412,7 +410,7 @@ Public Class Norvolio_OneRun
         Dim iSegCount As Integer = Convert.ToInt32(Filer.ReadItem("SegmentCount"))
 
         For iCounter As Integer = 0 To iSegCount - 1
-            Dim m_sPrefixCounter As String = "Seg_" & iCounter.ToString() & "_"
+            Dim sPrefixCounter As String = "Seg_" & iCounter.ToString() & "_"
             Dim CurSegment As New HandRail_linear_SegmentData()
 
             ' The first segment starts at the stored start point. Later segments link to the one
@@ -424,51 +422,51 @@ Public Class Norvolio_OneRun
                 CurSegment.SetPreviousSegData(m_objLineSegs(iCounter - 1))
             End If
             CurSegment.HandRailType = m_iHandrailType
-            CurSegment.PanelName = DirectCast(Filer.ReadItem(m_sPrefixCounter & "PanelName"), String)
+            CurSegment.PanelName = DirectCast(Filer.ReadItem(sPrefixCounter & "PanelName"), String)
 
-            CurSegment.SegmentLength = Convert.ToDouble(Filer.ReadItem(m_sPrefixCounter & "SegmentLength"))
-            CurSegment.PreviousSegmentLength = Convert.ToDouble(Filer.ReadItem(m_sPrefixCounter & "PrevSegmentLength"))
+            CurSegment.SegmentLength = Convert.ToDouble(Filer.ReadItem(sPrefixCounter & "SegmentLength"))
+            CurSegment.PreviousSegmentLength = Convert.ToDouble(Filer.ReadItem(sPrefixCounter & "PrevSegmentLength"))
 
-            CurSegment.StartOffset = Convert.ToDouble(Filer.ReadItem(m_sPrefixCounter & "StartOffset"))
-            CurSegment.EndOffset = Convert.ToDouble(Filer.ReadItem(m_sPrefixCounter & "EndOffset"))
+            CurSegment.StartOffset = Convert.ToDouble(Filer.ReadItem(sPrefixCounter & "StartOffset"))
+            CurSegment.EndOffset = Convert.ToDouble(Filer.ReadItem(sPrefixCounter & "EndOffset"))
 
-            CurSegment.BendRadius = Convert.ToDouble(Filer.ReadItem(m_sPrefixCounter & "BendRadius"))
-            CurSegment.MaxSpacing = Convert.ToDouble(Filer.ReadItem(m_sPrefixCounter & "MaxSpace"))
+            CurSegment.BendRadius = Convert.ToDouble(Filer.ReadItem(sPrefixCounter & "BendRadius"))
+            CurSegment.MaxSpacing = Convert.ToDouble(Filer.ReadItem(sPrefixCounter & "MaxSpace"))
 
             ' Older files leave ManualGauge at the value a new segment data object starts with.
             If iVersion >= 2 Then
-                CurSegment.ManualGauge = Convert.ToDouble(Filer.ReadItem(m_sPrefixCounter & "SegManualGauge"))
+                CurSegment.ManualGauge = Convert.ToDouble(Filer.ReadItem(sPrefixCounter & "SegManualGauge"))
             End If
 
-            Dim dBendLength1 As Double = Convert.ToDouble(Filer.ReadItem(m_sPrefixCounter & "BendLength1"))
-            Dim dBendLength2 As Double = Convert.ToDouble(Filer.ReadItem(m_sPrefixCounter & "BendLength2"))
+            Dim dBendLength1 As Double = Convert.ToDouble(Filer.ReadItem(sPrefixCounter & "BendLength1"))
+            Dim dBendLength2 As Double = Convert.ToDouble(Filer.ReadItem(sPrefixCounter & "BendLength2"))
             Dim AngleBend As Double = CDbl(DefaultDATA("AngleBendOffset"))
 
             CurSegment.BendLengthPrevious = dBendLength1
             CurSegment.BendLengthNext = dBendLength2
-            CurSegment.WhichBeam = Convert.ToInt32(Filer.ReadItem(m_sPrefixCounter & "WhichBeam"))
+            CurSegment.WhichBeam = Convert.ToInt32(Filer.ReadItem(sPrefixCounter & "WhichBeam"))
 
-            CurSegment.HRPostType = CType(Convert.ToInt32(Filer.ReadItem(m_sPrefixCounter & "HRPostType")), Norvolio_Enums.mwPostType)
-            CurSegment.HRKPType = Convert.ToInt32(Filer.ReadItem(m_sPrefixCounter & "HRKPType"))
-            CurSegment.HRKPProfile = DirectCast(Filer.ReadItem(m_sPrefixCounter & "KPProfile"), String)
+            CurSegment.HRPostType = CType(Convert.ToInt32(Filer.ReadItem(sPrefixCounter & "HRPostType")), Norvolio_Enums.mwPostType)
+            CurSegment.HRKPType = Convert.ToInt32(Filer.ReadItem(sPrefixCounter & "HRKPType"))
+            CurSegment.HRKPProfile = DirectCast(Filer.ReadItem(sPrefixCounter & "KPProfile"), String)
 
-            CurSegment.KPStartOffset = Convert.ToDouble(Filer.ReadItem(m_sPrefixCounter & "KPStOffset"))
-            CurSegment.KPEndOffset = Convert.ToDouble(Filer.ReadItem(m_sPrefixCounter & "KPEdOffset"))
+            CurSegment.KPStartOffset = Convert.ToDouble(Filer.ReadItem(sPrefixCounter & "KPStOffset"))
+            CurSegment.KPEndOffset = Convert.ToDouble(Filer.ReadItem(sPrefixCounter & "KPEdOffset"))
 
             ' Files before version 4 load with PostsPerpendicular set to 0.
             If iVersion >= 4 Then
-                CurSegment.PostsPerpendicular = Convert.ToInt32(Filer.ReadItem(m_sPrefixCounter & "PostPerp"))
+                CurSegment.PostsPerpendicular = Convert.ToInt32(Filer.ReadItem(sPrefixCounter & "PostPerp"))
             Else
                 CurSegment.PostsPerpendicular = 0
             End If
 
-            CurSegment.KPVertOffset = Convert.ToDouble(Filer.ReadItem(m_sPrefixCounter & "KPVertOffset"))
-            CurSegment.KPFlip = Convert.ToInt32(Filer.ReadItem(m_sPrefixCounter & "KPFlip"))
-            CurSegment.KPWeld = Convert.ToInt32(Filer.ReadItem(m_sPrefixCounter & "KPWeld"))
-            CurSegment.HRLocation = CType(Convert.ToInt32(Filer.ReadItem(m_sPrefixCounter & "HRLocation")), Norvolio_Enums.mwHrLocation)
+            CurSegment.KPVertOffset = Convert.ToDouble(Filer.ReadItem(sPrefixCounter & "KPVertOffset"))
+            CurSegment.KPFlip = Convert.ToInt32(Filer.ReadItem(sPrefixCounter & "KPFlip"))
+            CurSegment.KPWeld = Convert.ToInt32(Filer.ReadItem(sPrefixCounter & "KPWeld"))
+            CurSegment.HRLocation = CType(Convert.ToInt32(Filer.ReadItem(sPrefixCounter & "HRLocation")), Norvolio_Enums.mwHrLocation)
 
 
-            Dim iSupportBeamCount As Integer = Convert.ToInt32(Filer.ReadItem(m_sPrefixCounter & "SupportBeamCount"))
+            Dim iSupportBeamCount As Integer = Convert.ToInt32(Filer.ReadItem(sPrefixCounter & "SupportBeamCount"))
             Dim SupportBeamIndex As Integer = 0
             For SupportBeamIndex = supportBeamCounts To supportBeamCounts + iSupportBeamCount - 1
                 CurSegment.AddSupportBeam = colInObjs(SupportBeamIndex)
@@ -476,9 +474,9 @@ Public Class Norvolio_OneRun
             supportBeamCounts += iSupportBeamCount
 
             ''Post length Values
-            CurSegment.PostHaveBeenMoved = Convert.ToBoolean(Convert.ToInt32(Filer.ReadItem(m_sPrefixCounter & "ManualMoved")))
-            m_lstPostIndexStart.Add(Convert.ToInt32(Filer.ReadItem(m_sPrefixCounter & "PostIndexStart")))
-            m_lstPostIndexEnd.Add(Convert.ToInt32(Filer.ReadItem(m_sPrefixCounter & "PostIndexEnd")))
+            CurSegment.PostHaveBeenMoved = Convert.ToBoolean(Convert.ToInt32(Filer.ReadItem(sPrefixCounter & "ManualMoved")))
+            m_lstPostIndexStart.Add(Convert.ToInt32(Filer.ReadItem(sPrefixCounter & "PostIndexStart")))
+            m_lstPostIndexEnd.Add(Convert.ToInt32(Filer.ReadItem(sPrefixCounter & "PostIndexEnd")))
             ' Posts moved by hand get their saved distances back. Otherwise the post locations are
             ' recomputed and the saved distances are not read. In both branches the last segment's
             ' end point is set first.
@@ -490,9 +488,9 @@ Public Class Norvolio_OneRun
                     CurSegment.EndPoint_Seg = CurSegment.GetPointOnBeamWorkPlane(EndPNT.Point)
                 End If
 
-                Dim iPostCount As Integer = Convert.ToInt32(Filer.ReadItem(m_sPrefixCounter & "PostCount"))
+                Dim iPostCount As Integer = Convert.ToInt32(Filer.ReadItem(sPrefixCounter & "PostCount"))
                 For iPostCounter = 0 To iPostCount - 1
-                    Dim sPrefixPostCounter As String = m_sPrefixCounter & "Post-" & iPostCounter.ToString() & "_"
+                    Dim sPrefixPostCounter As String = sPrefixCounter & "Post-" & iPostCounter.ToString() & "_"
                     Dim dDistance As Double = Convert.ToDouble(Filer.ReadItem(sPrefixPostCounter & "Distance"))
                     CurSegment.SetPostData(iPostCounter, dDistance)
                 Next
@@ -731,10 +729,10 @@ Public Class Norvolio_OneRun
             Dim HashSetObjects As New HashSet(Of FilerObject)
             HashSetObjects.UnionWith(ConnectionObjects)
 
-            Dim StraightBeamIndex As Integer = -1
+            Dim PlateIndex As Integer = -1
             For i = 0 To ConnectionObjects.Count - 1
                 If ConnectionObjects(i).IsKindOf(FilerObject.eObjectType.kPlate) Then
-                    StraightBeamIndex = i
+                    PlateIndex = i
                     Exit For
                 End If
             Next
@@ -748,7 +746,7 @@ Public Class Norvolio_OneRun
             ' selects which hole definition is replaced.
             Dim connElemIdx As Integer = -1
             For idx = 0 To threadElementsTemp.Count - 1
-                If (threadElementsTemp(idx).Equals(ConnectionObjects(StraightBeamIndex).GetObjectId())) Then
+                If (threadElementsTemp(idx).Equals(ConnectionObjects(PlateIndex).GetObjectId())) Then
                     connElemIdx = idx
                     Exit For
                 End If
@@ -865,28 +863,28 @@ Public Class Norvolio_OneRun
         End Select
         ''End of Modify by Rail Connection Type
 
-        Dim VectorX_Start As Vector3d = Nothing
+        Dim VectorUp_End As Vector3d = Nothing
         ' Heights go along the inverted perpendicular when posts are perpendicular, otherwise
         ' along world Z. The end point uses the last segment and the start point uses the first.
         If m_objLineSegs.Last.PostsPerpendicular = 1 Then
-            VectorX_Start = GeometryFunctions.GetVectorInverse(m_objLineSegs.Last.VectorPerp, False).Normalize
+            VectorUp_End = GeometryFunctions.GetVectorInverse(m_objLineSegs.Last.VectorPerp, False).Normalize
         Else
-            VectorX_Start = Vector3d.kZAxis
+            VectorUp_End = Vector3d.kZAxis
         End If
-        Dim VectorEnd_Y As Vector3d = Nothing
+        Dim VectorUp_Start As Vector3d = Nothing
         If m_objLineSegs.First.PostsPerpendicular = 1 Then
-            VectorEnd_Y = GeometryFunctions.GetVectorInverse(m_objLineSegs.First.VectorPerp, False).Normalize
+            VectorUp_Start = GeometryFunctions.GetVectorInverse(m_objLineSegs.First.VectorPerp, False).Normalize
         Else
-            VectorEnd_Y = Vector3d.kZAxis
+            VectorUp_Start = Vector3d.kZAxis
         End If
 
 
         ' The last segment's end point is raised by the height sum for this level, then pulled
         ' back along the segment by EndOff.
-        Dim pnt_End As Point3d = GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(m_objLineSegs.Last.EndPoint_Seg, VectorX_Start, Common.GetSumAtLevel(SegHeights(m_objLineSegs.Count - 1), Level)), GeometryFunctions.GetVectorInverse(m_objLineSegs.Last.VectorSegLength, False), EndOff)
+        Dim pnt_End As Point3d = GeometryFunctions.GetPointInDirection(GeometryFunctions.GetPointInDirection(m_objLineSegs.Last.EndPoint_Seg, VectorUp_End, Common.GetSumAtLevel(SegHeights(m_objLineSegs.Count - 1), Level)), GeometryFunctions.GetVectorInverse(m_objLineSegs.Last.VectorSegLength, False), EndOff)
         ' The first segment's start point is raised by the height sum for this level, then moved
         ' forward along the segment by StartOff.
-        Dim pnt_start As Point3d = GeometryFunctions.GetPointInDirection((GeometryFunctions.GetPointInDirection(m_objLineSegs.First.StartPoint_Seg, VectorEnd_Y, Common.GetSumAtLevel(SegHeights(0), Level))), m_objLineSegs.First.VectorSegLength, StartOff)
+        Dim pnt_start As Point3d = GeometryFunctions.GetPointInDirection((GeometryFunctions.GetPointInDirection(m_objLineSegs.First.StartPoint_Seg, VectorUp_Start, Common.GetSumAtLevel(SegHeights(0), Level))), m_objLineSegs.First.VectorSegLength, StartOff)
 
         Dim CBStart As List(Of Point3d) = Nothing
         Dim CBEnd As List(Of Point3d) = Nothing
@@ -909,19 +907,19 @@ Public Class Norvolio_OneRun
         ' joint. The list is therefore built end to start.
         For i As Integer = m_objLineSegs.Count - 1 To 1 Step -1
             'Find the Intersection Point between connecting segments
-            Dim iCurSegmentData As HandRail_linear_SegmentData = m_objLineSegs(i)
+            Dim CurSegmentData As HandRail_linear_SegmentData = m_objLineSegs(i)
             Dim pnt_Intersection As Point3d = Nothing
 
             Dim VectorFilletX As Vector3d = Nothing
-            If iCurSegmentData.PostsPerpendicular = 1 Then
-                VectorFilletX = GeometryFunctions.GetVectorInverse(iCurSegmentData.VectorPerp, False).Normalize
+            If CurSegmentData.PostsPerpendicular = 1 Then
+                VectorFilletX = GeometryFunctions.GetVectorInverse(CurSegmentData.VectorPerp, False).Normalize
             Else
                 VectorFilletX = Vector3d.kZAxis
             End If
 
             Dim VectorY_Perp As Vector3d = Nothing
-            If iCurSegmentData.PreviousSegData.PostsPerpendicular = 1 Then
-                VectorY_Perp = GeometryFunctions.GetVectorInverse(iCurSegmentData.PreviousSegData.VectorPerp, False).Normalize
+            If CurSegmentData.PreviousSegData.PostsPerpendicular = 1 Then
+                VectorY_Perp = GeometryFunctions.GetVectorInverse(CurSegmentData.PreviousSegData.VectorPerp, False).Normalize
             Else
                 VectorY_Perp = Vector3d.kZAxis
             End If
@@ -929,10 +927,10 @@ Public Class Norvolio_OneRun
             ' When the segments turn, the corner is where the current segment's raised line meets
             ' the plane through the previous segment's raised end point, with the previous
             ' perpendicular as its normal.
-            If Not iCurSegmentData.VectorPerp.IsParallelTo(iCurSegmentData.PreviousSegData.VectorPerp) Then
-                Dim SegStart As Point3d = New Point3d(GeometryFunctions.GetPointInDirection(iCurSegmentData.EndPoint_Seg, VectorFilletX, Common.GetSumAtLevel(SegHeights(i), Level)))
-                Dim SegEnd As Point3d = New Point3d(GeometryFunctions.GetPointInDirection(iCurSegmentData.StartPoint_Seg, VectorFilletX, Common.GetSumAtLevel(SegHeights(i), Level)))
-                Dim PreviousPlane As New Plane(GeometryFunctions.GetPointInDirection(iCurSegmentData.PreviousSegData.EndPoint_Seg, VectorY_Perp, Common.GetSumAtLevel(SegHeights(i - 1), Level)), iCurSegmentData.PreviousSegData.VectorPerp)
+            If Not CurSegmentData.VectorPerp.IsParallelTo(CurSegmentData.PreviousSegData.VectorPerp) Then
+                Dim SegStart As Point3d = New Point3d(GeometryFunctions.GetPointInDirection(CurSegmentData.EndPoint_Seg, VectorFilletX, Common.GetSumAtLevel(SegHeights(i), Level)))
+                Dim SegEnd As Point3d = New Point3d(GeometryFunctions.GetPointInDirection(CurSegmentData.StartPoint_Seg, VectorFilletX, Common.GetSumAtLevel(SegHeights(i), Level)))
+                Dim PreviousPlane As New Plane(GeometryFunctions.GetPointInDirection(CurSegmentData.PreviousSegData.EndPoint_Seg, VectorY_Perp, Common.GetSumAtLevel(SegHeights(i - 1), Level)), CurSegmentData.PreviousSegData.VectorPerp)
 
                 'Construct infinite plane from previous segments outward orthogonal vector & worldvector
                 'Intersection of plane and line give point of intersection (side is not important)
@@ -942,13 +940,13 @@ Public Class Norvolio_OneRun
                 ' normal is tried. If that also fails, the corner is left out.
                 If IsNothing(pnt_Intersection) Then
                     'If not intersection last resort is a new plane using the vector sideview
-                    PreviousPlane = New Plane(GeometryFunctions.GetPointInDirection(iCurSegmentData.PreviousSegData.EndPoint_Seg, VectorY_Perp, Common.GetSumAtLevel(SegHeights(i - 1), Level)), iCurSegmentData.PreviousSegData.VectorSegSide)
+                    PreviousPlane = New Plane(GeometryFunctions.GetPointInDirection(CurSegmentData.PreviousSegData.EndPoint_Seg, VectorY_Perp, Common.GetSumAtLevel(SegHeights(i - 1), Level)), CurSegmentData.PreviousSegData.VectorSegSide)
                     PreviousPlane.IntersectWith(New Line3d(SegStart, SegEnd), pnt_Intersection, New Tol(0.001, 0.001))
                 End If
             Else
                 ' For segments that do not turn, the corner is the current segment's raised start
                 ' point.
-                pnt_Intersection = GeometryFunctions.GetPointInDirection(iCurSegmentData.StartPoint_Seg, VectorFilletX, Common.GetSumAtLevel(SegHeights(i), Level))
+                pnt_Intersection = GeometryFunctions.GetPointInDirection(CurSegmentData.StartPoint_Seg, VectorFilletX, Common.GetSumAtLevel(SegHeights(i), Level))
             End If
 
             If Not IsNothing(pnt_Intersection) Then
@@ -1011,15 +1009,6 @@ Public Class Norvolio_OneRun
         SegmentIndex = SegmentIndex + 1
         m_objLineSegs(SegmentIndex).PanelName = "Handrail Panel " & (SegmentIndex + 1).ToString()
     End Sub
-
-    ''' <summary>
-    ''' Assigns through ByRef and returns the value, so an assignment can be used inside a lambda
-    ''' expression, which VB cannot do with a plain statement.
-    ''' </summary>
-    Private Shared Function InlineAssignHelper(Of T)(ByRef target As T, ByVal value As T) As T
-        target = value
-        Return value
-    End Function
 #End Region
 
 End Class

@@ -88,23 +88,23 @@ Public Class Norvolio_Paneled
         Dim SegLoc As New HandRail_linear_SegmentData(0, 0, 1)
         ' -1 means there is no segment yet. CreateNewSegment moves it to the new segment's index,
         ' so the first segment gets index 0 and has no previous segment.
-        Dim sr_int As Integer = -1
+        Dim SegIndex As Integer = -1
 
         m_iNoOfBeams = RailPath.Count
         For i As Integer = 0 To RailPath.Count - 1
             ' The first beam always opens segment 0 at the picked start point, with zero start and
             ' end offsets.
             If i = 0 Then
-                CreateNewSegment(SegLoc, sr_int)
-                m_objLineSegs(sr_int).HRPostType = Norvolio_Enums.mwPostType.mwPostType_Top
-                m_objLineSegs(sr_int).StartPoint_Seg = m_ptStartPoint
-                m_objLineSegs(sr_int).StartOffset = 0
-                m_objLineSegs(sr_int).EndOffset = 0
-                m_objLineSegs(sr_int).ConnType_Start = 1
-                m_objLineSegs(sr_int).ConnType_End = 1
+                CreateNewSegment(SegLoc, SegIndex)
+                m_objLineSegs(SegIndex).HRPostType = Norvolio_Enums.mwPostType.mwPostType_Top
+                m_objLineSegs(SegIndex).StartPoint_Seg = m_ptStartPoint
+                m_objLineSegs(SegIndex).StartOffset = 0
+                m_objLineSegs(SegIndex).EndOffset = 0
+                m_objLineSegs(SegIndex).ConnType_Start = 1
+                m_objLineSegs(SegIndex).ConnType_End = 1
 
-                m_objLineSegs(sr_int).ManualGauge = Common.GetOffsetBasedOnObjectType(RailPath(i))
-                m_objLineSegs(sr_int).AddSupportBeam = RailPath(i)
+                m_objLineSegs(SegIndex).ManualGauge = Common.GetOffsetBasedOnObjectType(RailPath(i))
+                m_objLineSegs(SegIndex).AddSupportBeam = RailPath(i)
                 Continue For
             End If
 
@@ -123,58 +123,58 @@ Public Class Norvolio_Paneled
                     m_objLineSegs(m_objLineSegs.Count - 1).InitialiseStartPreviousEndPoints(False)
                 End If
 
-                CreateNewSegment(SegLoc, sr_int)
-                m_objLineSegs(sr_int).HRPostType = Norvolio_Enums.mwPostType.mwPostType_Top
-                m_objLineSegs(sr_int).ConnType_Start = 1
-                m_objLineSegs(sr_int).ConnType_End = 1
+                CreateNewSegment(SegLoc, SegIndex)
+                m_objLineSegs(SegIndex).HRPostType = Norvolio_Enums.mwPostType.mwPostType_Top
+                m_objLineSegs(SegIndex).ConnType_Start = 1
+                m_objLineSegs(SegIndex).ConnType_End = 1
 
-                m_objLineSegs(sr_int).ManualGauge = Common.GetOffsetBasedOnObjectType(curBeam)
-                m_objLineSegs(sr_int).AddSupportBeam = curBeam
+                m_objLineSegs(SegIndex).ManualGauge = Common.GetOffsetBasedOnObjectType(curBeam)
+                m_objLineSegs(SegIndex).AddSupportBeam = curBeam
 
 
             ElseIf curBeam.IsKindOf(Autodesk.AdvanceSteel.CADAccess.FilerObject.eObjectType.kBeam) Then
                 ' check if the new beam is a bent or straight beam
 
-                If m_objLineSegs(sr_int).SupportBeamCount(Norvolio_Enums.eMW_SupportBeamCountType.BentBeamCount) = 1 Then
+                If m_objLineSegs(SegIndex).SupportBeamCount(Norvolio_Enums.eMW_SupportBeamCountType.BentBeamCount) = 1 Then
                     'we need to add another segment
                     If m_objLineSegs.Count > 1 Then
                         m_objLineSegs(m_objLineSegs.Count - 1).InitialiseStartPreviousEndPoints(False)
                     End If
 
 
-                    CreateNewSegment(SegLoc, sr_int)
-                    m_objLineSegs(sr_int).HRPostType = Norvolio_Enums.mwPostType.mwPostType_Top
-                    m_objLineSegs(sr_int).ConnType_Start = 1
-                    m_objLineSegs(sr_int).ConnType_End = 1
+                    CreateNewSegment(SegLoc, SegIndex)
+                    m_objLineSegs(SegIndex).HRPostType = Norvolio_Enums.mwPostType.mwPostType_Top
+                    m_objLineSegs(SegIndex).ConnType_Start = 1
+                    m_objLineSegs(SegIndex).ConnType_End = 1
 
-                    m_objLineSegs(sr_int).ManualGauge = Common.GetOffsetBasedOnObjectType(curBeam)
-                    m_objLineSegs(sr_int).AddSupportBeam = curBeam
+                    m_objLineSegs(SegIndex).ManualGauge = Common.GetOffsetBasedOnObjectType(curBeam)
+                    m_objLineSegs(SegIndex).AddSupportBeam = curBeam
 
-                ElseIf m_objLineSegs(sr_int).SupportBeamCount(Norvolio_Enums.eMW_SupportBeamCountType.StraightBeamCount) > 0 Then
+                ElseIf m_objLineSegs(SegIndex).SupportBeamCount(Norvolio_Enums.eMW_SupportBeamCountType.StraightBeamCount) > 0 Then
                     ' get last straight beam and compare it with new one, if they are not aligned, create a new segment
                     ' else continue and add beams to last segment
-                    If GeometryFunctions.CheckBeamAlignByAxis(DirectCast(curBeam, Beam), m_objLineSegs(sr_int).LastSupportBeam) = True Then
+                    If GeometryFunctions.CheckBeamAlignByAxis(DirectCast(curBeam, Beam), m_objLineSegs(SegIndex).LastSupportBeam) = True Then
                         ' Aligned straight beams share one segment.
-                        m_objLineSegs(sr_int).AddSupportBeam = curBeam
+                        m_objLineSegs(SegIndex).AddSupportBeam = curBeam
                     Else
                         If m_objLineSegs.Count >= 1 Then
                             m_objLineSegs.Last.InitialiseStartPreviousEndPoints(False)
                         End If
 
-                        CreateNewSegment(SegLoc, sr_int)
-                        m_objLineSegs(sr_int).HRPostType = Norvolio_Enums.mwPostType.mwPostType_Top
-                        m_objLineSegs(sr_int).ConnType_Start = 1
-                        m_objLineSegs(sr_int).ConnType_End = 1
+                        CreateNewSegment(SegLoc, SegIndex)
+                        m_objLineSegs(SegIndex).HRPostType = Norvolio_Enums.mwPostType.mwPostType_Top
+                        m_objLineSegs(SegIndex).ConnType_Start = 1
+                        m_objLineSegs(SegIndex).ConnType_End = 1
 
-                        m_objLineSegs(sr_int).ManualGauge = Common.GetOffsetBasedOnObjectType(curBeam)
-                        m_objLineSegs(sr_int).AddSupportBeam = curBeam
+                        m_objLineSegs(SegIndex).ManualGauge = Common.GetOffsetBasedOnObjectType(curBeam)
+                        m_objLineSegs(SegIndex).AddSupportBeam = curBeam
 
 
                     End If
                 Else
                     ' Reached when the segment has no straight beams and its bent beam count is
                     ' not one.
-                    m_objLineSegs(sr_int).AddSupportBeam = curBeam
+                    m_objLineSegs(SegIndex).AddSupportBeam = curBeam
                 End If
 
             End If
@@ -182,11 +182,11 @@ Public Class Norvolio_Paneled
 
         ' The last segment ends at the picked end point projected onto its beam work plane, with
         ' no end offset.
-        m_objLineSegs(sr_int).EndOffset = 0
-        m_objLineSegs(sr_int).EndPoint_Seg = m_objLineSegs(sr_int).GetPointOnBeamWorkPlane(m_ptEndPoint)
+        m_objLineSegs(SegIndex).EndOffset = 0
+        m_objLineSegs(SegIndex).EndPoint_Seg = m_objLineSegs(SegIndex).GetPointOnBeamWorkPlane(m_ptEndPoint)
 
         ' Only the last segment is finalised with True.
-        m_objLineSegs(sr_int).InitialiseStartPreviousEndPoints(True)
+        m_objLineSegs(SegIndex).InitialiseStartPreviousEndPoints(True)
         ' After Query every segment's previous length equals its current length, so both saved
         ' lengths start out the same.
         m_objLineSegs.ForEach(Sub(x) x.PreviousSegmentLength = x.SegmentLength)
@@ -306,11 +306,11 @@ Public Class Norvolio_Paneled
 
                 Filer.WriteItem(postIndexLast, SegName & "PostIndexStart")
                 For i As Integer = 0 To Seg_Z.PostCount - 1
-                    Dim iPostDis As Double = 0
+                    Dim dPostDistance As Double = 0
                     Dim myName As String = SegName & "Post-" & i.ToString & "_"
 
-                    Seg_Z.GetPostData(i, iPostDis)
-                    Filer.WriteItem(iPostDis, myName & "Distance")
+                    Seg_Z.GetPostData(i, dPostDistance)
+                    Filer.WriteItem(dPostDistance, myName & "Distance")
                     postIndexLast += 1
                 Next
                 Filer.WriteItem(postIndexLast, SegName & "PostIndexEnd")
@@ -328,12 +328,12 @@ Public Class Norvolio_Paneled
 
 #Region "Load"
     Sub Load(Filer As IFiler) Implements IRule.Load
-        Dim _ctrlPnts = TryCast(DatabaseManager.Open(JointId), IJoint).InputObjects
+        Dim colInObjs = TryCast(DatabaseManager.Open(JointId), IJoint).InputObjects
 
         ''We can not rely on order of control points when Load() is called; since rules 
         ''which control different joints are loaded async
-        Dim p1 As UserDefinedPoint = TryCast(_ctrlPnts.ElementAt(_ctrlPnts.Count - 2), Autodesk.AdvanceSteel.Modelling.UserDefinedPoint)
-        Dim p2 As UserDefinedPoint = TryCast(_ctrlPnts.ElementAt(_ctrlPnts.Count - 1), Autodesk.AdvanceSteel.Modelling.UserDefinedPoint)
+        Dim StartPNT As UserDefinedPoint = TryCast(colInObjs.ElementAt(colInObjs.Count - 2), Autodesk.AdvanceSteel.Modelling.UserDefinedPoint)
+        Dim EndPNT As UserDefinedPoint = TryCast(colInObjs.ElementAt(colInObjs.Count - 1), Autodesk.AdvanceSteel.Modelling.UserDefinedPoint)
 
 
         Dim Version As Integer = Filer.ReadVersion()
@@ -385,7 +385,7 @@ Public Class Norvolio_Paneled
 
             If i = 0 Then
                 ' The first segment starts at the start control point.
-                Seg_Z.StartPoint_Seg = p1.Point
+                Seg_Z.StartPoint_Seg = StartPNT.Point
             Else
                 ' Each segment after the first is linked to the one loaded before it, so segments
                 ' must be loaded in index order.
@@ -452,7 +452,7 @@ Public Class Norvolio_Paneled
                 ' Beams are taken from the joint inputs strictly in order. The saved per-segment
                 ' support beam counts must therefore add up to the beams ahead of the two control
                 ' points, in the order Query set them.
-                Seg_Z.AddSupportBeam = _ctrlPnts(indx)
+                Seg_Z.AddSupportBeam = colInObjs(indx)
                 indx += 1
                 X_cnt += 1
             End While
@@ -469,7 +469,7 @@ Public Class Norvolio_Paneled
                 If i = NoOfSegments - 1 Then
                     ' Only the last segment takes its end from the end control point, projected
                     ' onto its beam work plane.
-                    Seg_Z.EndPoint_Seg = Seg_Z.GetPointOnBeamWorkPlane(p2.Point)
+                    Seg_Z.EndPoint_Seg = Seg_Z.GetPointOnBeamWorkPlane(EndPNT.Point)
                 End If
 
                 ' Post distances are saved for every segment, but they are only read back for
@@ -479,14 +479,14 @@ Public Class Norvolio_Paneled
 
                 For k As Integer = 0 To SegPostCnt - 1
                     Dim myName As String = SegName & "Post-" & k.ToString & "_"
-                    Dim SpDisc As Double = Convert.ToDouble(Filer.ReadItem(myName & "Distance"))
-                    Seg_Z.SetPostData(k, SpDisc)
+                    Dim dDistance As Double = Convert.ToDouble(Filer.ReadItem(myName & "Distance"))
+                    Seg_Z.SetPostData(k, dDistance)
 
                 Next
 
             Else
                 If i = NoOfSegments - 1 Then
-                    Seg_Z.EndPoint_Seg = Seg_Z.GetPointOnBeamWorkPlane(p2.Point)
+                    Seg_Z.EndPoint_Seg = Seg_Z.GetPointOnBeamWorkPlane(EndPNT.Point)
                 End If
                 ' Posts are laid out afresh here, so the last segment's end point has to be set
                 ' before this call.
@@ -1148,14 +1148,6 @@ Public Class Norvolio_Paneled
         End If
 
     End Sub
-
-    ''' <summary>
-    ''' Assigns the value and returns it, so an assignment can be used inside an expression.
-    ''' </summary>
-    Private Shared Function InlineAssignHelper(Of T)(ByRef target As T, value As T) As T
-        target = value
-        Return value
-    End Function
 
 #Region "UI"
 
