@@ -338,10 +338,10 @@ Public Class CreatePostAtStraightBeam
 		SpecialPart.Material = Mat
 		SpecialPart.Scale = 1
 		SpecialPart.Weight = Mass
-		SpecialPart.Role = "HR_Post"
+		SpecialPart.Role = c_Post_Role
 
 		PostInformation.CreatedObject = SpecialPart
-		PostInformation.JointTransferId = "HR_Post#" & PostNumber.ToString
+		PostInformation.JointTransferId = c_Post_Role & "#" & PostNumber.ToString
 		PostInformation.Attributes = New eObjectsAttribute() {400, 15, 401, 17, 81, 606, 607, 604, 605, 412,
 									  16, 80, 602, 603, 600, 601, 608, 351, 352, 353,
 									  354, 355, 356, 357, 358, 359, 360, 708, 980, 982,

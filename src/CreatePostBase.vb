@@ -366,7 +366,7 @@ Public Class CreatePostBase
                 ConPlate.Thickness = m_dThickness
                 ConPlate.Portioning = 0
                 ConPlate.Material = m_sMaterial
-                ConPlate.Role = "HR_Post"
+                ConPlate.Role = c_Post_Role
                 ConPlate.MainPartUsedForNumbering = False
                 ConPlate.SinglePartUsedForNumbering = False
                 ConPlate.MainPartUsedForBOM = False
@@ -391,7 +391,7 @@ Public Class CreatePostBase
                     End If
 
                     Dim sbPostPartial As StraightBeam = New StraightBeam(m_sProfileName, PrevPoint, ptTemp, m_vYAxis)
-                    sbPostPartial.Role = "HR_Post"
+                    sbPostPartial.Role = c_Post_Role
                     sbPostPartial.Material = m_sMaterial
                     sbPostPartial.MainPartUsedForNumbering = False
                     sbPostPartial.SinglePartUsedForNumbering = False
@@ -442,7 +442,7 @@ Public Class CreatePostBase
                     End If
 
                     Dim sbPostPartial As StraightBeam = New StraightBeam(m_sProfileName, PrevPoint, ptTemp, m_vYAxis)
-                    sbPostPartial.Role = "HR_Post"
+                    sbPostPartial.Role = c_Post_Role
                     sbPostPartial.Material = m_sMaterial
                     sbPostPartial.MainPartUsedForNumbering = False
                     sbPostPartial.SinglePartUsedForNumbering = False
@@ -468,7 +468,7 @@ Public Class CreatePostBase
                 BasePlate.Thickness = m_dThickness
                 BasePlate.Portioning = 0
                 BasePlate.Material = m_sMaterial
-                BasePlate.Role = "HR_Post"
+                BasePlate.Role = c_Post_Role
                 BasePlate.MainPartUsedForNumbering = False
                 BasePlate.SinglePartUsedForNumbering = False
                 BasePlate.MainPartUsedForBOM = False
@@ -489,7 +489,7 @@ Public Class CreatePostBase
 
                     Dim sbPostPartial As StraightBeam = New StraightBeam(m_sProfileName, prevPoint, ptTemp, m_vYAxis)
 
-                    sbPostPartial.Role = "HR_Post"
+                    sbPostPartial.Role = c_Post_Role
                     sbPostPartial.Material = m_sMaterial
                     sbPostPartial.MainPartUsedForNumbering = False
                     sbPostPartial.SinglePartUsedForNumbering = False
@@ -515,7 +515,7 @@ Public Class CreatePostBase
                     BasePlate.Thickness = m_dThickness
                     BasePlate.Portioning = 1
                     BasePlate.Material = m_sMaterial
-                    BasePlate.Role = "HR_Post"
+                    BasePlate.Role = c_Post_Role
                     BasePlate.MainPartUsedForNumbering = False
                     BasePlate.SinglePartUsedForNumbering = False
                     BasePlate.MainPartUsedForBOM = False
@@ -539,7 +539,7 @@ Public Class CreatePostBase
 
 
                     Dim sbPostPartial As StraightBeam = New StraightBeam(m_sProfileName, ptProfileOrigin, ptTemp, m_vYAxis)
-                    sbPostPartial.Role = "HR_Post"
+                    sbPostPartial.Role = c_Post_Role
                     sbPostPartial.Material = m_sMaterial
                     sbPostPartial.MainPartUsedForNumbering = False
                     sbPostPartial.SinglePartUsedForNumbering = False
@@ -569,7 +569,7 @@ Public Class CreatePostBase
                 BasePlate.Thickness = m_dThickness
                 BasePlate.Portioning = 0
                 BasePlate.Material = m_sMaterial
-                BasePlate.Role = "HR_Post"
+                BasePlate.Role = c_Post_Role
                 BasePlate.MainPartUsedForNumbering = False
                 BasePlate.SinglePartUsedForNumbering = False
                 BasePlate.MainPartUsedForBOM = False
@@ -582,7 +582,7 @@ Public Class CreatePostBase
                 ' so this case needs at least one sphere point. The straight segments below start
                 ' from the second point.
                 Dim PolyBeam As PolyBeam = New PolyBeam(m_sProfileName, GetPostPolyLine(GeometryFunctions.GetPointInDirection(m_lstSpherePoints(0), Vector3d.kZAxis, -Adjustment)), m_vXAxis) 'm_vXAxis is X
-                PolyBeam.Role = "HR_Post"
+                PolyBeam.Role = c_Post_Role
                 PolyBeam.Material = m_sMaterial
                 PolyBeam.MainPartUsedForNumbering = False
                 PolyBeam.SinglePartUsedForNumbering = False
@@ -602,7 +602,7 @@ Public Class CreatePostBase
 
 
                     Dim sbPostPartial As StraightBeam = New StraightBeam(m_sProfileName, BallPoints, ptTemp, m_vYAxis)
-                    sbPostPartial.Role = "HR_Post"
+                    sbPostPartial.Role = c_Post_Role
                     sbPostPartial.Material = m_sMaterial
                     sbPostPartial.MainPartUsedForNumbering = False
                     sbPostPartial.SinglePartUsedForNumbering = False
@@ -627,7 +627,7 @@ Public Class CreatePostBase
                 BasePlate.Thickness = m_dThickness
                 BasePlate.Portioning = 0
                 BasePlate.Material = m_sMaterial
-                BasePlate.Role = "HR_Post"
+                BasePlate.Role = c_Post_Role
                 BasePlate.MainPartUsedForNumbering = False
                 BasePlate.SinglePartUsedForNumbering = False
                 BasePlate.MainPartUsedForBOM = False
@@ -658,7 +658,7 @@ Public Class CreatePostBase
         ' Create Bracket
         Dim Bracket As Plate = New Plate(New Plane(PointAtZ, vDir), GetPointsFromLengthWidthAtPoint(PointAtZ, m_dKPLongLeg, m_dKPwidth, Vector3d.kYAxis, Vector3d.kZAxis, ptDummy), m_dKPThickness)
         If Not IsNothing(Bracket) Then
-            Bracket.Role = "HR_Post"
+            Bracket.Role = c_Post_Role
             Bracket.Material = m_sMaterial
             Bracket.Portioning = 1
             Bracket.MainPartUsedForNumbering = False
@@ -674,7 +674,7 @@ Public Class CreatePostBase
             PointAtXSide = GeometryFunctions.GetPointInDirection(PointAtXSide, Vector3d.kYAxis, m_dKPLongLeg / 2)
             Dim TopPlate As Plate = New Plate(New Plane(PointAtXSide, Vector3d.kYAxis), GetPointsFromLengthWidthAtPoint(PointAtXSide, m_dKPShortLeg, m_dKPwidth, vDir, Vector3d.kZAxis, ptDummy2), m_dKPThickness)
             If Not IsNothing(TopPlate) Then
-                TopPlate.Role = "HR_Post" ' There is only one final object
+                TopPlate.Role = c_Post_Role ' There is only one final object
                 TopPlate.Material = m_sMaterial
                 TopPlate.Portioning = 1
                 TopPlate.MainPartUsedForNumbering = False
@@ -708,7 +708,7 @@ Public Class CreatePostBase
         ' Create Bracket
         Dim Bracket As Plate = New Plate(New Plane(PointAtZ, vDir), GetPointsFromLengthWidthAtPoint(PointAtZ, m_dKPLongLeg, m_dKPwidth, Vector3d.kYAxis, Vector3d.kZAxis, ptDummy), m_dKPThickness)
         If Not IsNothing(Bracket) Then
-            Bracket.Role = "HR_Post"
+            Bracket.Role = c_Post_Role
             Bracket.Portioning = 1
             Bracket.Material = m_sMaterial
             Bracket.MainPartUsedForNumbering = False
@@ -724,7 +724,7 @@ Public Class CreatePostBase
             PointAtXSide = GeometryFunctions.GetPointInDirection(PointAtXSide, GeometryFunctions.GetVectorInverse(Vector3d.kYAxis, False), m_dKPLongLeg / 2)
             Dim TopPlate As Plate = New Plate(New Plane(PointAtXSide, GeometryFunctions.GetVectorInverse(Vector3d.kYAxis, False)), GetPointsFromLengthWidthAtPoint(PointAtXSide, m_dKPShortLeg, m_dKPwidth, vDir, Vector3d.kZAxis, ptDummy2), m_dKPThickness)
             If Not IsNothing(TopPlate) Then
-                TopPlate.Role = "HR_Post" ' There is only one final object
+                TopPlate.Role = c_Post_Role ' There is only one final object
                 TopPlate.Material = m_sMaterial
                 TopPlate.Portioning = 1
                 TopPlate.MainPartUsedForNumbering = False

@@ -143,7 +143,7 @@ Module NorvolioSTDComponents
         spPart.ItemNumber = ItemNumber
         spPart.Material = Material
         spPart.Scale = 1
-        spPart.Role = "HR_Post"
+        spPart.Role = c_Post_Role
         ' Weight is read after the block and scale are set on the part.
         spPart.Weight = Common.GetSpecialPartWeight(spPart)
         Return spPart
@@ -169,7 +169,7 @@ Module NorvolioSTDComponents
         spPart.ItemNumber = ItemNumber
         spPart.Material = Material
         spPart.Scale = 1
-        spPart.Role = "HR_Post"
+        spPart.Role = c_Post_Role
         spPart.Weight = Common.GetSpecialPartWeight(spPart)
 
         Return spPart

@@ -624,9 +624,9 @@ Public Class Norvolio_OneRun
 
         Dim CustomValuesLoaded As Boolean = False
 
-        If AstorRules.Instance.TableExist("RULE_Norvolio_Handrail") Then
+        If AstorRules.Instance.TableExist(c_IRULETABLENAME) Then
             ' The first row marked Default is used and any further rows are ignored.
-            Dim DataRows() As DataRow = AstorRules.Instance.ReadTable("RULE_Norvolio_Handrail").Select("Comment = 'Default' OR Comment = 'DEFAULT'")
+            Dim DataRows() As DataRow = AstorRules.Instance.ReadTable(c_IRULETABLENAME).Select("Comment = 'Default' OR Comment = 'DEFAULT'")
             If DataRows.Length > 0 Then
                 Dim myRow As DataRow = DataRows(0)
 

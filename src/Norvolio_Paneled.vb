@@ -535,8 +535,8 @@ Public Class Norvolio_Paneled
         ' falls through to the built-in values. m_iKPBoltFix is not set in either branch and keeps
         ' its current value.
         Dim LoadRuleSet As Boolean = False
-        If AstorRules.Instance.TableExist("RULE_Norvolio_Handrail_P") = True Then
-            Dim _row As DataRow() = AstorRules.Instance.ReadTable("RULE_Norvolio_Handrail_P").Select("Comment = 'Default' OR Comment = 'DEFAULT'")
+        If AstorRules.Instance.TableExist(c_IRULETABLENAME_PANEL) = True Then
+            Dim _row As DataRow() = AstorRules.Instance.ReadTable(c_IRULETABLENAME_PANEL).Select("Comment = 'Default' OR Comment = 'DEFAULT'")
             If _row.Length > 0 Then
                 Dim myRow As DataRow = _row(0)
 

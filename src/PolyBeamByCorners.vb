@@ -261,7 +261,7 @@ Public Class PolyBeamByCorners
             Dim PolyLine As Polyline3d = New Polyline3d(Me.m_arrMyPoints, Me.m_arrMyVerts, False, True)
             myPolyBeam = New PolyBeam(Me.m_sProfileName, PolyLine, Vector3d.kZAxis)
             If Not IsNothing(myPolyBeam) Then
-                myPolyBeam.Role = "HR_Fitting"
+                myPolyBeam.Role = c_RailFittings_Role
                 myPolyBeam.RefAxis = CType(9, Beam.eRefAxis)
                 myPolyBeam.Material = Me.m_sMaterial
                 myPolyBeam.MainPartUsedForNumbering = 0
@@ -425,7 +425,7 @@ Public Class PolyBeamByCorners
                     ' The fitting is added to CreatedElements, and welded, only when recording
                     ' succeeds. Like each straight it is welded at its own end, where the
                     ' straight after it starts.
-                    RailPart.AddedToDB = FinaliseObjects.FinalizeObjectAsCreatedObjectInformation(CreatedFitting, arrCOI, "HR_Fitting", FittingCounter)
+                    RailPart.AddedToDB = FinaliseObjects.FinalizeObjectAsCreatedObjectInformation(CreatedFitting, arrCOI, c_RailFittings_Role, FittingCounter)
                     If RailPart.AddedToDB Then CreatedElements.Add(CreatedFitting)
 
                     RailPart.CreatedObj = CreatedFitting
