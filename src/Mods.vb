@@ -356,7 +356,6 @@ Public Module GeometryFunctions
     ''' direction to normalise.
     ''' </summary>
     Public Function GetMidPointBetween(ByVal OriginPoint As Point3d, ByVal SecondPoint As Point3d) As Point3d
-        Dim ReturnPoint As Point3d = New Point3d
         Dim TempDirection As Vector3d = SecondPoint.Subtract(OriginPoint)
         TempDirection.Normalize()
         Return OriginPoint + OriginPoint.DistanceTo(SecondPoint) / 2 * TempDirection

@@ -377,8 +377,6 @@ Public Class PolyBeamByCorners
                     ' Perpendicular legs take the rail bend naming; any other angle takes the
                     ' angle bend naming with the angle in degrees to one decimal.
                     Dim bPosOnPipe As Boolean = vctBruce1.IsPerpendicularTo(vctBruce2, New Tol(0.0001, 0.0001))
-                    Vector3d.op_MultiplicationAssignment(New Vector3d(vctBruce1).Normalize, cnrShortening.ShorteningValueNext)
-                    Vector3d.op_MultiplicationAssignment(New Vector3d(vctBruce2).Normalize, cnrShortening.ShorteningValuePrevious)
 
                     Dim MatrixA As New Matrix3d
 

@@ -138,10 +138,6 @@ Namespace Autodesk.AdvanceSteel.Geometry
             Return Math.Abs(GetNormal().DotProduct(v.GetNormal())) <= t
         End Function
         ''' <summary>Scales the vector in place (the compound *= operator, called by name).</summary>
-        Public Shared Function op_MultiplicationAssignment(v As Vector3d, Factor As Double) As Vector3d
-            v.x *= Factor : v.y *= Factor : v.z *= Factor
-            Return v
-        End Function
         Public Shared Operator *(v As Vector3d, d As Double) As Vector3d
             Return New Vector3d(v.x * d, v.y * d, v.z * d)
         End Operator
